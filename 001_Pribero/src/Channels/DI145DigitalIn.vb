@@ -1,0 +1,366 @@
+Imports Pribero.Channels
+Imports Pribero.Devices
+
+Namespace Channels
+
+    ''' <summary>
+    ''' Digital input channel with the same ring buffer scheme as the analog channel. Values range
+    ''' from 0 to 3.
+    ''' </summary>
+    Public Class DI145DigitalIn
+        Implements IDigital
+        Implements IIn
+
+
+        Private _Device As IDevice
+        Private _Enabled As Boolean
+        Friend _Number As Integer
+
+        Private _AcquisitionMethod As OversamplingMethod
+
+
+        Private _UnitsRange As New Range(Of Double)
+        Private _InputLevel As New Range(Of Double)
+        Private _InputRange As New Range(Of Double)
+        Private _DataRange As New Range(Of Double)
+
+        Private _OversamplingFactor As Double
+
+        Friend _slope As Double
+        Friend _offset As Double
+
+        Friend _channelBuffer() As Short
+        Friend _channelQueue As Queue
+
+
+        Friend _headIndex As Integer = 0
+        Friend _tailIndex As Integer = 0
+
+
+        Friend _currentWrapCount As Integer = 0
+        Friend _previousWrapCount As Integer = 0
+
+        Friend _Available As Integer = 0
+
+        Friend _sampleRate As Double = 0
+
+        Public Sub New(ByVal device As IDevice)
+            MyBase.new()
+
+            ' This holds indices 0 to 999999. The 1000000 used in GetData and
+            ' CalculateAvailablePoints must equal this length.
+            _channelBuffer = New Short(999999) {}
+
+            _headIndex = 0
+            _tailIndex = 0
+            _Device = device
+            _Enabled = False
+            _Number = 0
+            _OversamplingFactor = 1
+            _UnitsRange.Minimum = 0
+            _UnitsRange.Maximum = 3
+            _InputLevel.Minimum = 0
+            _InputLevel.Maximum = 3
+            _InputRange.Minimum = 0
+            _InputRange.Maximum = 3
+            _DataRange.Minimum = 0
+            _DataRange.Maximum = 3
+
+            _Available = 0
+
+            _AcquisitionMethod = OversamplingMethod.LastPoint
+            _sampleRate = 100.0
+
+        End Sub
+
+        Private Sub New()
+        End Sub
+
+
+        Public Property OversamplingMethod As OversamplingMethod
+            Get
+                Return _AcquisitionMethod
+            End Get
+            Set(value As Channels.OversamplingMethod)
+            End Set
+        End Property
+
+
+
+        Public Property OversamplingFactor As Double
+            Get
+                Return _OversamplingFactor
+            End Get
+            Set(value As Double)
+            End Set
+        End Property
+
+
+        Public Property InputRange As Range(Of Double)
+            Get
+                Return _InputRange
+            End Get
+            Set(value As Range(Of Double))
+                'do nothing since only one input range is defined for AI-145
+            End Set
+        End Property
+
+        Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
+            Get
+                Dim list As New List(Of Range(Of Double))
+                list.Add(_InputRange)
+                Return list
+            End Get
+        End Property
+
+
+        Public Property Enabled As Boolean Implements Pribero.Channels.IChannel.Enabled
+            Get
+                Return _Enabled
+            End Get
+            Set(value As Boolean)
+                _Enabled = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Number As Integer Implements Pribero.Channels.IChannel.Number
+            Get
+                Return _Number
+            End Get
+        End Property
+
+        Public Property SampleRate As Double Implements Pribero.Channels.IChannel.SampleRate
+            Get
+                ' Its own _sampleRate stays at 100, because the setter does not touch it. It is
+                ' only checked to be positive.
+                Return GetActualSampleRate(_sampleRate)
+            End Get
+            Set(value As Double)
+                For index = 0 To 3
+                    ' Only analog channels 0 to 3 receive the rate. Each must be a
+                    ' DI145AnalogVoltageIn, or the cast throws.
+                    CType(_Device.Channels(index), DI145AnalogVoltageIn)._sampleRate = value
+                Next
+            End Set
+        End Property
+
+        Public ReadOnly Property DataRange As Range(Of Double) Implements IDigital.DataRange
+            Get
+                Return _DataRange
+            End Get
+        End Property
+
+
+        Public Property Direction As IODirection Implements IDigital.Direction
+            Get
+                ' Always reports Input. Assigned values are not stored.
+                Return IODirection.Input
+            End Get
+            Set(value As IODirection)
+            End Set
+        End Property
+
+
+#Region "data access"
+
+
+        Public ReadOnly Property Available As Integer Implements IIn.Available
+            Get
+                ' Locks the device object, the same lock GetData takes, so indices and wrap counts
+                ' are read as one set.
+                SyncLock _Device
+                    _Available = CalculateAvailablePoints()
+                    Return _Available
+                End SyncLock
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Copies size points into buffer starting at offset and advances the tail. Returns size,
+        ''' or -1 on any exception. buffer must hold offset + size elements, and T must accept Short
+        ''' under Array.Copy's widening rules. Points copied before a failure are already consumed.
+        ''' </summary>
+        Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
+            Dim copyPoints As Integer
+            Dim pointsToFetch As Integer
+            Dim bufferOffset As Integer
+
+
+            pointsToFetch = size
+            copyPoints = 0
+            Dim realPointsInBuffer As Integer = 0
+            bufferOffset = offset
+
+            Try
+                ' A zero or negative count copies nothing and the loop checks again. The call
+                ' returns only once size points are copied. A size of 0 or less returns at once.
+                While pointsToFetch > 0
+                    'make sure there are the requested # of (real) samples in the buffer
+                    SyncLock _Device
+                        realPointsInBuffer = CalculateAvailablePoints()
+                    End SyncLock
+                    If realPointsInBuffer < 0 Then 'api buffer overrun 
+                    ElseIf realPointsInBuffer = 0 Then
+                    Else
+                        SyncLock _Device
+                            If realPointsInBuffer > pointsToFetch Then
+                                copyPoints = pointsToFetch
+                            Else
+                                copyPoints = realPointsInBuffer
+                            End If
+
+                            ' The read crosses the end of the buffer. For example, tail 999000 and
+                            ' 1500 points copy 1000 from the end and 500 from the start, leaving
+                            ' the tail at 500.
+                            If _tailIndex + copyPoints > 1000000 Then
+                                'copy up to the end of the buffer
+                                Dim extra As Integer = (1000000 - _tailIndex)
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, extra)
+                                bufferOffset += extra
+                                'copy the remaining points from the beginning of the buffer
+                                Dim remainder As Integer = copyPoints - extra
+                                Array.Copy(_channelBuffer, 0, buffer, bufferOffset, remainder)
+                                bufferOffset += remainder
+                                _tailIndex = copyPoints - extra
+                                ' The reader has finished the writer's lap, so both lap counts are
+                                ' level again.
+                                System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
+                            ElseIf _tailIndex + copyPoints = 1000000 Then 'special case where the end of the segment is the end of the buffer
+                                'copy up to the end of the buffer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, copyPoints)
+                                bufferOffset += copyPoints
+                                _tailIndex = 0
+                                System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
+                            Else
+                                'copy into the user point array
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, copyPoints)
+                                bufferOffset += copyPoints
+                                _tailIndex = _tailIndex + copyPoints
+                                ' When more than one lap behind, previous ends equal to current,
+                                ' so the next count is head - tail.
+                                If _previousWrapCount + 1 < _currentWrapCount Then
+                                    If _headIndex > _tailIndex Then
+                                        _previousWrapCount = _currentWrapCount
+                                    Else
+                                        _previousWrapCount = _currentWrapCount - 1
+                                    End If
+                                    System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
+                                End If
+                            End If
+                            pointsToFetch -= copyPoints
+                            copyPoints = 0
+                        End SyncLock
+                    End If
+                End While
+
+                ' The device keeps a tail in interleaved samples. Tail 500 with 3 enabled channels
+                ' gives 1500. _Device must be a DI145.
+                CType(_Device, DI145)._interleavedTailIndex = _tailIndex * CType(_Device, DI145)._channelsEnabled
+                Return size
+            Catch ex As Exception
+                Return -1 'failure
+            End Try
+
+
+        End Function
+
+
+        ''' <summary>
+        ''' Returns head - tail on the same lap and 1000000 once the writer has reached the tail.
+        ''' Returns -1 when previous is ahead of current or on error.
+        ''' </summary>
+        Private Function CalculateAvailablePoints() As Integer
+            Dim pointsAvailable As Integer
+
+            Try
+
+                'This is essentially the ACTUAL number of points available to this channel!!! 
+                If _previousWrapCount = _currentWrapCount Then
+                    pointsAvailable = _headIndex - _tailIndex
+                    If pointsAvailable < 0 Then pointsAvailable = 0
+                    Return pointsAvailable
+                ElseIf _previousWrapCount < _currentWrapCount - 1 Then
+                    ' More than one lap behind, so the whole buffer counts as unread.
+                    Return 1000000
+                Else
+                    If _previousWrapCount < _currentWrapCount Then
+                        If _headIndex >= _tailIndex Then
+                            ' The writer has overwritten the tail, so the whole buffer counts.
+                            Return 1000000
+                        Else
+                            ' Tail 999000 and head 500 give 1000000 - 998500 = 1500.
+                            pointsAvailable = (1000000 - (_tailIndex - _headIndex))
+                            If pointsAvailable < 0 Then pointsAvailable = 0
+                            Return pointsAvailable
+                        End If
+                    Else
+                        Return -1
+                    End If
+                End If
+            Catch ex As Exception
+                Return -1
+            End Try
+        End Function
+
+#End Region
+
+
+#Region "DI145 Channel Setup Functions"
+
+        ''' <summary>
+        ''' Utility Function to Determine Size of Instantaneous Scan List
+        ''' based on Enabled status of Analog, Tach or Alarm Channels
+        ''' </summary>
+        ''' <returns></returns>
+        ''' <remarks></remarks>
+        Private Function GetScanListSize() As Integer
+            Dim scanListSize As Integer
+            scanListSize = 0
+            Dim i As Integer
+            ' Unlike the analog count, this includes channel 4, so the digital rate is divided
+            ' among all enabled channels including itself.
+            For i = 0 To 4 Step 1
+                If _Device.Channels(i).Enabled = True Then
+                    scanListSize = scanListSize + 1
+                End If
+            Next i
+            Return scanListSize
+        End Function
+
+        ''' <summary>
+        ''' Function returns the actual sample rate based on number of active channels
+        ''' </summary>
+        ''' <param name="_desiredSampleRate">
+        ''' a <see cref="Double"/>
+        ''' [in] Desired sample rate
+        ''' </param>
+        ''' <returns></returns>
+        ''' <remarks></remarks>
+        Private Function GetActualSampleRate(ByVal _desiredSampleRate As Double) As Double
+
+            ' NaN fails this test as well and throws.
+            If _desiredSampleRate > 0 Then
+                Dim deviceScanListSize As Integer
+                deviceScanListSize = GetScanListSize()
+
+                If deviceScanListSize > 0 Then
+                    ' Two analog channels plus this one give 240 / 3 = 80, while each analog
+                    ' channel then reports 240 / 2 = 120.
+                    Return 240.0 / deviceScanListSize
+                End If
+
+                ' An enabled digital channel makes the count at least 1, so this never returns.
+                ' With nothing enabled the function ends without a Return and yields 0.
+                If _Device.Channels(4).Enabled = True And deviceScanListSize = 0 Then
+                    Return 240.0
+                End If
+            Else
+                Throw New ArgumentException
+            End If
+
+        End Function
+
+#End Region
+
+    End Class
+End Namespace
