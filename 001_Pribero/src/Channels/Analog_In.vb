@@ -163,7 +163,7 @@ Public Class DI808AnalogVoltageIn
 
 #Region "IChannel Members"
 
-    Public ReadOnly Property DataRange() As Pribero.Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
         Get
             Return Me._DataRange
         End Get
@@ -187,7 +187,7 @@ Public Class DI808AnalogVoltageIn
     ''' <summary>
     ''' Only the getter works here; setting the value throws NotImplementedException.
     ''' </summary>
-    Public Property OversamplingFactor() As Double
+    Public Property OversamplingFactor() As Double Implements IAnalogVoltage.OversamplingFactor
         Get
             Return Me._OverSamplingFactor
         End Get
@@ -196,7 +196,7 @@ Public Class DI808AnalogVoltageIn
         End Set
     End Property
 
-    Public Property OversamplingMethod() As Pribero.Channels.OversamplingMethod
+    Public Property OversamplingMethod() As Pribero.Channels.OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
         Get
             Return Me._AcquisitionMethod
         End Get
@@ -338,6 +338,13 @@ Public Class DI808AnalogVoltageIn
             result = -1
             Return result
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Raw counts to volts through the slope and offset this channel computes at Start.
+    ''' </summary>
+    Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+        Return Helpers.ConvertToVolts(Of T, Y)(rawData, _slope, _offset)
     End Function
 
 #Region "IVoltage"
@@ -517,7 +524,7 @@ Public Class DI808DigitalIn
 
 #Region "IChannel Members"
 
-    Public ReadOnly Property DataRange() As Pribero.Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
         Get
             Return Me._DataRange
         End Get
@@ -957,15 +964,15 @@ Public Class DI808ThermocoupleIn
     ''' <summary>
     ''' The setter ignores the value, so the range only changes through Type.
     ''' </summary>
-    Public Property InputRange() As Pribero.Range(Of Double)
+    Public Property InputRange() As Range(Of Double)
         Get
             Return Me._InputRange
         End Get
-        Set(ByVal value As Pribero.Range(Of Double))
+        Set(ByVal value As Range(Of Double))
         End Set
     End Property
 
-    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Pribero.Range(Of Double)) Implements Pribero.Channels.IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements Pribero.Channels.IIn.PossibleInputRanges
         Get
             Return Me._inputRangeList
         End Get
@@ -975,7 +982,7 @@ Public Class DI808ThermocoupleIn
 
 #Region "IChannel Members"
 
-    Public ReadOnly Property DataRange() As Pribero.Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
+    Public ReadOnly Property DataRange() As Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
         Get
             Return Me._DataRange
         End Get

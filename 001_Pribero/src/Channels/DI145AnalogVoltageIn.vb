@@ -101,7 +101,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public Property OversamplingMethod As OversamplingMethod
+        Public Property OversamplingMethod As OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
             Get
                 Return _AcquisitionMethod
             End Get
@@ -109,7 +109,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public Property OversamplingFactor As Double
+        Public Property OversamplingFactor As Double Implements IAnalogVoltage.OversamplingFactor
             Get
                 Return _OverSamplingFactor
             End Get
@@ -124,32 +124,7 @@ Namespace Channels
         ''' while both are 0 every result is 0.
         ''' </summary>
         Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
-
-            Dim index As Integer
-            Dim converted As Y
-            Dim volts As Double
-
-            Dim reading() As Y
-
-            Try
-                ' An empty input gives UBound -1 and an empty result. A null input throws, so the
-                ' call returns Nothing.
-                ReDim reading(0 To UBound(rawData))
-                For index = 0 To UBound(rawData)
-                    ' Val reads the number from the text form, so text with no leading number
-                    ' counts as 0.
-                    volts = (Val(rawData(index).ToString) * _slope) + _offset
-                    ' converted holds the default of Y. For a reference type Y that is Nothing,
-                    ' GetType throws, and the whole call returns Nothing. An overflowing integer Y
-                    ' also ends in Nothing.
-                    converted = Convert.ChangeType(volts, converted.GetType())
-                    reading(index) = converted
-                Next
-                Return reading
-            Catch ex As Exception
-                Return Nothing
-            End Try
-
+            Return Helpers.ConvertToVolts(Of T, Y)(rawData, _slope, _offset)
         End Function
 
 

@@ -126,6 +126,13 @@ Namespace Channels
             End Get
         End Property
 
+        ''' <summary>
+        ''' Raw counts to volts through the slope and offset this channel computes at Start.
+        ''' </summary>
+        Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+            Return Helpers.ConvertToVolts(Of T, Y)(rawData, _slope, _offset)
+        End Function
+
         Public Property InputRange() As Pribero.Channels.Range(Of Double) Implements IAnalogVoltage.InputRange
             Get
                 Return _InputRange

@@ -15,7 +15,7 @@ Namespace Channels
 		Private _enabled As Boolean
 		Private _acquisitionMethod As OversamplingMethod
 		Private _OverSamplingFactor As Double
-		Private _dataRange As New Pribero.Range (Of Double)()
+		Private _dataRange As New Range(Of Double)()
 		Private _IOdirection As IODirection
 
 		Sub New (ByVal device As Pribero.Devices.IDevice)
@@ -64,7 +64,7 @@ Namespace Channels
 			End Set
 		End Property
 
-		Public ReadOnly Property DataRange As Pribero.Range (Of Double) Implements Pribero.Channels.IChannel.DataRange
+		Public ReadOnly Property DataRange As Range(Of Double) Implements Pribero.Channels.IChannel.DataRange
 			Get
 				Return _dataRange
 			End Get

@@ -139,7 +139,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public Property OversamplingMethod() As OversamplingMethod
+        Public Property OversamplingMethod() As OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
             Get
                 Return _AcquisitionMethod
             End Get
@@ -150,7 +150,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public Property OversamplingFactor() As Double
+        Public Property OversamplingFactor() As Double Implements IAnalogVoltage.OversamplingFactor
             Get
                 Return _OverSamplingFactor
             End Get
@@ -160,6 +160,13 @@ Namespace Channels
                 Throw New NotImplementedException
             End Set
         End Property
+
+        ''' <summary>
+        ''' Raw counts to volts through the slope and offset this channel computes at Start.
+        ''' </summary>
+        Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+            Return Helpers.ConvertToVolts(Of T, Y)(rawData, _slope, _offset)
+        End Function
 
         Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
             Get

@@ -94,11 +94,11 @@ Public Class DI155DigitalIn
 
     'NOTE: although there is only one input range for this channel, we provide a list to allow 
     'iteration through input ranges of  different channels in a standard way
-    Property InputRange As Common.Range(Of Double)
+    Property InputRange As Range(Of Double)
         Get
             Return _InputRange
         End Get
-        Set(ByVal value As Common.Range(Of Double))
+        Set(ByVal value As Range(Of Double))
 
         End Set
     End Property
@@ -141,7 +141,7 @@ Public Class DI155DigitalIn
         End Set
     End Property
 
-    ReadOnly Property DataRange As Common.Range(Of Double) Implements IDigital.DataRange
+    ReadOnly Property DataRange As Range(Of Double) Implements IDigital.DataRange
         Get
             Return _DataRange
         End Get
@@ -431,7 +431,7 @@ Public Class DI155DigitalOut
 
     End Property
 
-    ReadOnly Property DataRange As Common.Range(Of Double) Implements IDigital.DataRange
+    ReadOnly Property DataRange As Range(Of Double) Implements IDigital.DataRange
         Get
             Return _dataRange
         End Get

@@ -118,7 +118,7 @@ Public Class DI245AnalogVoltageIn
 
 #Region "IAnalogVoltage Members"
 
-    Public ReadOnly Property DataRange As Common.Range(Of Double) Implements IAnalogVoltage.DataRange
+    Public ReadOnly Property DataRange As Range(Of Double) Implements IAnalogVoltage.DataRange
         Get
             Return _DataRange
         End Get
@@ -143,7 +143,7 @@ Public Class DI245AnalogVoltageIn
         End Get
     End Property
 
-    Public Property OversamplingFactor As Double
+    Public Property OversamplingFactor As Double Implements IAnalogVoltage.OversamplingFactor
         Get
             Return _OverSamplingFactor
         End Get
@@ -152,7 +152,7 @@ Public Class DI245AnalogVoltageIn
         End Set
     End Property
 
-    Public Property OversamplingMethod As OversamplingMethod
+    Public Property OversamplingMethod As OversamplingMethod Implements IAnalogVoltage.OversamplingMethod
         Get
             Return _AcquisitionMethod
         End Get
@@ -322,7 +322,14 @@ Public Class DI245AnalogVoltageIn
 #Region "IInputChannel Members"
 
 
-    Public Property InputRange As Range(Of Double)
+    ''' <summary>
+    ''' Raw counts to volts through the slope and offset this channel computes at Start.
+    ''' </summary>
+    Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+        Return Helpers.ConvertToVolts(Of T, Y)(rawData, _slope, _offset)
+    End Function
+
+    Public Property InputRange As Range(Of Double) Implements IAnalogVoltage.InputRange
         Get
 
             Return _InputRange
@@ -341,7 +348,7 @@ Public Class DI245AnalogVoltageIn
     ''' <summary>
     ''' Returns the internal list itself, so changing it changes what GetIputRange can choose.
     ''' </summary>
-    Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Common.Range(Of Double)) Implements IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
             Return _inputRangeList
         End Get
@@ -392,7 +399,7 @@ Public Class DI245AnalogVoltageIn
     ''' Minimum. Comparisons are strict, so the earliest list entry wins a full tie. The choice can
     ''' be below the request: ±3 gives ±2.5 at position 4, gain index 12.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Common.Range(Of Double)) As Common.Range(Of Double)
+    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
         Dim _channelActualRange As Range(Of Double)
 
         ' Starts from position 0 (±50) with gain index 8, which is kept when no entry is nearer.
@@ -401,7 +408,7 @@ Public Class DI245AnalogVoltageIn
         'iterate the list and select the next range up from the one desired
         Dim diffMax As Double = Math.Abs(_channelActualRange.Maximum - _DesiredInputRange.Maximum)
         Dim diffMin As Double = Math.Abs(_channelActualRange.Minimum - _DesiredInputRange.Minimum)
-        Dim currentRange As New Pribero.Common.Range(Of Double)
+        Dim currentRange As New Range(Of Double)
         For index As Integer = 0 To 5
             currentRange = _inputRangeList(index)
             If diffMax > Math.Abs(currentRange.Maximum - _DesiredInputRange.Maximum) Then

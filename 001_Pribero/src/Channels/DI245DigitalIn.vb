@@ -61,7 +61,7 @@ Public Class DI245DigitalIn
 
 #Region "IAnalogInputChannel Members"
 
-    Public ReadOnly Property DataRange As Common.Range(Of Double) Implements IDigital.DataRange
+    Public ReadOnly Property DataRange As Range(Of Double) Implements IDigital.DataRange
         Get
             Return _DataRange
         End Get
@@ -284,9 +284,9 @@ Public Class DI245DigitalIn
     ''' Builds a new list on each call, so callers cannot change the channel's choices through it.
     ''' The Range inside is the channel's own object.
     ''' </summary>
-    Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Common.Range(Of Double)) Implements IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
-            Dim _nonReadOnlyList As New List(Of Common.Range(Of Double))
+            Dim _nonReadOnlyList As New List(Of Range(Of Double))
             _nonReadOnlyList.Add(_InputRange)
             Return _nonReadOnlyList
         End Get

@@ -99,13 +99,13 @@ Public Class DI245ThermocoupleIn
 
 #Region "IThermocouple Members"
 
-    Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Common.Range(Of Double)) Implements IIn.PossibleInputRanges
+    Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
             Return _inputRangeList
         End Get
     End Property
 
-    Public ReadOnly Property DataRange As Common.Range(Of Double) Implements IThermocouple.DataRange
+    Public ReadOnly Property DataRange As Range(Of Double) Implements IThermocouple.DataRange
         Get
             Return _DataRange
         End Get

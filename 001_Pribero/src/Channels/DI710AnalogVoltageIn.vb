@@ -148,6 +148,13 @@ Namespace Channels
             _OffsetCal = 0
             _ChannelNumber = 0
         End Sub
+        ''' <summary>
+        ''' Raw counts to volts through the slope and offset this channel computes at Start.
+        ''' </summary>
+        Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+            Return Helpers.ConvertToVolts(Of T, Y)(rawData, _Slope, _Offset)
+        End Function
+
         Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
             Get
 
@@ -163,7 +170,7 @@ Namespace Channels
             End Set
         End Property
 
-        Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IAnalogVoltage.PossibleInputRanges, IIn.PossibleInputRanges
+        Public ReadOnly Property PossibleInputRanges() As System.Collections.Generic.List(Of Range(Of Double)) Implements IAnalogVoltage.PossibleInputRanges
             Get
                 Return _InputRangeList
             End Get
@@ -206,7 +213,7 @@ Namespace Channels
                 _AcquisitionMethod = OversamplingMethod.LastPoint
             End Set
         End Property
-        Public Property InputConfiguration() As InputConfiguration Implements IAnalogVoltage.InputConfiguration
+        Public Property InputConfiguration() As InputConfiguration
             Get
                 Return _InputConfiguration
             End Get
@@ -233,7 +240,7 @@ Namespace Channels
         ''' <summary>
         ''' Computed without the device lock, unlike in GetData, so the value is only a snapshot.
         ''' </summary>
-        Public ReadOnly Property Available() As Integer Implements IAnalogVoltage.Available, IIn.Available
+        Public ReadOnly Property Available() As Integer Implements IAnalogVoltage.Available
             Get
                 'DI710 is always passively acquiring so always check for newly acquired
                 _Available = CalculateAvailablePoints()
@@ -247,7 +254,7 @@ Namespace Channels
         ''' (for example Integer or Double), so other element types, or a buffer shorter than offset
         ''' + size, give -1.
         ''' </summary>
-        Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IAnalogVoltage.GetData, IIn.GetData
+        Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IAnalogVoltage.GetData
             Const knBUFSIZE As Integer = 1000000
             Try
                 Dim s As Integer = size

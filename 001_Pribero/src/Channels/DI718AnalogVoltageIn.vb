@@ -72,6 +72,13 @@ Public Class DI718AnalogVoltageIn
     ''' With the only listed range of ±5 V, the slope is 10 / 16384 ≈ 0.00061 V per count, which
     ''' matches the ±8192 count DataRange.
     ''' </summary>
+    ''' <summary>
+    ''' Raw counts to volts through the slope and offset this channel computes at Start.
+    ''' </summary>
+    Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+        Return Helpers.ConvertToVolts(Of T, Y)(rawData, _Slope, _Offset)
+    End Function
+
     Public Property InputRange() As Range(Of Double) Implements IAnalogVoltage.InputRange
         Get
             Return _InputRange
@@ -125,7 +132,7 @@ Public Class DI718AnalogVoltageIn
         End Set
     End Property
     Private _InputConfiguration As InputConfiguration
-    Public Property InputConfiguration() As Pribero.Channels.InputConfiguration Implements IAnalogVoltage.InputConfiguration
+    Public Property InputConfiguration() As Pribero.Channels.InputConfiguration
         Get
             Return _InputConfiguration
         End Get

@@ -105,6 +105,13 @@ Namespace Channels
         '''Get/Set the Input Range so you can choose a specific input range. 
         '''</summary>
         Private _InputRange As Range(Of Double)
+        ''' <summary>
+        ''' Raw counts to volts through the slope and offset this channel computes at Start.
+        ''' </summary>
+        Public Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y() Implements IAnalogVoltage.ConvertToVolts
+            Return Helpers.ConvertToVolts(Of T, Y)(rawData, _Slope, _Offset)
+        End Function
+
         Public Property InputRange As Range(Of Double) Implements IAnalogVoltage.InputRange
             Get
                 Return _InputRange
@@ -125,7 +132,7 @@ Namespace Channels
         ''' This returns the list field itself, so a caller's change to it alters what GetIputRange
         ''' chooses from.
         ''' </summary>
-        Public ReadOnly Property PossibleInputRanges As List(Of Range(Of Double)) Implements IAnalogVoltage.PossibleInputRanges, IIn.PossibleInputRanges
+        Public ReadOnly Property PossibleInputRanges As List(Of Range(Of Double)) Implements IAnalogVoltage.PossibleInputRanges
             Get
                 Return _InputRangeList
             End Get
@@ -174,7 +181,7 @@ Namespace Channels
         End Property
 
         Private _InputConfiguration As InputConfiguration
-        Public Property InputConfiguration As InputConfiguration Implements IAnalogVoltage.InputConfiguration
+        Public Property InputConfiguration As InputConfiguration
             Get
                 Return _InputConfiguration
             End Get
@@ -203,7 +210,7 @@ Namespace Channels
 #End Region
 
 #Region "Available"        
-        Public ReadOnly Property Available As Integer Implements IAnalogVoltage.Available, IIn.Available
+        Public ReadOnly Property Available As Integer Implements IAnalogVoltage.Available
             Get
                 _Available = CalculateAvailablePoints()
                 Return _Available
@@ -218,7 +225,7 @@ Namespace Channels
         'offset into the channel
         'amount of data to put into the buffer
 
-        Public Function GetData(Of T)(ByVal buffer() As T, offset As Integer, size As Integer) As Integer Implements IAnalogVoltage.GetData, IIn.GetData
+        Public Function GetData(Of T)(ByVal buffer() As T, offset As Integer, size As Integer) As Integer Implements IAnalogVoltage.GetData
 
 
             ' Copies size samples, oldest first, into buffer starting at offset, and returns size.

@@ -30,9 +30,36 @@ Namespace Channels
     End Interface
 
     Public Interface IIn
+        Inherits IChannel
         ReadOnly Property PossibleInputRanges() As List(Of Range(Of Double))
         ReadOnly Property Available() As Integer
         Function GetData(Of T)(buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer
+
+    End Interface
+
+    ''' <summary>
+    ''' A channel whose input range is given in volts.
+    ''' </summary>
+    Public Interface IVoltage
+        Inherits IChannel
+        Property InputRange() As Range(Of Double)
+
+    End Interface
+
+    ''' <summary>
+    ''' An analog voltage input. ConvertToVolts turns raw counts into volts through the slope and
+    ''' offset the channel computes at Start.
+    ''' </summary>
+    Public Interface IAnalogVoltage
+        Inherits IVoltage, IIn
+        ReadOnly Property OversamplingFactor() As Double
+        ReadOnly Property OversamplingMethod() As OversamplingMethod
+        Function ConvertToVolts(Of T, Y)(ByVal rawData() As T) As Y()
+
+    End Interface
+
+    Public Interface IAnalogCurrent
+        Inherits IChannel
 
     End Interface
 

@@ -21,9 +21,11 @@ Namespace Connections
     ''' count of bytes waiting to be read.
     ''' </summary>
     Friend Interface IConnectionIO
+        Inherits IConnection
         Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal size As Integer) As Integer
         Function Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal size As Integer) As Integer
         ReadOnly Property Available() As Integer
+        Event NewData As NewDataEventHandler
 
     End Interface
 

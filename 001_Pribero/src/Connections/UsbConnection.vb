@@ -216,7 +216,7 @@ Namespace Connections
 
 #Region "Events"
 
-        Friend Event NewData As NewDataEventHandler
+        Friend Event NewData As NewDataEventHandler Implements IConnectionIO.NewData
 
         Protected Overridable Sub OnNewData(ByVal sender As Object, ByVal e As EventArgs)
             RaiseEvent NewData(Me, e)

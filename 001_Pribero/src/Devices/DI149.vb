@@ -177,7 +177,7 @@ Namespace Devices
                                         ' The interface test accepts any IAnalogVoltage, but this
                                         ' cast needs the concrete DI149AnalogVoltageIn, so any
                                         ' other implementer in the scan list throws here.
-                                        Dim range As InputRange = CType(channel, DI149AnalogVoltageIn).InputRange
+                                        Dim range As Range(Of Double) = CType(channel, DI149AnalogVoltageIn).InputRange
 
                                         fs = range.Maximum
                                         os = range.Minimum
@@ -194,7 +194,7 @@ Namespace Devices
                                         Dim fs As Double
                                         Dim os As Double
                                         Dim slope As Double
-                                        Dim range As InputRange = CType(channel, DI149FrequencyIn).InputRange
+                                        Dim range As Range(Of Double) = CType(channel, DI149FrequencyIn).InputRange
 
                                         fs = range.Maximum
                                         os = range.Minimum

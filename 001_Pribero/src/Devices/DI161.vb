@@ -16,7 +16,7 @@ Namespace Devices
 
         Friend Const ModelName As String = "DI-161"
 
-        Public WithEvents _Connection As IConnection = Nothing
+        Friend WithEvents _Connection As IConnectionIO = Nothing
 
         Public Event NewData As NewDataEventHandler Implements IDevice.NewData
         Public Event Gap As GapEventHandler Implements IDevice.Gap
