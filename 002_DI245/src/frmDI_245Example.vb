@@ -72,7 +72,7 @@ Public Class frmDI_245Example
     End Sub
 
     Private Sub btnStart_Click(sender As Object, e As EventArgs) Handles btnStart.Click
-        Dim trange As New Pribero.Range(Of Double)
+        Dim trange As New Pribero.Channels.Range(Of Double)
 
         ' Configuration controls stay disabled while scanning, so ChannelConfig cannot change
         ' mid-run.

@@ -221,7 +221,7 @@ Public NotInheritable Class Discovery
             Dim ucli As New UdpClient
             Dim receivePoint As New IPEndPoint(IPAddress.Any, 0)
             Dim port As Integer = 30718
-            Dim strBCIP As String = "255.255.255.255"
+            Dim strBCIP As String = My.Settings.DiscoveryBroadcastAddress
             Dim _listIPs As New List(Of TCPConnection)
             '////////////////////////////////////////////////////////////////
             'SEARCH AND KEEP ON SEARCHING FOR RESPONSES

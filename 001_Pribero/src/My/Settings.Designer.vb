@@ -43,6 +43,18 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        '''<summary>
+        '''  The address Ethernet discovery sends its request to.
+        '''</summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("255.255.255.255")>  _
+        Public ReadOnly Property DiscoveryBroadcastAddress() As String
+            Get
+                Return CType(Me("DiscoveryBroadcastAddress"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
