@@ -93,7 +93,7 @@ Public Class DI245ThermocoupleIn
         _inputRangeList.Add(_tCRange_N)
 
 
-        Me.InputRange = _tCRange_J
+        Me.Type = TCType.J
     End Sub
 
 

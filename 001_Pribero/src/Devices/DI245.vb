@@ -177,6 +177,7 @@ Public Class DI245
                     DirectCast(ch3, DI245ThermocoupleIn)._Number = 3
                     _Channels(3) = ch3
                 Case Else
+                    Return False
             End Select
         Else
             Return False
@@ -199,7 +200,7 @@ Public Class DI245
     Public Function Disconnect() As StartResultCode
         Try
             _Connection.Disconnect()
-            If _Connection.IsConnected Then
+            If Not _Connection.IsConnected Then
                 Return StartResultCode.Success
             Else
                 Return StartResultCode.GeneralFailure
@@ -470,10 +471,11 @@ Public Class DI245
             If SF < 3 Then
                 SF = 3
             End If
-            ' Sinc4 is set only when SF is below 16. Otherwise it keeps whatever the caller passed
-            ' in, so Start reuses the value an earlier run left in _Sinc4.
+            ' Sinc4 is set when SF is below 16 and cleared otherwise.
             If SF < 16 Then
                 Sinc4 = 1
+            Else
+                Sinc4 = 0
             End If
             Return 8000.0 / (SF + 1)
         Else

@@ -1,0 +1,64 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The instrument stand-in from stubs/ behind socat, for one test: on a pseudo-terminal at Path,
+''' or on a TCP port of 127.0.0.1. Dispose ends it.
+''' </summary>
+Public NotInheritable Class StandIn
+    Implements IDisposable
+
+    Private _Process As Process
+    Private _Path As String
+
+    Private Sub New(ByVal endpoint As String, ByVal model As String, ByVal serial As String, ByVal counts() As Integer)
+        Dim output As New DirectoryInfo(AppContext.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar))
+        Dim root As String = output.Parent.Parent.Parent.Parent.Parent.FullName
+        Dim program As String = System.IO.Path.Combine(root, "stubs", "Instrument", "bin", output.Parent.Name, "net10.0", "Instrument.dll")
+        Dim info As New ProcessStartInfo("socat")
+        info.ArgumentList.Add(endpoint)
+        Dim words As New List(Of String) From {"dotnet", program, model, serial}
+        words.AddRange(counts.Select(Function(count) count.ToString))
+        info.ArgumentList.Add("EXEC:" & String.Join(" ", words))
+        _Process = Process.Start(info)
+    End Sub
+
+    ''' <summary>
+    ''' A stand-in for model behind a new pseudo-terminal, streaming counts.
+    ''' </summary>
+    Public Shared Function OnPty(ByVal model As String, ByVal serial As String, ByVal ParamArray counts() As Integer) As StandIn
+        Dim link As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "pribero-" & Guid.NewGuid.ToString("N"))
+        Dim standIn As New StandIn("pty,raw,echo=0,link=" & link, model, serial, counts)
+        standIn._Path = link
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Not File.Exists(link) AndAlso watch.ElapsedMilliseconds < 10000
+            Thread.Sleep(50)
+        End While
+        Thread.Sleep(500)
+        Return standIn
+    End Function
+
+    ''' <summary>
+    ''' A stand-in for model listening on 127.0.0.1:port, streaming counts.
+    ''' </summary>
+    Public Shared Function OnTcp(ByVal model As String, ByVal port As Integer, ByVal serial As String, ByVal ParamArray counts() As Integer) As StandIn
+        Dim standIn As New StandIn("TCP-LISTEN:" & port & ",bind=127.0.0.1,reuseaddr,fork", model, serial, counts)
+        Thread.Sleep(500)
+        Return standIn
+    End Function
+
+    Public ReadOnly Property Path() As String
+        Get
+            Return _Path
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not _Process.HasExited Then _Process.Kill(True)
+        _Process.WaitForExit()
+    End Sub
+
+End Class
