@@ -24,10 +24,10 @@ Module Instrument
     Private ReadOnly _Flash As New Dictionary(Of Integer, Byte)
     Private _FlashBase As Integer
     ''' <summary>
-    ''' The scan list, in the order the driver set it up: True for a digital entry.
+    ''' The scan list by position, as the driver set it up, and the digital inputs it listed apart.
     ''' </summary>
-    Private ReadOnly _ScanList As New SortedDictionary(Of Integer, Boolean)
-    Private _DigitalListed As Boolean
+    Private ReadOnly _ScanList As New SortedDictionary(Of Integer, SampleKind)
+    Private ReadOnly _DigitalList As New SortedDictionary(Of Integer, Boolean)
     Private _Streaming As Thread
     Private _Running As Boolean
 
@@ -45,7 +45,7 @@ Module Instrument
         _Input = Console.OpenStandardInput()
         _Output = Console.OpenStandardOutput()
         Select Case _Model
-            Case "DI-245"
+            Case "DI-145", "DI-149", "DI-155", "DI-245", "DI-808"
                 ServeTextFamily()
             Case Else
                 Console.Error.WriteLine("unknown model " & args(0))
@@ -120,10 +120,67 @@ Module Instrument
 
 #End Region
 
-#Region "DI-245"
+#Region "Samples"
 
     ''' <summary>
-    ''' Commands are text ended by a carriage return, or a NUL and two characters.
+    ''' How a count travels: 12 or 14 bits centred on zero, 14 bits unsigned, or digital bits.
+    ''' </summary>
+    Private Enum SampleKind
+        Analog12
+        Analog14
+        Unsigned14
+        Digital
+    End Enum
+
+    ''' <summary>
+    ''' Two bytes a sample, whose bit 0 of the first byte is clear on the first sample of a scan
+    ''' and set on the others. A 14-bit value has bits 0 to 6 in bits 1 to 7 of the first byte
+    ''' and bits 7 to 13 in bits 1 to 7 of the second; a 12-bit value has bits 0 to 4 in bits 3
+    ''' to 7 of the first and bits 5 to 11 in bits 1 to 7 of the second. A digital sample has
+    ''' bit 0 in bit 7 of the first byte and its other bits in place in the second.
+    ''' </summary>
+    Private Function EncodeSample(ByVal kind As SampleKind, ByVal count As Integer, ByVal first As Boolean) As Byte()
+        Dim sync As Integer = If(first, 0, 1)
+        Dim raw As Integer
+        Select Case kind
+            Case SampleKind.Analog12
+                raw = (count + 2048) And &HFFF
+                Return New Byte() {CByte(((raw And 31) << 3) Or sync), CByte(((raw >> 5) And 127) << 1)}
+            Case SampleKind.Digital
+                Return New Byte() {CByte(((count And 1) << 7) Or sync), CByte(count And &HFE)}
+            Case SampleKind.Analog14
+                raw = (count + 8192) And &H3FFF
+            Case Else
+                raw = count And &H3FFF
+        End Select
+        Return New Byte() {CByte(((raw And 127) << 1) Or sync), CByte(((raw >> 7) And 127) << 1)}
+    End Function
+
+    ''' <summary>
+    ''' Streams the listed entries, then the listed digital inputs, in that order.
+    ''' </summary>
+    Private Sub StreamScanList()
+        Dim entries As New List(Of SampleKind)(_ScanList.Values)
+        For Each listed As Boolean In _DigitalList.Values
+            If listed Then entries.Add(SampleKind.Digital)
+        Next
+        StartStreaming(
+            Function(scan)
+                Dim bytes As New List(Of Byte)
+                For slot As Integer = 0 To entries.Count - 1
+                    bytes.AddRange(EncodeSample(entries(slot), CountAt(scan, slot, entries.Count), slot = 0))
+                Next
+                Return bytes.ToArray
+            End Function)
+    End Sub
+
+#End Region
+
+#Region "DI-145, DI-149, DI-155, DI-245 and DI-808"
+
+    ''' <summary>
+    ''' Commands are text ended by a carriage return, or a NUL and two characters. All but the
+    ''' DI-245 echo each text command with its carriage return.
     ''' </summary>
     Private Sub ServeTextFamily()
         Dim line As New StringBuilder
@@ -136,6 +193,7 @@ Module Instrument
                 If second < 0 Then Return
                 BinaryCommand(ChrW(first) & ChrW(second))
             ElseIf value = 13 Then
+                If _Model <> "DI-245" Then Send(line.ToString & vbCr)
                 TextCommand(line.ToString.Trim)
                 line.Clear()
             Else
@@ -147,7 +205,11 @@ Module Instrument
     Private Sub BinaryCommand(ByVal command As String)
         Select Case command
             Case "N0"
-                Send("N0" & SerialText() & "00" & vbCr)
+                If _Model = "DI-808" Then
+                    Send("N0 " & SerialText() & vbCr)
+                Else
+                    Send("N0" & SerialText() & "00" & vbCr)
+                End If
             Case "A9"
                 Dim description As New StringBuilder
                 For index As Integer = 0 To 15
@@ -159,9 +221,7 @@ Module Instrument
             Case "S1"
                 StopStreaming()
                 Send("S1")
-                Dim entries As New List(Of Boolean)(_ScanList.Values)
-                If _DigitalListed Then entries.Add(True)
-                StartStreaming(Function(scan) EncodeTextFamilyScan(scan, entries))
+                StreamScanList()
             Case "S0"
                 StopStreaming()
         End Select
@@ -171,13 +231,24 @@ Module Instrument
         Dim words() As String = command.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If words.Length = 0 Then Return
         Select Case words(0)
+            Case "start"
+                StreamScanList()
+            Case "info"
+                Send(SerialText() & "00" & vbCr)
+            Case "slist"
+                If CInt(words(1)) = 0 Then _ScanList.Clear()
+                _ScanList(CInt(words(1))) = SlistKind(CInt(words(2)) And 255)
             Case "xrate"
                 _ScanList.Clear()
-                _DigitalListed = False
+                _DigitalList.Clear()
             Case "chn"
-                _ScanList(CInt(words(1))) = False
+                _ScanList(CInt(words(1))) = SampleKind.Analog14
             Case "dchn"
-                _DigitalListed = (words(1) <> "0")
+                If words.Length = 2 Then
+                    _DigitalList(0) = (words(1) <> "0")
+                Else
+                    _DigitalList(CInt(words(1))) = (words(2) = "0")
+                End If
             Case "ewrite"
                 Dim address As Integer = CInt(words(1))
                 Dim data As Integer = CInt(words(2))
@@ -190,26 +261,18 @@ Module Instrument
     End Sub
 
     ''' <summary>
-    ''' Two bytes a sample. An analog count c is sent as the 14-bit value c + 8192: bits 0 to 6 in
-    ''' bits 1 to 7 of the first byte, bits 7 to 13 in bits 1 to 7 of the second. A digital entry
-    ''' sends its bit 0 in bit 7 of the first byte and its bit 1 in bit 1 of the second. Bit 0 of
-    ''' the first byte is clear on the first sample of a scan and set on the others.
+    ''' The kind of an slist entry from its input number: 8 is the digital input, 9 and 10 the
+    ''' frequency and counter inputs, the rest analog (12 bits but on the DI-155).
     ''' </summary>
-    Private Function EncodeTextFamilyScan(ByVal scan As Long, ByVal entries As List(Of Boolean)) As Byte()
-        Dim bytes(entries.Count * 2 - 1) As Byte
-        For slot As Integer = 0 To entries.Count - 1
-            Dim count As Integer = CountAt(scan, slot, entries.Count)
-            Dim sync As Integer = If(slot = 0, 0, 1)
-            If entries(slot) Then
-                bytes(slot * 2) = CByte(((count And 1) << 7) Or sync)
-                bytes(slot * 2 + 1) = CByte(count And 2)
-            Else
-                Dim raw As Integer = (count + 8192) And &H3FFF
-                bytes(slot * 2) = CByte(((raw And 127) << 1) Or sync)
-                bytes(slot * 2 + 1) = CByte(((raw >> 7) And 127) << 1)
-            End If
-        Next
-        Return bytes
+    Private Function SlistKind(ByVal input As Integer) As SampleKind
+        Select Case input
+            Case 8
+                Return SampleKind.Digital
+            Case 9, 10
+                Return SampleKind.Unsigned14
+            Case Else
+                Return If(_Model = "DI-155", SampleKind.Analog14, SampleKind.Analog12)
+        End Select
     End Function
 
 #End Region

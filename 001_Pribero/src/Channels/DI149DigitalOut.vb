@@ -26,6 +26,7 @@ Namespace Channels
 			_OverSamplingFactor = 1.0
 			_dataRange.Maximum = 15
 			_dataRange.Minimum = 0
+			_IOdirection = IODirection.Output
 		End Sub
 
 		Public ReadOnly Property OversamplingMethod As Pribero.Channels.OversamplingMethod
@@ -79,14 +80,14 @@ Namespace Channels
 		End Property
 
 		''' <summary>
-		''' Only buffer(0) is sent; offset and size are ignored. Returns -1 on any failure, such as
+		''' Only buffer(offset) is sent; size is ignored. Returns -1 on any failure, such as
 		''' non-integer text or a connection that is not IConnectionIO.
 		''' </summary>
 		Public Function SetData(Of T) (ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements Pribero.Channels.IOut.SetData
 
 			Try
 				' Decimal value to hex string (1 = 01 = D01)
-				Dim hex As String = CInt(buffer(0).ToString()).ToString("X2")
+				Dim hex As String = CInt(buffer(offset).ToString()).ToString("X2")
 
 				' X2 pads to two digits but does not cap the width: 10 gives "D0A" and 300 gives
 				' "D12C", each followed by a carriage return.

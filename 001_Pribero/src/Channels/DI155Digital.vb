@@ -320,8 +320,8 @@ Public Class DI155DigitalIn
     Private Function GetScanListSize() As Integer
 
         Dim _scanlistsize = 0
-        ' Channels 0 to 10 are counted, so the device must expose at least 11 channels.
-        For i = 0 To 10
+        ' Slots 0 to 6 are counted; slot 7, the digital output, is never scanned.
+        For i = 0 To 6
             If Me._Device.Channels(i).Enabled Then _scanlistsize += 1
         Next
         Return _scanlistsize
@@ -449,10 +449,10 @@ Public Class DI155DigitalOut
     Public Function SetData(Of T)(buffer() As T, offset As Integer, size As Integer) As Integer Implements IOut.SetData
         Dim tmp As String
         Try
-            ' Only buffer(0) is sent; offset and size are not used. The value is written as two
-            ' hex digits, so 5 becomes "D05" plus a carriage return. A value that is not numeric
+            ' Only buffer(offset) is sent; size is not used. The value is written as two hex
+            ' digits, so 5 becomes "D05" plus a carriage return. A value that is not numeric
             ' makes CInt throw, and -1 is returned.
-            tmp = (CInt(buffer(0).ToString())).ToString("X2")
+            tmp = (CInt(buffer(offset).ToString())).ToString("X2")
             Dim temp As String = "D" + tmp + vbCr
             Dim bytesOut As Byte()
             bytesOut = System.Text.Encoding.ASCII.GetBytes(temp)
@@ -469,7 +469,7 @@ Public Class DI155DigitalOut
     Private Function GetScanListSize() As Integer
 
         Dim _scanlistsize = 0
-        For i = 0 To 10
+        For i = 0 To 6
             If Me._Device.Channels(i).Enabled Then _scanlistsize += 1
         Next
         Return _scanlistsize

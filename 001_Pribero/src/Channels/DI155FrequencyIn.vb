@@ -398,7 +398,7 @@ Namespace Channels
         Private Function GetScanListSize() As Integer
             Dim count As Integer = 0
             ' traverse through channels
-            For channelNumber As Integer = 0 To 10
+            For channelNumber As Integer = 0 To 6
                 ' check if a particular channel is enabled
                 If _Device.Channels(channelNumber).Enabled Then
                     count += 1 ' increment count of channels enabled

@@ -349,7 +349,7 @@ Namespace Devices
                                 numberOfChannelsEnabled = 0
                                 rawDataBuffers = New List(Of Queue(Of Int16))
 
-                                For Each enabledChannels In Me.Channels
+                                For Each enabledChannels In Me.Channels.OfType(Of IIn)()
                                         If CType(enabledChannels, IChannel).Enabled = True Then
 
                                                 'make sure all enabled channels have at least required scans
@@ -403,7 +403,7 @@ Namespace Devices
 
                         End Get
                         Set(ByVal value As String)
-
+                                Me._Description = value
                         End Set
                 End Property
 

@@ -42,7 +42,7 @@ Partial Public Class DI155
             Return _Description
         End Get
         Set(ByVal value As String)
-            Throw New NotImplementedException()
+            _Description = value
         End Set
     End Property
 
@@ -108,7 +108,7 @@ Partial Public Class DI155
     End Property
 
     Public Function ChangeChannelType(ByVal number As Integer, ByVal newType As System.Type) As Boolean Implements IDevice.ChangeChannelType
-        Throw New NotImplementedException()
+        Return False
     End Function
 
     ''' <summary>

@@ -110,7 +110,7 @@ Namespace Devices
         End Property
 
         Public Function ChangeChannelType(ByVal number As Integer, ByVal newType As System.Type) As Boolean Implements IDevice.ChangeChannelType
-            Throw New System.NotImplementedException()
+            Return False
         End Function
 
         Public Function Connect() As StartResultCode
@@ -395,7 +395,7 @@ Namespace Devices
                 Return _Description
             End Get
             Set(ByVal value As String)
-                Throw New System.NotImplementedException()
+                _Description = value
             End Set
         End Property
 
