@@ -12,13 +12,6 @@ Public Class DI245Tests
         Return device
     End Function
 
-    Private Shared Sub WaitForNewData(ByVal device As IDevice)
-        Dim arrived As New ManualResetEventSlim
-        AddHandler device.NewData, Sub(sender, e) arrived.Set()
-        Assert.Equal(StartResultCode.Success, device.Start())
-        Assert.True(arrived.Wait(10000), "no NewData")
-    End Sub
-
     <Fact>
     Public Sub AcquiresAnalogThermocoupleAndDigitalInputs()
         Using standIn As StandIn = StandIn.OnPty("DI-245", "SN245001", 1000, -500, 3)
@@ -36,7 +29,7 @@ Public Class DI245Tests
             device.Channels(4).Enabled = True
             analog.SampleRate = 10
 
-            WaitForNewData(device)
+            StandIn.StartAndWait(device)
             Dim counts(8) As Short
             Assert.Equal(3, device.GetInterleavedData(counts, 0, 3))
             Assert.Equal(New Short() {1000, -500, 3, 1000, -500, 3, 1000, -500, 3}, counts)

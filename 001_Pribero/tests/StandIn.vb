@@ -56,6 +56,35 @@ Public NotInheritable Class StandIn
         End Get
     End Property
 
+    ''' <summary>
+    ''' Gives device a UsbConnection on this stand-in's pseudo-terminal, or a TCPConnection to
+    ''' 127.0.0.1:port, through its Connection property, and opens it.
+    ''' </summary>
+    Public Function Attach(Of TDevice As IDevice)(ByVal device As TDevice, Optional ByVal port As Integer = 0) As TDevice
+        If port = 0 Then
+            Dim usb As New UsbConnection(device.GetType)
+            usb.Port = _Path
+            device.Connection = usb
+        Else
+            Dim tcp As New TCPConnection(device.GetType)
+            tcp.IPAddress = "127.0.0.1"
+            tcp.Port = port
+            device.Connection = tcp
+        End If
+        device.Connection.Connect()
+        Return device
+    End Function
+
+    ''' <summary>
+    ''' Starts device and waits for its first NewData.
+    ''' </summary>
+    Public Shared Sub StartAndWait(ByVal device As IDevice)
+        Dim arrived As New ManualResetEventSlim
+        AddHandler device.NewData, Sub(sender, e) arrived.Set()
+        Assert.Equal(StartResultCode.Success, device.Start())
+        Assert.True(arrived.Wait(10000), "no NewData")
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _Process.HasExited Then _Process.Kill(True)
         _Process.WaitForExit()

@@ -427,6 +427,7 @@ Public Class DI155DigitalOut
             DirectCast(_Device.Channels(4), DI155DigitalIn)._sampleRate = value
             DirectCast(_Device.Channels(5), DI155FrequencyIn)._sampleRate = value
             DirectCast(_Device.Channels(6), DI155CounterIn)._sampleRate = value
+            _sampleRate = value
         End Set
 
     End Property
