@@ -39,7 +39,7 @@ Public Class DI808AnalogVoltageIn
     Private _InputRange As New Range(Of Double)
 
     ''' <summary>
-    ''' Raw count range of a sample, -32768 to 32768.
+    ''' Raw count range of a 14-bit sample, -8192 to 8192.
     ''' </summary>
     Private _DataRange As New Range(Of Double)
     Private _DesiredInputRange As New Range(Of Double)
@@ -93,8 +93,8 @@ Public Class DI808AnalogVoltageIn
         Me._OverSamplingFactor = 1
         Me._InputRange.Minimum = -50
         Me._InputRange.Maximum = 50
-        Me._DataRange.Minimum = -32768
-        Me._DataRange.Maximum = 32768
+        Me._DataRange.Minimum = -8192
+        Me._DataRange.Maximum = 8192
         Me._gainIndex = 0
         Dim VoltageIn_50 As New Range(Of Double)
         VoltageIn_50.Maximum = 50
@@ -355,11 +355,11 @@ Public Class DI808AnalogVoltageIn
         End Get
         Set(ByVal value As Range(Of Double))
             ' Snap to the nearest supported range before deriving the scale, so the stored range
-            ' can differ from value. The slope is spread over 65536 counts: ±10 V gives 20 / 65536
-            ' ≈ 0.000305 V per count with offset 0. The offset reads InputRange, which already
+            ' can differ from value. The slope is spread over 16384 counts: ±10 V gives 20 / 16384
+            ' ≈ 0.00122 V per count with offset 0. The offset reads InputRange, which already
             ' returns the new range, so this line must stay after the assignment.
             _InputRange = GetIputRange(value)
-            _slope = (_InputRange.Maximum - _InputRange.Minimum) / 65536
+            _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
             _offset = (InputRange.Maximum + InputRange.Minimum) / 2
         End Set
     End Property
@@ -812,8 +812,6 @@ Public Class DI808ThermocoupleIn
         Me._DataRange.Minimum = -8192
         Me._DataRange.Maximum = 65536
         Me._gainIndex = 0
-        ' These values stand until Type is set, because the constructor never goes through the
-        ' Type setter.
         Me._TCType = TCType.J
         ' Ranges are listed in the order J, K, T, B, R, E, N. Type S has a case in GetIputRange
         ' but no entry here.
@@ -852,9 +850,10 @@ Public Class DI808ThermocoupleIn
         TcType_N.Minimum = -200
         _inputRangeList.Add(TcType_N)
 
-        ' InputRange's setter discards its value, so these two lines leave the range set above.
+        ' InputRange's setter discards its value; the Type setter sets the range, gain code,
+        ' slope and offset of type J.
         Me.InputRange = New Range(Of Double)
-        Me.InputRange = TcType_J
+        Me.Type = TCType.J
     End Sub
 
 #Region "IIn Members"
@@ -1042,7 +1041,7 @@ Public Class DI808ThermocoupleIn
     Private _TCType As TCType
     ''' <summary>
     ''' Setting the type also sets the range, gain code, slope and offset. For J the slope is (1200
-    ''' + 210) / 65536 ≈ 0.0215 per count and the offset is (1200 - 210) / 2 = 495. _TCType is
+    ''' + 210) / 16384 ≈ 0.0861 per count and the offset is (1200 - 210) / 2 = 495. _TCType is
     ''' assigned first, so an unsupported type throws NotSupportedException after _TCType has
     ''' already changed, leaving the range untouched.
     ''' </summary>
@@ -1053,7 +1052,7 @@ Public Class DI808ThermocoupleIn
         Set(ByVal value As TCType)
             Me._TCType = value
             Me._InputRange = GetIputRange(value)
-            _slope = (_InputRange.Maximum - _InputRange.Minimum) / 65536
+            _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
             _offset = (InputRange.Maximum + InputRange.Minimum) / 2
         End Set
     End Property

@@ -195,6 +195,7 @@ Namespace Devices
                     Case 1 : ch1 = New DI808ThermocoupleIn(Me) : CType(ch1, DI808ThermocoupleIn)._Number = 1 : _Channels(1) = ch1
                     Case 2 : ch2 = New DI808ThermocoupleIn(Me) : CType(ch2, DI808ThermocoupleIn)._Number = 2 : _Channels(2) = ch2
                     Case 3 : ch3 = New DI808ThermocoupleIn(Me) : CType(ch3, DI808ThermocoupleIn)._Number = 3 : _Channels(3) = ch3
+                    Case Else : Return (False)
                 End Select
                 Return (True)
             End If
@@ -219,7 +220,7 @@ Namespace Devices
         Public Function Disconnect() As Pribero.Devices.StartResultCode
             Try
                 _Connection.Disconnect()
-                If _Connection.IsConnected Then
+                If Not _Connection.IsConnected Then
                     Return StartResultCode.Success
                 Else
                     Return StartResultCode.GeneralFailure
@@ -459,7 +460,7 @@ Namespace Devices
             Dim ChannelRate As Double       'smallest rate difference found so far
             Dim SF_Fraction As Double
 
-            ChannelRate = SampleRate
+            ChannelRate = 10000
 
             ' With more than one channel, the target is scaled by 10 before choosing a branch.
             If ChannelCount > 1 Then tempRate = SampleRate * 10
@@ -496,15 +497,14 @@ Namespace Devices
                     ' SF never exceeds 123 here, so very low rates fall back to the AF that gets
                     ' closest within that limit.
                     If SF_Fraction > 123.0 Then SF_Fraction = 123.0 'clamp SF value at 123
-                    Dim difference As Double = SampleRate - (8000 / (SF_Fraction + 1) / (afIndex + 3))
+                    Dim difference As Double = tempRate - (8000 / (SF_Fraction + 1) / (afIndex + 3))
                     If difference = 0 Then
                         tempAF = afIndex
                         tempSF = CInt(SF_Fraction)
                         Exit For      'we found exact rate, nothing more to do.
                     Else
-                        ' ChannelRate starts at SampleRate, so a candidate is kept only if its
-                        ' error is smaller than the requested rate itself. If none qualifies, AF
-                        ' and SF stay 0.
+                        ' ChannelRate starts at 10000, so the first candidate is always kept and
+                        ' a later one only if its error is smaller.
                         If Math.Abs(difference) < Math.Abs(ChannelRate) Then
                             ChannelRate = difference
                             tempAF = afIndex
@@ -585,7 +585,7 @@ Namespace Devices
             Dim result As Integer = 0                  ' will tell us the channel count with the most enabled bits
             For i As Integer = 0 To 1             ' outer loop scans through analog, then digital, port
                 For j As Integer = 0 To 3    ' inner loop scans each individual channel for Enabled setting
-                    If Channels(i).Enabled = True Then
+                    If Channels(i * 4 + j).Enabled = True Then
                         counter += 1                         ' inner loop adds one
                     End If
                 Next
@@ -733,10 +733,10 @@ Namespace Devices
                     Dim fMax As Double = CType(c, DI808AnalogVoltageIn).InputRange.Maximum
                     Dim fMin As Double = CType(c, DI808AnalogVoltageIn).InputRange.Minimum
 
-                    ' Each of the 65536 counts spans an equal share of the input range, and the
-                    ' offset is the range midpoint. A -10..10 V range gives about 0.000305 V per
-                    ' count with offset 0.
-                    Dim slope As Double = (fMax - fMin) / 65536.0#
+                    ' Each of the 16384 counts of a 14-bit sample spans an equal share of the input
+                    ' range, and the offset is the range midpoint. A -10..10 V range gives about
+                    ' 0.00122 V per count with offset 0.
+                    Dim slope As Double = (fMax - fMin) / 16384.0#
 
                     CType(c, DI808AnalogVoltageIn)._slope = slope
                     CType(c, DI808AnalogVoltageIn)._offset = (fMax + fMin) / 2.0
@@ -746,7 +746,7 @@ Namespace Devices
                     Dim fMax As Double = CType(c, DI808ThermocoupleIn).InputRange.Maximum
                     Dim fMin As Double = CType(c, DI808ThermocoupleIn).InputRange.Minimum
 
-                    Dim slope As Double = (fMax - fMin) / 65536.0#
+                    Dim slope As Double = (fMax - fMin) / 16384.0#
 
                     CType(c, DI808ThermocoupleIn)._slope = slope
                     CType(c, DI808ThermocoupleIn)._offset = (fMax + fMin) / 2.0
@@ -1074,7 +1074,7 @@ Namespace Devices
 
             Dim command As String = "ewrite -1 " & addy.ToString & Chr(13) 'open sector
 
-            Dim buf() As Byte = System.Text.Encoding.ASCII.GetBytes(Data)
+            Dim buf() As Byte = System.Text.Encoding.ASCII.GetBytes(command)
             _Connection.Write(buf, 0, buf.GetUpperBound(0) + 1)
             Thread.Sleep(100)
 
