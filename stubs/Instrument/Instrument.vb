@@ -5,10 +5,11 @@
 ' write to flash, and after the start command streams scans that encode the counts given on its
 ' command line, in the model's wire format, until the stop command.
 '
-'   Instrument MODEL SERIAL [COUNT ...]
+'   Instrument MODEL SERIAL [cal=HHHH] [COUNT ...]
 '
 ' The counts are the values the driver should decode, one per scan-list entry; more counts than
-' entries make several scans, which repeat.
+' entries make several scans, which repeat. cal=HHHH is the calibration word the DI-710 family
+' reads from its memory (default 8000, a factor of 1).
 Imports System.IO
 Imports System.Text
 Imports System.Threading
@@ -24,6 +25,12 @@ Module Instrument
     Private ReadOnly _Flash As New Dictionary(Of Integer, Byte)
     Private _FlashBase As Integer
     ''' <summary>
+    ''' The word every calibration address holds (cal=HHHH on the command line), low byte first,
+    ''' and the address the last E command chose.
+    ''' </summary>
+    Private _Calibration As Integer = &H8000
+    Private _Address As Integer
+    ''' <summary>
     ''' The scan list by position, as the driver set it up, and the digital inputs it listed apart.
     ''' </summary>
     Private ReadOnly _ScanList As New SortedDictionary(Of Integer, SampleKind)
@@ -33,13 +40,17 @@ Module Instrument
 
     Function Main(ByVal args() As String) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: Instrument MODEL SERIAL [COUNT ...]")
+            Console.Error.WriteLine("usage: Instrument MODEL SERIAL [cal=HHHH] [COUNT ...]")
             Return 2
         End If
         _Model = args(0).ToUpperInvariant
         _Serial = args(1)
         For index As Integer = 2 To args.Length - 1
-            _Counts.Add(Integer.Parse(args(index)))
+            If args(index).StartsWith("cal=") Then
+                _Calibration = Convert.ToInt32(args(index).Substring(4), 16)
+            Else
+                _Counts.Add(Integer.Parse(args(index)))
+            End If
         Next
         If _Counts.Count = 0 Then _Counts.Add(0)
         _Input = Console.OpenStandardInput()
@@ -47,6 +58,8 @@ Module Instrument
         Select Case _Model
             Case "DI-145", "DI-149", "DI-155", "DI-245", "DI-808"
                 ServeTextFamily()
+            Case "DI-710", "DI-161", "DI-718", "DI-718BX"
+                ServeNulFamily()
             Case Else
                 Console.Error.WriteLine("unknown model " & args(0))
                 Return 2
@@ -129,6 +142,7 @@ Module Instrument
         Analog12
         Analog14
         Unsigned14
+        Inverted14
         Digital
     End Enum
 
@@ -150,6 +164,8 @@ Module Instrument
                 Return New Byte() {CByte(((count And 1) << 7) Or sync), CByte(count And &HFE)}
             Case SampleKind.Analog14
                 raw = (count + 8192) And &H3FFF
+            Case SampleKind.Inverted14
+                raw = (8192 - count) And &H3FFF
             Case Else
                 raw = count And &H3FFF
         End Select
@@ -272,6 +288,104 @@ Module Instrument
                 Return SampleKind.Unsigned14
             Case Else
                 Return If(_Model = "DI-155", SampleKind.Analog14, SampleKind.Analog12)
+        End Select
+    End Function
+
+#End Region
+
+#Region "DI-710, DI-161, DI-718 and DI-718Bx"
+
+    ''' <summary>
+    ''' Commands are a NUL, a letter and a fixed number of characters, with no terminator; the
+    ''' scan list (L) runs to the next NUL. Bytes outside a command are skipped. Each command is
+    ''' answered with its own letter and characters, the queries with their data after them.
+    ''' </summary>
+    Private Sub ServeNulFamily()
+        Do
+            Dim value As Integer = ReadByte()
+            If value < 0 Then Return
+            If value <> 0 Then Continue Do
+            Do
+                value = ReadByte()
+            Loop While value = 0
+            If value < 0 Then Return
+            Dim letter As Char = ChrW(value)
+            Select Case letter
+                Case "N"c
+                    ReadText(1)
+                    Send("N0" & SerialText() & "00")
+                Case "A"c
+                    If ReadText(1) = "0" Then
+                        Send("A0PRIBERO")
+                    Else
+                        Send("A1" & ModelCode())
+                    End If
+                Case "E"c
+                    Dim address As String = ReadText(4)
+                    _Address = Convert.ToInt32(address, 16)
+                    Send("E" & address)
+                Case "Y"c
+                    Dim count As String = ReadText(4)
+                    Dim words As New List(Of String)
+                    For index As Integer = 0 To Convert.ToInt32(count, 16) - 1
+                        words.Add(((_Calibration >> (8 * ((_Address + index) Mod 2))) And 255).ToString("X2"))
+                    Next
+                    Send("Y" & count & " " & String.Join(" ", words))
+                Case "L"c
+                    Dim list As New StringBuilder
+                    Do
+                        value = ReadByte()
+                        If value <= 0 Then Exit Do
+                        list.Append(ChrW(value))
+                    Loop
+                    Send("L" & list.ToString)
+                    _ScanList.Clear()
+                    For index As Integer = 2 To list.Length - 4 Step 4
+                        Dim element As String = list.ToString(index, 4)
+                        _ScanList(_ScanList.Count) = If(element = "F010", SampleKind.Digital, SampleKind.Inverted14)
+                    Next
+                Case "C"c, "X"c
+                    Send(letter & ReadText(2))
+                Case "M"c
+                    Send(letter & ReadText(4))
+                Case "S"c
+                    ReadText(1)
+                    StopStreaming()
+                    Send("S1")
+                    StreamScanList()
+                Case "T"c
+                    ReadText(1)
+                    StopStreaming()
+            End Select
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' The next count characters from the driver.
+    ''' </summary>
+    Private Function ReadText(ByVal count As Integer) As String
+        Dim text As New StringBuilder
+        For index As Integer = 1 To count
+            Dim value As Integer = ReadByte()
+            If value < 0 Then Exit For
+            text.Append(ChrW(value))
+        Next
+        Return text.ToString
+    End Function
+
+    ''' <summary>
+    ''' The model code the identification query (A1) answers with.
+    ''' </summary>
+    Private Function ModelCode() As String
+        Select Case _Model
+            Case "DI-718"
+                Return "0718"
+            Case "DI-718BX"
+                Return "0719"
+            Case "DI-161"
+                Return "0161"
+            Case Else
+                Return "0710"
         End Select
     End Function
 

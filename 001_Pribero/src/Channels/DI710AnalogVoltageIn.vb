@@ -64,7 +64,7 @@ Namespace Channels
                 .Maximum = 10
                 .Minimum = -10
             End With
-            _Slope = 1
+            _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
             _Offset = 0
             ReDim _ChannelBuffer(999999)
             _HeadIndex = 0

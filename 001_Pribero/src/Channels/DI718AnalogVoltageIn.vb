@@ -41,7 +41,7 @@ Public Class DI718AnalogVoltageIn
         _DesiredInputRange = New Range(Of Double)
         _DesiredInputRange.Maximum = 5
         _DesiredInputRange.Minimum = -5
-        _Slope = 1
+        _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
         _Offset = 0
         ' This gives 1,000,000 elements, indexes 0 to 999,999. The literal 1000000 in GetData and
         ' CalculateAvailablePoints assumes this exact size, so all of them must change together.
@@ -59,11 +59,8 @@ Public Class DI718AnalogVoltageIn
         loRange = New Range(Of Double)
         loRange.Maximum = 5
         loRange.Minimum = -5
-        ' The list gets the ±5 V entry only when the device's _PGHFlag is set. Otherwise
-        ' PossibleInputRanges stays empty.
-        If (_Device._PGHFlag = True) Then
-            _InputRangeList.Add(loRange)
-        End If
+        ' ±5 V is the one range of the DI-718.
+        _InputRangeList.Add(loRange)
         _GainCal = 32768
         _OffsetCal = 0
         _ChannelNumber = 0

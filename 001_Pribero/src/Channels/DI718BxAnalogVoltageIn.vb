@@ -22,18 +22,17 @@ Namespace Channels
             _AcquisitionMethod = OversamplingMethod.LastPoint
             _InputConfiguration = InputConfiguration.SingleEnded
             _OverSamplingFactor = 1.0
-            ' The ±10 V starting range is not one of the list entries. _Slope stays 1.0 until
-            ' InputRange is set.
+            ' The starting range is ±5 V, the first list entry, which gain index 0 selects.
             _InputRange = New Range(Of Double)
-            _InputRange.Maximum = 10
-            _InputRange.Minimum = -10
+            _InputRange.Maximum = 5
+            _InputRange.Minimum = -5
             _DataRange = New Range(Of Double)
             _DataRange.Maximum = 8192
             _DataRange.Minimum = -8192
             _DesiredInputRange = New Range(Of Double)
-            _DesiredInputRange.Maximum = 10
-            _DesiredInputRange.Minimum = -10
-            _Slope = 1.0
+            _DesiredInputRange.Maximum = 5
+            _DesiredInputRange.Minimum = -5
+            _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
             _Offset = 0.0
             ' Keep this at 1,000,000 entries. GetData and CalculateAvailablePoints use the literal
             ' 1000000 both as the wrap point and as the full-buffer count.
@@ -467,7 +466,7 @@ Namespace Channels
 
                 tempTotalSampleRate = (_Device._BaseClockFrequency / requestedRate) / ((_Device.ChannelsEnabled + _Device._StorageEnabled) + divider2) - 1 'Divider2
                 'If DI4710 (legacy hardware, PGH terminal type). the maximum ng divider is 12
-                If _PGHFlag = True Or tempTotalSampleRate < 13 Then
+                If _Device._PGHFlag = True Or tempTotalSampleRate < 13 Then
                     ' tempTotalSampleRate is the divider1 needed when divider2 is 0. Example with
                     ' _PGHFlag false: base 1,000,000 Hz, 6 channel-plus-storage slots and 1000 Hz
                     ' give 1,000,000 / 1000 / 6 - 1 ≈ 165.7. The search therefore runs from 13 and

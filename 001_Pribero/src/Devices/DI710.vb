@@ -164,7 +164,7 @@ Public Class DI710
     End Property
 
     Public Function ChangeChannelType(ByVal number As Integer, ByVal newType As System.Type) As Boolean Implements IDevice.ChangeChannelType
-        Throw New NotImplementedException
+        Return False
     End Function
 
     Public ReadOnly Property Channels() As List(Of IChannel) Implements IDevice.Channels
@@ -334,7 +334,7 @@ Public Class DI710
     Public Function DisConnect() As StartResultCode
         Try
             _Connection.Disconnect()
-            If _Connection.IsConnected Then
+            If Not _Connection.IsConnected Then
                 Return StartResultCode.Success
             Else
                 Return StartResultCode.GeneralFailure
@@ -360,6 +360,7 @@ Public Class DI710
 
             ResetChannels()
 
+            _channelsEnabled = ChannelsEnabled
             Dim derivedSampleRate As Double = DeriveSampleRate(_SampleRate)
 
             'make sure the device is connected and the message buffer is read
@@ -628,7 +629,7 @@ Public Class DI710
         Try
             DeriveClockDividers(_DesiredSampleRate)
             'This is the multi-channel version - see the manual fpr single channel value
-            _SampleRate = _BaseClockFrequency * _channelsEnabled / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
+            _SampleRate = _BaseClockFrequency / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
             If _SampleRate > 0 Then Return _SampleRate
             Return -1
         Catch ex As Exception

@@ -156,7 +156,7 @@ Namespace Devices
         Public Function ChangeChannelType(number As Integer, newType As Type) _
                As Boolean _
                Implements IDevice.ChangeChannelType
-            Throw New NotImplementedException()
+            Return False
         End Function
 
         Public ReadOnly Property Channels() As List(Of IChannel) _
@@ -349,9 +349,10 @@ Namespace Devices
 
                 ResetChannels()
 
-                ' This runs before SetUpScanList below refreshes _channelsEnabled, so it uses
-                ' whatever count the field already holds. When that count is below 1,
-                ' DeriveClockDividers returns -1 and the previous dividers stay in _ClockDivider.
+                ' The enabled channels are counted first, so the dividers and the channel count
+                ' sent by SetUpScanList fit them. With none enabled, DeriveClockDividers returns
+                ' -1 and the previous dividers stay in _ClockDivider.
+                _channelsEnabled = ChannelsEnabled
                 _newSampleRate = DeriveSampleRate(_SampleRate)
 
                 If _Connection.IsConnected = False Then
@@ -686,10 +687,10 @@ Namespace Devices
 
             Try
                 DeriveClockDividers(_DesiredSampleRate)
-                ' This rate uses the dividers just derived. Example with 1 channel, no storage and
-                ' dividers (15, 8): 14400 * 1 / (16 * (1 + 8)) = 100. The _SampleRate field is
+                ' This scan rate uses the dividers just derived. Example with 1 channel, no storage
+                ' and dividers (15, 8): 14400 / (16 * (1 + 8)) = 100. The _SampleRate field is
                 ' overwritten here, not only returned.
-                _SampleRate = (_BaseClockFrequency * _channelsEnabled) /
+                _SampleRate = _BaseClockFrequency /
                          ((_ClockDivider(0) + 1) * ((_channelsEnabled + _StorageEnabled) + _ClockDivider(1)))
                 If _SampleRate > 0 Then
                     Return _SampleRate

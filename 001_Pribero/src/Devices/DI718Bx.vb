@@ -101,7 +101,7 @@ Public Class DI718Bx
         End Get
     End Property
     Public Function ChangeChannelType(ByVal number As Integer, ByVal newType As Type) As Boolean Implements IDevice.ChangeChannelType
-        Throw New NotImplementedException
+        Return False
     End Function
     Public ReadOnly Property Channels() As List(Of IChannel) Implements IDevice.Channels
         Get
@@ -273,7 +273,7 @@ Public Class DI718Bx
     Public Function DisConnect() As StartResultCode
         Try
             _Connection.Disconnect()
-            If _Connection.IsConnected Then
+            If Not _Connection.IsConnected Then
                 Return StartResultCode.Success
             Else
                 Return StartResultCode.GeneralFailure
@@ -294,8 +294,9 @@ Public Class DI718Bx
             _asciData = ""
             ResetChannels()
 
-            ' Runs before SetUpScanList, so it uses the _channelsEnabled left by the previous
-            ' Start (0 before the first). DeriveSampleRate also overwrites _SampleRate.
+            ' The enabled channels are counted first, so the dividers fit them. DeriveSampleRate
+            ' also overwrites _SampleRate.
+            _channelsEnabled = ChannelsEnabled
             Dim derivedSampleRate As Double = DeriveSampleRate(_SampleRate)
             If Not _Connection.IsConnected Then
                 _Connection.Connect()
@@ -533,7 +534,7 @@ Public Class DI718Bx
         Try
             DeriveClockDividers(_DesiredSampleRate)
             ' Compute the sample rate actually obtainable.
-            _SampleRate = (_BaseClockFrequency * _channelsEnabled) / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
+            _SampleRate = _BaseClockFrequency / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
             If _SampleRate > 0 Then
                 Return _SampleRate
             Else
@@ -1244,8 +1245,8 @@ Public Class DI718Bx
             End If
 
             ' Save clock divider values to class variable
-            _ClockDivider(0) = CDbl(scanRateDivider)
-            _ClockDivider(1) = CDbl(sampleRateDivider)
+            _ClockDivider(0) = CDbl(bestScanRateDivider)
+            _ClockDivider(1) = CDbl(bestSampleRateDivider)
             Return 0
         Catch ex As Exception
             Return -1
