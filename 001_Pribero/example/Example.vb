@@ -27,21 +27,23 @@ Module Example
             Return 2
         End If
 
-        Dim model As Type = GetType(IDevice).Assembly.GetType("Pribero.Devices." & args(0).Replace("-", ""), True, True)
+        Dim modelType As Type = GetType(IDevice).Assembly.GetType("Pribero.Devices." & args(0).Replace("-", ""), True, True)
         Dim scans As Integer = If(args.Length > 2, CInt(args(2)), 5)
-        Dim device As IDevice = Activator.CreateInstance(model)
+        Dim device As IDevice = Activator.CreateInstance(modelType)
         Dim address() As String = args(1).Split(":"c)
         If address.Length = 2 Then
-            Dim tcp As New TCPConnection(model)
+            Dim tcp As New TCPConnection(modelType)
             tcp.IPAddress = address(0)
             tcp.Port = CInt(address(1))
             device.Connection = tcp
         Else
-            Dim usb As New UsbConnection(model)
+            Dim usb As New UsbConnection(modelType)
             usb.Port = args(1)
             device.Connection = usb
         End If
-        device.Connection.Connect()
+        ' Every model has its own Connect and Disconnect, outside IDevice.
+        Dim model As Object = device
+        model.Connect()
         Console.WriteLine("{0} serial number {1}", device.Connection.Model, device.SerialNumber)
 
         Dim inputs As New List(Of IAnalogVoltage)
@@ -68,7 +70,7 @@ Module Example
             Console.WriteLine(line)
         Next
         device.Stop()
-        device.Connection.Disconnect()
+        model.Disconnect()
         Return 0
     End Function
 

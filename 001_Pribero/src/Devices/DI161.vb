@@ -9,9 +9,11 @@ Namespace Devices
     ''' <summary>
     ''' Driver for the DI-161. Start configures the device and begins streaming, and OnNewData
     ''' decodes frames of two-byte samples into _DataBuffer and the per-channel buffers, raising
-    ''' NewData and Gap.
+    ''' NewData and Gap. It is a DI710 underneath: its channels are the DI-710's channel classes, and
+    ''' the clock, rate and channel-count fields they read are the DI-710's, which this code writes.
     ''' </summary>
     Public Class DI161
+        Inherits DI710
         Implements IDevice
 
         Friend Const ModelName As String = "DI-161"
@@ -23,12 +25,6 @@ Namespace Devices
 
         'scan list
         Private _scanList As List(Of IChannel)
-        Friend _BaseClockFrequency As Double
-        ''' <summary>
-        ''' Index 0 holds the primary divider and index 1 the storage divider (see
-        ''' DeriveClockDividers).
-        ''' </summary>
-        Friend _ClockDivider As List(Of Double)
         ' state
         Private _Running As Boolean
         Private _acquiring As Boolean
@@ -38,13 +34,11 @@ Namespace Devices
         Private _newDataMinimum As Integer
         ' data array and related vars
         Friend _headIndex As Integer = 0
-        Friend _interleavedTailIndex As Integer = 0
         ''' <summary>
         ''' Interleaved ring of decoded samples, where index = scan * _channelsEnabled + scan-list
         ''' position. It is allocated in Start.
         ''' </summary>
         Private _DataBuffer() As Int16
-        Friend _channelsEnabled As Integer = 0
         ''' <summary>
         ''' Laps completed by _headIndex. CalculateAvailableScans compares it with
         ''' _previousWrapCount.
@@ -53,10 +47,6 @@ Namespace Devices
         Friend _previousWrapCount As Integer = 0
         Private _asciData As String = ""
         Private _avaialableScans As Integer = 0
-        Friend _StorageEnabled As Integer = 0
-        Friend _PGHFlag As Boolean = False
-
-        Friend _SampleRate As Double
         ''' <summary>
         ''' Indexed by a channel's gain index and filled from the device by GetCalConstants.
         ''' </summary>
@@ -107,6 +97,14 @@ Namespace Devices
 
                 ' channels
                 _Channels = New List(Of IChannel)
+                ' The DI710 constructor has made channels 0 to 15 (analog) and 16 (digital) for
+                ' this device.
+                _Channels.AddRange(MyBase.Channels)
+                ch0 = _Channels(0) : ch1 = _Channels(1) : ch2 = _Channels(2) : ch3 = _Channels(3)
+                ch4 = _Channels(4) : ch5 = _Channels(5) : ch6 = _Channels(6) : ch7 = _Channels(7)
+                ch8 = _Channels(8) : ch9 = _Channels(9) : ch10 = _Channels(10) : ch11 = _Channels(11)
+                ch12 = _Channels(12) : ch13 = _Channels(13) : ch14 = _Channels(14) : ch15 = _Channels(15)
+                ch16 = _Channels(16)
 
                 'set default scale to 1 since initial reading gives the calibration constant.
                 _CalConstant(0) = 32768
@@ -149,7 +147,7 @@ Namespace Devices
         End Property
 
         Public Function ChangeChannelType(ByVal number As Integer, ByVal newType As Type) As Boolean Implements IDevice.ChangeChannelType
-            Throw New NotImplementedException
+            Return False
         End Function
 
         Public ReadOnly Property Channels() As List(Of IChannel) Implements IDevice.Channels
@@ -344,6 +342,7 @@ Namespace Devices
                 _asciData = ""
 
                 ResetChannels()
+                _channelsEnabled = ChannelsEnabled
                 Dim actualSampleRate As Double = DeriveSampleRate(_SampleRate)
 
                 If _Connection.IsConnected = False Then
@@ -671,11 +670,10 @@ Namespace Devices
                 ' derive what the device will actually generate. The width of the pulse created
                 ' by the time-base is divided by number of channels to arrive at the scan rate.
                 DeriveClockDividers(_DesiredSampleRate)
-                ' This is the achieved rate: base * channels / ((P + 1) * (channels +
-                ' _StorageEnabled + S)). Example: 2 channels, P = 15 and S = 7 give 14400 * 2 /
-                ' (16 * 9) = 200. The field is overwritten with this value, using _channelsEnabled
-                ' as it stands when called.
-                _SampleRate = _BaseClockFrequency * _channelsEnabled / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
+                ' This is the achieved scan rate: base / ((P + 1) * (channels + _StorageEnabled +
+                ' S)). Example: 2 channels, P = 15 and S = 7 give 14400 / (16 * 9) = 100. The field
+                ' is overwritten with this value, using _channelsEnabled as it stands when called.
+                _SampleRate = _BaseClockFrequency / ((_ClockDivider(0) + 1) * (_channelsEnabled + _StorageEnabled + _ClockDivider(1)))
                 If _SampleRate > 0 Then
 
 
