@@ -13,23 +13,25 @@ Public NotInheritable Class StandIn
 
     Private _Process As Process
     Private _Path As String
+    Private _Connection As IConnection
 
-    Private Sub New(ByVal endpoint As String, ByVal model As String, ByVal serial As String, ByVal counts() As Integer)
+    Private Sub New(ByVal endpoint As String, ByVal model As String, ByVal serial As String, ByVal counts() As Object)
         Dim output As New DirectoryInfo(AppContext.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar))
         Dim root As String = output.Parent.Parent.Parent.Parent.Parent.FullName
         Dim program As String = System.IO.Path.Combine(root, "stubs", "Instrument", "bin", output.Parent.Name, "net10.0", "Instrument.dll")
         Dim info As New ProcessStartInfo("socat")
         info.ArgumentList.Add(endpoint)
         Dim words As New List(Of String) From {"dotnet", program, model, serial}
-        words.AddRange(counts.Select(Function(count) count.ToString))
+        words.AddRange(counts.Select(Function(count) CStr(count)))
         info.ArgumentList.Add("EXEC:" & String.Join(" ", words))
         _Process = Process.Start(info)
     End Sub
 
     ''' <summary>
-    ''' A stand-in for model behind a new pseudo-terminal, streaming counts.
+    ''' A stand-in for model behind a new pseudo-terminal, streaming counts (which may begin with
+    ''' the stand-in's cal= option).
     ''' </summary>
-    Public Shared Function OnPty(ByVal model As String, ByVal serial As String, ByVal ParamArray counts() As Integer) As StandIn
+    Public Shared Function OnPty(ByVal model As String, ByVal serial As String, ByVal ParamArray counts() As Object) As StandIn
         Dim link As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "pribero-" & Guid.NewGuid.ToString("N"))
         Dim standIn As New StandIn("pty,raw,echo=0,link=" & link, model, serial, counts)
         standIn._Path = link
@@ -44,7 +46,7 @@ Public NotInheritable Class StandIn
     ''' <summary>
     ''' A stand-in for model listening on 127.0.0.1:port, streaming counts.
     ''' </summary>
-    Public Shared Function OnTcp(ByVal model As String, ByVal port As Integer, ByVal serial As String, ByVal ParamArray counts() As Integer) As StandIn
+    Public Shared Function OnTcp(ByVal model As String, ByVal port As Integer, ByVal serial As String, ByVal ParamArray counts() As Object) As StandIn
         Dim standIn As New StandIn("TCP-LISTEN:" & port & ",bind=127.0.0.1,reuseaddr,fork", model, serial, counts)
         Thread.Sleep(500)
         Return standIn
@@ -58,9 +60,10 @@ Public NotInheritable Class StandIn
 
     ''' <summary>
     ''' Gives device a UsbConnection on this stand-in's pseudo-terminal, or a TCPConnection to
-    ''' 127.0.0.1:port, through its Connection property, and opens it.
+    ''' 127.0.0.1:port with a read timeout like the serial port's, through its Connection
+    ''' property, and opens it.
     ''' </summary>
-    Public Function Attach(Of TDevice As IDevice)(ByVal device As TDevice, Optional ByVal port As Integer = 0) As TDevice
+    Public Function Attach(Of TDevice As IDevice)(ByVal device As TDevice, Optional ByVal port As Integer = 0, Optional ByVal connect As Boolean = True) As TDevice
         If port = 0 Then
             Dim usb As New UsbConnection(device.GetType)
             usb.Port = _Path
@@ -69,9 +72,11 @@ Public NotInheritable Class StandIn
             Dim tcp As New TCPConnection(device.GetType)
             tcp.IPAddress = "127.0.0.1"
             tcp.Port = port
+            tcp.ReadTimeout = 500
             device.Connection = tcp
         End If
-        device.Connection.Connect()
+        _Connection = device.Connection
+        If connect Then device.Connection.Connect()
         Return device
     End Function
 
@@ -85,7 +90,12 @@ Public NotInheritable Class StandIn
         Assert.True(arrived.Wait(10000), "no NewData")
     End Sub
 
+    ''' <summary>
+    ''' Disconnects the attached connection, which ends a TCPConnection's reading thread, and ends
+    ''' the stand-in.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        If _Connection IsNot Nothing Then _Connection.Disconnect()
         If Not _Process.HasExited Then _Process.Kill(True)
         _Process.WaitForExit()
     End Sub
