@@ -5,8 +5,8 @@ Imports System.Threading
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The instrument stand-in from stubs/ behind socat, for one test: on a pseudo-terminal at Path,
-''' or on a TCP port of 127.0.0.1. Dispose ends it.
+''' The instrument stand-in from stubs/ for one test: behind socat on a pseudo-terminal at Path or
+''' on a local TCP port, or answering discovery. Dispose ends it.
 ''' </summary>
 Public NotInheritable Class StandIn
     Implements IDisposable
@@ -15,15 +15,23 @@ Public NotInheritable Class StandIn
     Private _Path As String
     Private _Connection As IConnection
 
-    Private Sub New(ByVal endpoint As String, ByVal model As String, ByVal serial As String, ByVal counts() As Object)
+    ''' <summary>
+    ''' Runs the stand-in program with words for arguments: behind socat's endpoint, or on its own
+    ''' when endpoint is Nothing.
+    ''' </summary>
+    Private Sub New(ByVal endpoint As String, ByVal ParamArray words() As Object)
         Dim output As New DirectoryInfo(AppContext.BaseDirectory.TrimEnd(System.IO.Path.DirectorySeparatorChar))
         Dim root As String = output.Parent.Parent.Parent.Parent.Parent.FullName
         Dim program As String = System.IO.Path.Combine(root, "stubs", "Instrument", "bin", output.Parent.Name, "net10.0", "Instrument.dll")
+        Dim command As New List(Of String) From {"dotnet", program}
+        command.AddRange(words.Select(Function(word) CStr(word)))
         Dim info As New ProcessStartInfo("socat")
-        info.ArgumentList.Add(endpoint)
-        Dim words As New List(Of String) From {"dotnet", program, model, serial}
-        words.AddRange(counts.Select(Function(count) CStr(count)))
-        info.ArgumentList.Add("EXEC:" & String.Join(" ", words))
+        If endpoint Is Nothing Then
+            info = New ProcessStartInfo("dotnet", command.Skip(1))
+        Else
+            info.ArgumentList.Add(endpoint)
+            info.ArgumentList.Add("EXEC:" & String.Join(" ", command))
+        End If
         _Process = Process.Start(info)
     End Sub
 
@@ -33,7 +41,7 @@ Public NotInheritable Class StandIn
     ''' </summary>
     Public Shared Function OnPty(ByVal model As String, ByVal serial As String, ByVal ParamArray counts() As Object) As StandIn
         Dim link As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "pribero-" & Guid.NewGuid.ToString("N"))
-        Dim standIn As New StandIn("pty,raw,echo=0,link=" & link, model, serial, counts)
+        Dim standIn As New StandIn("pty,raw,echo=0,link=" & link, New Object() {model, serial}.Concat(counts).ToArray)
         standIn._Path = link
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While Not File.Exists(link) AndAlso watch.ElapsedMilliseconds < 10000
@@ -47,8 +55,25 @@ Public NotInheritable Class StandIn
     ''' A stand-in for model listening on 127.0.0.1:port, streaming counts.
     ''' </summary>
     Public Shared Function OnTcp(ByVal model As String, ByVal port As Integer, ByVal serial As String, ByVal ParamArray counts() As Object) As StandIn
-        Dim standIn As New StandIn("TCP-LISTEN:" & port & ",bind=127.0.0.1,reuseaddr,fork", model, serial, counts)
+        Dim standIn As New StandIn("TCP-LISTEN:" & port & ",bind=127.0.0.1,reuseaddr,fork", New Object() {model, serial}.Concat(counts).ToArray)
         Thread.Sleep(500)
+        Return standIn
+    End Function
+
+    ''' <summary>
+    ''' A TCP instrument for Ethernet discovery: model on port 10001 of its own loopback address.
+    ''' </summary>
+    Public Shared Function AtAddress(ByVal model As String, ByVal address As String, ByVal serial As String) As StandIn
+        Return New StandIn("TCP-LISTEN:10001,bind=" & address & ",reuseaddr,fork", model, serial)
+    End Function
+
+    ''' <summary>
+    ''' The responder to discovery requests on 127.0.0.1:30718, for instruments given as
+    ''' ADDRESS=HARDWARE-ADDRESS.
+    ''' </summary>
+    Public Shared Function Responder(ByVal ParamArray instruments() As Object) As StandIn
+        Dim standIn As New StandIn(Nothing, New Object() {"respond"}.Concat(instruments).ToArray)
+        Thread.Sleep(1000)
         Return standIn
     End Function
 

@@ -6,11 +6,15 @@
 ' command line, in the model's wire format, until the stop command.
 '
 '   Instrument MODEL SERIAL [cal=HHHH] [COUNT ...]
+'   Instrument respond ADDRESS=HARDWARE-ADDRESS ...
 '
 ' The counts are the values the driver should decode, one per scan-list entry; more counts than
 ' entries make several scans, which repeat. cal=HHHH is the calibration word the DI-710 family
-' reads from its memory (default 8000, a factor of 1).
+' reads from its memory (default 8000, a factor of 1). With respond it answers Ethernet discovery
+' for the instruments at those loopback addresses.
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 
@@ -39,6 +43,7 @@ Module Instrument
     Private _Running As Boolean
 
     Function Main(ByVal args() As String) As Integer
+        If args.Length > 1 AndAlso args(0) = "respond" Then Return Respond(args.Skip(1).ToArray)
         If args.Length < 2 Then
             Console.Error.WriteLine("usage: Instrument MODEL SERIAL [cal=HHHH] [COUNT ...]")
             Return 2
@@ -315,7 +320,9 @@ Module Instrument
                     ReadText(1)
                     Send("N0" & SerialText() & "00")
                 Case "A"c
-                    If ReadText(1) = "0" Then
+                    Dim query As String = ReadText(1)
+                    If ModelCode() = "" Then
+                    ElseIf query = "0" Then
                         Send("A0PRIBERO")
                     Else
                         Send("A1" & ModelCode())
@@ -374,7 +381,8 @@ Module Instrument
     End Function
 
     ''' <summary>
-    ''' The model code the identification query (A1) answers with.
+    ''' The model code the identification query (A1) answers with; the DI-161 is not identified
+    ''' that way and does not answer.
     ''' </summary>
     Private Function ModelCode() As String
         Select Case _Model
@@ -382,11 +390,42 @@ Module Instrument
                 Return "0718"
             Case "DI-718BX"
                 Return "0719"
-            Case "DI-161"
-                Return "0161"
-            Case Else
+            Case "DI-710"
                 Return "0710"
+            Case Else
+                Return ""
         End Select
+    End Function
+
+#End Region
+
+#Region "Discovery"
+
+    ''' <summary>
+    ''' Answers Ethernet discovery for the instruments given as ADDRESS=HARDWARE-ADDRESS: each
+    ''' request (00 00 00 F6) on 127.0.0.1:30718 gets, from each instrument's own address and a port
+    ''' of its own, 00 00 00 F7, 20 bytes and the six bytes of that instrument's hardware address.
+    ''' </summary>
+    Private Function Respond(ByVal instruments() As String) As Integer
+        Dim listener As New UdpClient(New IPEndPoint(IPAddress.Loopback, 30718))
+        Do
+            Dim requester As New IPEndPoint(IPAddress.Any, 0)
+            Dim request() As Byte = listener.Receive(requester)
+            If request.Length < 4 OrElse request(3) <> &HF6 Then Continue Do
+            For Each instrument As String In instruments
+                Dim parts() As String = instrument.Split("="c)
+                Dim reply(29) As Byte
+                reply(3) = &HF7
+                Dim hardware() As String = parts(1).Split(":"c)
+                For index As Integer = 0 To 5
+                    reply(24 + index) = Convert.ToByte(hardware(index), 16)
+                Next
+                Using sender As New UdpClient(New IPEndPoint(IPAddress.Parse(parts(0)), 0))
+                    sender.Send(reply, reply.Length, requester)
+                End Using
+                Thread.Sleep(200)
+            Next
+        Loop
     End Function
 
 #End Region

@@ -295,7 +295,7 @@ Public NotInheritable Class Discovery
                     Dim _TotalRead As Integer = t.Read(_rxbuf, 0, t.Available)
 
                     'Grab only the data after command bytes can be recognized inside incoming stream
-                    Dim isolatedData As Byte() = GetBytesAfterSignature(_rxbuf, System.Text.Encoding.ASCII.GetBytes("A0"), 0, 5)
+                    Dim isolatedData As Byte() = GetBytesAfterSignature(_rxbuf, System.Text.Encoding.ASCII.GetBytes("A0"), 0, 7)
                     Dim strPacketId As String = System.Text.Encoding.ASCII.GetString(isolatedData)
                     If strPacketId = "PRIBERO" Then
                         _sendStr = ControlChars.NullChar & "A1"
@@ -411,6 +411,9 @@ Public NotInheritable Class Discovery
                                             SocketOptionName.ReuseAddress, True)
                 rcv_udp.Client.Bind(ep)
                 tempBytes = rcv_udp.Receive(client_ep)
+                ' Closed at once: sockets bound with ReuseAddress share the replies, so one left
+                ' open would take some that nobody reads.
+                rcv_udp.Close()
                 ' 30 bytes is the smallest reply that can hold the 6-byte hardware address read 20
                 ' bytes past the signature.
                 If tempBytes.Count >= 30 Then
@@ -537,7 +540,22 @@ Public NotInheritable Class Discovery
     Public Shared Function DiscoverSerial(ByVal SerialNumber As String) As IConnection
 
         For Each connection As IConnection In DiscoverAll()
-
+            If connection.ModelType Is Nothing Then Continue For
+            ' The instrument is asked over a probe connection that is closed again, as the
+            ' Ethernet probe above does, so the connection returned has not been opened.
+            Dim probe As IConnection = connection
+            If TypeOf connection Is TCPConnection Then
+                Dim tcp As New TCPConnection(connection.ModelType)
+                tcp.IPAddress = DirectCast(connection, TCPConnection).IPAddress
+                tcp.Port = DirectCast(connection, TCPConnection).Port
+                probe = tcp
+            End If
+            Dim device As Pribero.Devices.IDevice = Activator.CreateInstance(connection.ModelType)
+            device.Connection = probe
+            probe.Connect()
+            Dim found As Boolean = (device.SerialNumber = SerialNumber)
+            probe.Disconnect()
+            If found Then Return connection
         Next
 
         Return Nothing
