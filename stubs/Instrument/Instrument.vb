@@ -8,10 +8,10 @@
 '   Instrument MODEL SERIAL [cal=HHHH] [COUNT ...]
 '   Instrument respond ADDRESS=HARDWARE-ADDRESS ...
 '
-' The counts are the values the driver should decode, one per scan-list entry; more counts than
-' entries make several scans, which repeat. cal=HHHH is the calibration word the DI-710 family
-' reads from its memory (default 8000, a factor of 1). With respond it answers Ethernet discovery
-' for the instruments at those loopback addresses.
+' The counts are the values the driver should decode (before the DI-710 family's calibration),
+' one per scan-list entry; more counts than entries make several scans, which repeat. cal=HHHH is
+' the calibration word the DI-710 family reads from its memory (default 8000, a factor of 1).
+' With respond it answers Ethernet discovery for the instruments at those loopback addresses.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
