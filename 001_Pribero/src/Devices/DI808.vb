@@ -487,7 +487,7 @@ Namespace Devices
 
             Else
                 ' Slow path: tries AF 1..15 and keeps the pair whose rate 8000 / (SF + 1) / (AF +
-                ' 3) is closest to SampleRate. For 10 Hz on one channel, AF 5 and SF 99 give
+                ' 3) is closest to the target rate. For 10 Hz on one channel, AF 5 and SF 99 give
                 ' exactly 10, which ends the search.
                 For afIndex As Integer = 1 To 15
                     'This is how I think the new unlevel clock should be calculated
