@@ -25,14 +25,11 @@ Public NotInheritable Class StandIn
         Dim program As String = System.IO.Path.Combine(root, "stubs", "Instrument", "bin", output.Parent.Name, "net10.0", "Instrument.dll")
         Dim command As New List(Of String) From {"dotnet", program}
         command.AddRange(words.Select(Function(word) CStr(word)))
-        Dim info As New ProcessStartInfo("socat")
         If endpoint Is Nothing Then
-            info = New ProcessStartInfo("dotnet", command.Skip(1))
+            _Process = Process.Start("dotnet", command.Skip(1))
         Else
-            info.ArgumentList.Add(endpoint)
-            info.ArgumentList.Add("EXEC:" & String.Join(" ", command))
+            _Process = Process.Start("socat", {endpoint, "EXEC:" & String.Join(" ", command)})
         End If
-        _Process = Process.Start(info)
     End Sub
 
     ''' <summary>
