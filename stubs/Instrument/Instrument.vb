@@ -108,7 +108,8 @@ Module Instrument
     End Function
 
     ''' <summary>
-    ''' Streams scans made by encodeScan until StopStreaming, a few at a time.
+    ''' Streams scans made by encodeScan until StopStreaming, ten a second whatever rate the
+    ''' driver set, so that a window showing each scan keeps up.
     ''' </summary>
     Private Sub StartStreaming(ByVal encodeScan As Func(Of Long, Byte()))
         StopStreaming()
@@ -117,13 +118,9 @@ Module Instrument
             Sub()
                 Dim scan As Long = 0
                 While _Running
-                    Dim batch As New List(Of Byte)
-                    For index As Integer = 1 To 10
-                        batch.AddRange(encodeScan(scan))
-                        scan += 1
-                    Next
-                    Send(batch.ToArray)
-                    Thread.Sleep(20)
+                    Send(encodeScan(scan))
+                    scan += 1
+                    Thread.Sleep(100)
                 End While
             End Sub)
         _Streaming.IsBackground = True
