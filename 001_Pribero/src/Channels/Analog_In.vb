@@ -316,7 +316,6 @@ Public Class DI808AnalogVoltageIn
                                     'So we are 2 count behind.
                                     Me._previousWrapCount = Me._currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                             End If
                         End If
                         remaining = remaining - sizeToCopy
@@ -679,7 +678,6 @@ Public Class DI808DigitalIn
                                     'So we are 2 count behind.
                                     Me._previousWrapCount = Me._currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                             End If
                         End If
                         remaining = remaining - sizeToCopy
@@ -937,7 +935,6 @@ Public Class DI808ThermocoupleIn
                                     'So we are 2 count behind.
                                     Me._previousWrapCount = Me._currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                             End If
                         End If
                         remaining = remaining - sizeToCopy

@@ -224,15 +224,14 @@ Namespace Channels
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, copyPoints)
                                 bufferOffset += copyPoints
                                 _tailIndex = _tailIndex + copyPoints
-                                ' When more than one lap behind, previous ends equal to current,
-                                ' so the next count is head - tail.
+                                ' When more than one lap behind, previous takes current's lap if the
+                                ' head is past the tail and the lap before it otherwise.
                                 If _previousWrapCount + 1 < _currentWrapCount Then
                                     If _headIndex > _tailIndex Then
                                         _previousWrapCount = _currentWrapCount
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
                             End If
                             pointsToFetch -= copyPoints

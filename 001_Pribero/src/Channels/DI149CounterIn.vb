@@ -216,7 +216,6 @@ Namespace Channels
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
                         sizeRemaining -= bytesTransferred

@@ -223,8 +223,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-
-                                    Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
                             End If
 

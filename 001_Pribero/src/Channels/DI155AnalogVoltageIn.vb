@@ -273,7 +273,6 @@ Namespace Channels
                                         _previousWrapCount = _currentWrapCount - 1
 
                                     End If
-                                    Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                                 End If
 
                             End If

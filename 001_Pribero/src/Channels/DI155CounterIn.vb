@@ -215,7 +215,6 @@ Namespace Channels
                                     Else
                                         _previousWrapCount = _currentWrapCount - 1
                                     End If
-                                    _previousWrapCount = _currentWrapCount
                                 End If
                             End If
                             bytesRemaining -= bytesToTransfer

@@ -232,17 +232,15 @@ Public Class DI155DigitalIn
                             _dstIndex += _samplesCopied
                             _tailIndex += _samplesCopied
 
-                            ' The reader is more than one wrap behind. Whichever branch runs, the
-                            ' Exchange below leaves both wrap counts equal, so availability is
-                            ' again measured as head minus tail.
+                            ' The reader is more than one wrap behind. It takes the writer's wrap when
+                            ' the head is past the tail, and the one before it otherwise, so
+                            ' availability is again measured from the head to the tail.
                             If _previousWrapCount + 1 < _currentWrapCount Then
                                 If _headIndex > _tailIndex Then
                                     _previousWrapCount = _currentWrapCount
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                'reset the wrap count
-                                System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
 

@@ -290,7 +290,6 @@ Public Class DI245AnalogVoltageIn
                                     'wrap has occured.  This error should correct itself once the consumer wraps around.
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
 

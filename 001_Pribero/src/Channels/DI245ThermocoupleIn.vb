@@ -293,7 +293,6 @@ Public Class DI245ThermocoupleIn
                                     'wrap has occured.  This error should correct itself once the consumer wraps around.
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
                             End If
                         End If
 

@@ -182,7 +182,7 @@ Namespace Channels
                                 bo += ntc
                                 bic = n - ntc
                                 Array.Copy(_ChannelBuffer, 0, buffer, bo, bic)
-                                bo += n
+                                bo += bic
                                 _TailIndex = n - ntc
                                 ' The tail has wrapped into the head's cycle, so both wrap counts
                                 ' now match.
@@ -197,15 +197,14 @@ Namespace Channels
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, n)
                                 bo += n
                                 _TailIndex += n
-                                ' Whichever branch runs, the Exchange below leaves
-                                ' _PreviousWrapCount equal to _CurrentWrapCount.
+                                ' The tail takes the head's cycle when the head is past it, and
+                                ' the cycle before otherwise.
                                 If _PreviousWrapCount + 1 < _CurrentWrapCount Then
                                     If _HeadIndex > _TailIndex Then
                                         _PreviousWrapCount = _CurrentWrapCount
                                     Else
                                         _PreviousWrapCount = _CurrentWrapCount - 1
                                     End If
-                                    Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                                 End If
                             End If
                             s -= n
@@ -275,6 +274,7 @@ Namespace Channels
                         ' loop.
                         ddiv = CInt(Math.Round(_Device._BaseClockFrequency / desiredRate / (mjdiv + 1) - (_Device._channelsEnabled + _Device._StorageEnabled)))
                         If ddiv > 32767 Then ddiv = 32767
+                        If ddiv < 0 Then ddiv = 0
                         maxdiv = (_Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + ddiv) * (mjdiv + 1)))
                         fdivtemp2 = Math.Abs(maxdiv - desiredRate)
                         If fdivtemp2 < fdivtemp0 Then
@@ -291,6 +291,7 @@ Namespace Channels
                     Do While mjdiv < 256
                         ddiv = CInt(Math.Round(_Device._BaseClockFrequency / desiredRate / (mjdiv + 1) - (_Device._channelsEnabled + _Device._StorageEnabled)))
                         If ddiv > 32767 Then ddiv = 32767
+                        If ddiv < 0 Then ddiv = 0
                         maxdiv = (_Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + ddiv) * (mjdiv + 1)))
                         'maxdiv is the achievable rate and fdivtemp2 its difference from the requested one
                         fdivtemp2 = Math.Abs(maxdiv - desiredRate)

@@ -321,7 +321,6 @@ Namespace Channels
                                     Else
                                         _PreviousWrapCount = _CurrentWrapCount - 1
                                     End If
-                                    Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                                 End If
                             End If
                             numberOfPointsToBeMoved -= numberOfPointsRemaining
@@ -504,6 +503,8 @@ Namespace Channels
                         divider2 = CInt(Math.Round((_Device._BaseClockFrequency / requestedRate) / (divider1 + 1) - (_Device._channelsEnabled + _Device._StorageEnabled)))
                         If divider2 > 32767 Then
                             divider2 = 32767
+                        ElseIf divider2 < 0 Then
+                            divider2 = 0
                         End If
                         'the D2 value is solved. This is the combined divider value, use it to get the sample rate, use that to check for best combination
                         newSampleRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + divider2) * (divider1 + 1))

@@ -196,7 +196,6 @@ Public Class DI718Digital
                                     _PreviousWrapCount = _CurrentWrapCount
                                 Else : _PreviousWrapCount = _CurrentWrapCount - 1
                                 End If
-                                Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                             End If
                         End If
                         'decrement how much is remaining. If more is available, then another pass through the loop is made
@@ -260,8 +259,9 @@ Public Class DI718Digital
                 For ch_counter = 0 To 255
                     chDiv_i = Math.Round(Math.Round(_Device._BaseClockFrequency / desiredRate / (ch_counter + 1) - (_Device._channelsEnabled + _Device._StorageEnabled)))
                     If (chDiv_i > 32767) Then
-                        ' Only the upper bound is enforced here.
                         chDiv_i = 32767
+                    ElseIf (chDiv_i < 0) Then
+                        chDiv_i = 0
                     End If
                     actualRate = _Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + chDiv_i) * (ch_counter + 1))
                     longError = Math.Abs(actualRate - desiredRate)
@@ -279,6 +279,8 @@ Public Class DI718Digital
                     chDiv_i = Math.Round(Math.Round(_Device._BaseClockFrequency / desiredRate / (ch_counter + 1) - (_Device._channelsEnabled + _Device._StorageEnabled)))
                     If (chDiv_i > 32767) Then
                         chDiv_i = 32767
+                    ElseIf (chDiv_i < 0) Then
+                        chDiv_i = 0
                     End If
                     actualRate = (_Device._BaseClockFrequency / ((_Device._channelsEnabled + _Device._StorageEnabled + chDiv_i) * (ch_counter + 1)))
                     longError = Math.Abs(actualRate - desiredRate)

@@ -250,7 +250,7 @@ Public NotInheritable Class Discovery
             ' The lambda captures receivePoint, which now holds the sender's local endpoint; the
             ' argument passed to Start is not used.
             Dim rxThread As New Thread(Sub(state) Listener(receivePoint, _listIPs))
-            ' Background, so the endless listener does not keep the process alive.
+            ' Background, so a listener still waiting for a reply does not keep the process alive.
             rxThread.IsBackground = True
             rxThread.Start(receivePoint)
             ' Gives the listener time to bind before the broadcast goes out, so early replies are
@@ -301,7 +301,7 @@ Public NotInheritable Class Discovery
                         _sendStr = ControlChars.NullChar & "A1"
                         t.Write(System.Text.Encoding.ASCII.GetBytes(_sendStr), 0, _sendStr.Length)
                         timer.Restart()
-                        While t.Available < 6
+                        While t.Available < 6 And timer.ElapsedMilliseconds < 10000
                             Thread.Sleep(10)
                         End While
                         _rxcnt = t.Available
@@ -410,6 +410,9 @@ Public NotInheritable Class Discovery
                 rcv_udp.Client.SetSocketOption(SocketOptionLevel.Socket,
                                             SocketOptionName.ReuseAddress, True)
                 rcv_udp.Client.Bind(ep)
+                ' Replies come within the two seconds the caller collects them, so a receive that
+                ' waits longer throws and ends the listener and its socket.
+                rcv_udp.Client.ReceiveTimeout = 2000
                 tempBytes = rcv_udp.Receive(client_ep)
                 ' Closed at once: sockets bound with ReuseAddress share the replies, so one left
                 ' open would take some that nobody reads.

@@ -22,7 +22,7 @@ Namespace Connections
         Private _IsConnected As Boolean
         Private _availableData As Integer
         Private networkStream As NetworkStream
-        Private _ReadTimeout As Integer
+        Private _ReadTimeout As Integer = 10000
         Private _WriteTimeout As Integer
         Private _ConnectTimeList As New List(Of Long)
 
@@ -192,8 +192,9 @@ Namespace Connections
 
         ''' <summary>
         ''' Makes up to five attempts and does not throw when they all fail; afterwards IsConnected
-        ''' is False. Each attempt waits _ReadTimeout ms, which stays 0 until ReadTimeout is set.
-        ''' Both log files are appended in the current working directory.
+        ''' is False. Each attempt waits _ReadTimeout ms, 10000 until ReadTimeout is set, and an
+        ''' attempt that has not connected by then is given up with its client. Both log files are
+        ''' appended in the current working directory.
         ''' </summary>
         Public Sub Connect() Implements IConnection.Connect
             Dim resulte As Boolean = False
@@ -215,7 +216,7 @@ Namespace Connections
                         Dim waithandle As WaitHandle = iAsyncResult.AsyncWaitHandle
                         Try
                             If Not waithandle.WaitOne(_ReadTimeout, False) Then
-                                _TCPSocket.EndConnect(iAsyncResult)
+                                RenewSocket()
                                 Dim x As Long = sw.ElapsedMilliseconds
                                 Using outfile As StreamWriter = New StreamWriter("Connect.txt", True)
                                     outfile.WriteLine(Now.ToString + "  connect timeout: " + x.ToString + "   counter: " + ctr.ToString)
@@ -293,7 +294,7 @@ Namespace Connections
                     outfile.WriteLine(Now.ToString() + "  Disconnect")
                 End Using
                 networkStream.Close()
-                _TCPSocket.Close()
+                RenewSocket()
 
                 _IsConnected = _TCPSocket.Connected
             Catch ex As Exception
@@ -309,6 +310,18 @@ Namespace Connections
                 _backgroundWorker.CancelAsync()
 
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' Closes the client, which cannot connect again once closed, and puts a new one with the
+        ''' same timeouts in its place, so that Connect can be called again.
+        ''' </summary>
+        Private Sub RenewSocket()
+            Dim closed As TcpClient = _TCPSocket
+            _TCPSocket = New TcpClient
+            _TCPSocket.SendTimeout = closed.SendTimeout
+            _TCPSocket.ReceiveTimeout = closed.ReceiveTimeout
+            closed.Close()
         End Sub
 
         ''' <summary>

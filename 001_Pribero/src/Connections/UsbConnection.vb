@@ -137,8 +137,7 @@ Namespace Connections
 #Region "Methods"
 
         Public Sub Connect() Implements IConnection.Connect
-            ' This replaces the rate chosen in the constructor, so every model opens at 115200.
-            _SerialPort.BaudRate = 115200 'Some serial ports require that the baud rate is set before port will open.
+            ' The port opens at the rate the constructor chose for the model.
             _SerialPort.Open()
             ' The handler is attached only after Open succeeds, so a failed open leaves no
             ' subscription.
@@ -147,7 +146,8 @@ Namespace Connections
 
         ''' <summary>
         ''' The handler is removed first so no NewData fires during close, and pending input is
-        ''' discarded. Any exception is ignored, and IsConnected then reports the port's actual
+        ''' discarded. Any exception is ignored; input that cannot be discarded, as from a device
+        ''' that is gone, still lets the port close. IsConnected then reports the port's actual
         ''' state.
         ''' </summary>
         Public Sub Disconnect() Implements IConnection.Disconnect
@@ -156,7 +156,10 @@ Namespace Connections
                 _SerialPort.DiscardInBuffer()
                 _SerialPort.Close()
             Catch ex As Exception
-
+                Try
+                    _SerialPort.Close()
+                Catch
+                End Try
             End Try
 
 

@@ -70,8 +70,8 @@ Namespace Devices
                                 ' InvalidCastException.
                                 Me._Connection = CType(value, UsbConnection)
 
-                                ' OnNewData is attached only here. Decoding runs only for
-                                ' connections assigned through this property.
+                                ' OnNewData is attached here, also for the connection the
+                                ' constructor makes, so every connection given to the device is decoded.
                                 AddHandler Me._Connection.NewData, AddressOf OnNewData
 
                         End Set
@@ -249,10 +249,10 @@ Namespace Devices
                         timer = New Stopwatch
                         timer.Start()
 
-                        ' Start returns only once the full echo of "start" plus the carriage
-                        ' return has been matched. Bytes are read one at a time so no streamed
-                        ' reading is consumed with the echo.
-                        While (promptReceived = False)
+                        ' Start waits up to 10 s for the full echo of "start" plus the carriage
+                        ' return, and fails without it. Bytes are read one at a time so no
+                        ' streamed reading is consumed with the echo.
+                        While (promptReceived = False) And timer.ElapsedMilliseconds < 10000
                                 Thread.Sleep(5)
                                 If Me._Connection.Available > 0 Then
                                         bytesRead = Me._Connection.Read(readBuffer, 0, 1)
@@ -272,6 +272,7 @@ Namespace Devices
                                         Next
                                 End If
                         End While
+                        If Not promptReceived Then Return StartResultCode.GeneralFailure
 
                         ' OnNewData ignores incoming bytes until this flag is set, so the echo is
                         ' never decoded as data.
@@ -806,7 +807,7 @@ Namespace Devices
                                                                 ' reading is dropped rather than overwritten unseen.
                                                                 If CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex = CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex >= Me._DataBuffer.Length Then
+                                                                        If CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex >= 1000000 Then
                                                                                 CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -835,10 +836,10 @@ Namespace Devices
                                                                 ' bit 0. Example: high 14, low 128 gives 15.
                                                                 Me._DataBuffer(bufferIndex) = CShort((CInt(rawBytes(byteIndex + 1)) And 14) Or ((CInt(rawBytes(byteIndex)) And 128) >> 7))
                                                                 CType(Me._Channels(channelNumber), DI149DigitalIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
-                                                                CType(Me._Channels(channelNumber), DI149DigitalIn)._headIndex = bufferIndex \ Me._channelsEnabled + 1
+                                                                CType(Me._Channels(channelNumber), DI149DigitalIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod 1000000
                                                                 If CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex = CType(Me._Channels(channelNumber), DI149DigitalIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex >= Me._DataBuffer.Length Then
+                                                                        If CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex >= 1000000 Then
                                                                                 CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -868,10 +869,10 @@ Namespace Devices
                                                                 ' gives 16383.
                                                                 Me._DataBuffer(bufferIndex) = CShort(((CInt(rawBytes(byteIndex + 1)) And 254) << 6) Or ((rawBytes(byteIndex) >> 1) And 127))
                                                                 CType(Me._Channels(channelNumber), DI149CounterIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
-                                                                CType(Me._Channels(channelNumber), DI149CounterIn)._headIndex = bufferIndex \ Me._channelsEnabled + 1
+                                                                CType(Me._Channels(channelNumber), DI149CounterIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod 1000000
                                                                 If CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex = CType(Me._Channels(channelNumber), DI149CounterIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex >= Me._DataBuffer.Length Then
+                                                                        If CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex >= 1000000 Then
                                                                                 CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -897,10 +898,10 @@ Namespace Devices
                                                                 ' counter readings.
                                                                 Me._DataBuffer(bufferIndex) = CShort(((CInt(rawBytes(byteIndex + 1)) And 254) << 6) Or ((rawBytes(byteIndex) >> 1) And 127))
                                                                 CType(Me._Channels(channelNumber), DI149FrequencyIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
-                                                                CType(Me._Channels(channelNumber), DI149FrequencyIn)._headIndex = bufferIndex \ Me._channelsEnabled + 1
+                                                                CType(Me._Channels(channelNumber), DI149FrequencyIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod 1000000
                                                                 If CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex = CType(Me._Channels(channelNumber), DI149FrequencyIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex >= Me._DataBuffer.Length Then
+                                                                        If CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex >= 1000000 Then
                                                                                 CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -1026,8 +1027,8 @@ Namespace Devices
 
                         Dim timer As Stopwatch = New Stopwatch
                         timer.Start()
-                        ' This waits, with no timeout, until at least 12 bytes are available.
-                        While Me._Connection._SerialPort.BytesToRead < 12
+                        ' This waits up to 10 s for at least 12 bytes.
+                        While Me._Connection._SerialPort.BytesToRead < 12 And timer.ElapsedMilliseconds < 10000
                                 Thread.Sleep(10)
                         End While
                         timer.Stop()

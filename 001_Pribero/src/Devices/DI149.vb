@@ -75,7 +75,7 @@ Namespace Devices
                 ''' <remarks></remarks>
                 Public Sub New()
 
-                        Me._Connection = New UsbConnection(GetType(DI149))
+                        Me.Connection = New UsbConnection(GetType(DI149))
 
                         Array.Clear(_Channels, 0, _Channels.Count)
 

@@ -234,16 +234,15 @@ Partial Public Class DI155
         _interleavedTailIndex = 0
         _currentWrapCount = 0
         _avaialableScans = 0
-        ' Start returns only after the device echoes the whole start command, CR included; the
-        ' stopwatch is not checked, so this blocks until the echo arrives. Bytes read here are
-        ' consumed and never decoded.
+        ' Start waits up to 10 s for the device to echo the whole start command, CR included,
+        ' and fails without it. Bytes read here are consumed and never decoded.
         startCommand = "start" & vbCr
         _Connection.Write(System.Text.Encoding.ASCII.GetBytes(startCommand), 0, Len(startCommand))
         ReDim oneByte(0)
         echo = ""
         timer = New System.Diagnostics.Stopwatch
         timer.Start()
-        While Not started
+        While Not started And timer.ElapsedMilliseconds < 10000
             Thread.Sleep(5)
             If _Connection.Available > 0 Then
                 Dim numRead As Integer = _Connection.Read(oneByte, 0, 1)
@@ -260,6 +259,7 @@ Partial Public Class DI155
                 Next
             End If
         End While
+        If Not started Then Return StartResultCode.GeneralFailure
         ' Set only after the echo so OnNewData does not read from the connection while the loop
         ' above is reading it.
         _acquiring = True
@@ -297,6 +297,7 @@ Partial Public Class DI155
             For Each ch As Channels.IChannel In Me.Channels
                 If GetType(Channels.IIn).IsAssignableFrom(ch.GetType) AndAlso ch.Enabled Then
                     ' Spins without sleeping while available is below scans, and holds no lock.
+                    available = 0
                     While available < scans
                         available = CType(ch, Channels.IIn).Available
                     End While
@@ -579,7 +580,7 @@ Partial Public Class DI155
                             ' oldest unread sample is overwritten rather than blocking.
                             If CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex >= Me._DataBuffer.Length Then
+                                If CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex = 0
                                 End If
                             End If
@@ -612,11 +613,11 @@ Partial Public Class DI155
                             'raising input events will pass the IChannelObject._headindex and tailindex to keep the channel's buffers synced with that of the device
                             CType(_Channels(chanNum), Channels.DI155DigitalIn)._channelBuffer(headIndex \ (_channelsEnabled)) = _DataBuffer(headIndex)
 
-                            CType(_Channels(chanNum), Channels.DI155DigitalIn)._headIndex = (headIndex \ (_channelsEnabled)) + 1
+                            CType(_Channels(chanNum), Channels.DI155DigitalIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod 1000000
 
                             If CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155DigitalIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex >= Me._DataBuffer.Length Then
+                                If CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex = 0
                                 End If
                             End If
@@ -643,11 +644,11 @@ Partial Public Class DI155
 
                             CType(_Channels(chanNum), Channels.DI155CounterIn)._channelBuffer(headIndex \ (_channelsEnabled)) = _DataBuffer(headIndex)
 
-                            CType(_Channels(chanNum), Channels.DI155CounterIn)._headIndex = (headIndex \ (_channelsEnabled)) + 1
+                            CType(_Channels(chanNum), Channels.DI155CounterIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod 1000000
 
                             If CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155CounterIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex >= Me._DataBuffer.Length Then
+                                If CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex = 0
                                 End If
                             End If
@@ -674,11 +675,11 @@ Partial Public Class DI155
 
                             CType(_Channels(chanNum), Channels.DI155FrequencyIn)._channelBuffer(headIndex \ (_channelsEnabled)) = _DataBuffer(headIndex)
 
-                            CType(_Channels(chanNum), Channels.DI155FrequencyIn)._headIndex = (headIndex \ (_channelsEnabled)) + 1
+                            CType(_Channels(chanNum), Channels.DI155FrequencyIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod 1000000
 
                             If CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155FrequencyIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex >= Me._DataBuffer.Length Then
+                                If CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex >= 1000000 Then
                                     CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex = 0
                                 End If
                             End If
@@ -825,8 +826,8 @@ Partial Public Class DI155
 
             Dim timer As New System.Diagnostics.Stopwatch
             timer.Start()
-            ' Waits without a timeout until at least 12 bytes have arrived.
-            While (Me._Connection._SerialPort.BytesToRead < 12)
+            ' Waits up to 10 s for at least 12 bytes.
+            While (Me._Connection._SerialPort.BytesToRead < 12) And timer.ElapsedMilliseconds < 10000
                 System.Threading.Thread.Sleep(10)
             End While
             timer.Stop()

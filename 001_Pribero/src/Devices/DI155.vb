@@ -12,7 +12,7 @@ Partial Public Class DI155
     Private _Running As Boolean
 
     Public Sub New()
-        _Connection = New Pribero.Connections.UsbConnection(GetType(DI155))
+        Connection = New Pribero.Connections.UsbConnection(GetType(DI155))
         _scanList = New List(Of Channels.IChannel)
         Array.Clear(_Channels, 0, _Channels.Count)
         '************************************************************

@@ -272,17 +272,19 @@ Namespace Devices
         ' ChannelsEnabled property
         Public ReadOnly Property ChannelsEnabled() As Integer
             Get
-                ' Reading this property recomputes and overwrites _channelsEnabled, the frame
-                ' width that ProcessBinaryData and CalculateAvailableScans use. Indices 0 to 16
-                ' are read, so fewer channels throw and extra ones are not counted.
-                _channelsEnabled = 0
+                ' Reading this property recomputes _channelsEnabled, the frame width that
+                ' ProcessBinaryData and CalculateAvailableScans use, and overwrites it only while
+                ' not acquiring. Indices 0 to 16 are read, so fewer channels throw and extra ones
+                ' are not counted.
+                Dim enabled As Integer = 0
                 For index As Integer = 0 To 16
                     If Channels.Item(index).Enabled Then
-                        _channelsEnabled = _channelsEnabled + 1
+                        enabled = enabled + 1
                     End If
                 Next
 
-                Return _channelsEnabled
+                If Not _acquiring Then _channelsEnabled = enabled
+                Return enabled
 
             End Get
         End Property
@@ -404,10 +406,10 @@ Namespace Devices
                 Dim timer As New Stopwatch
                 timer.Start()
 
-                ' The loop exits only when "S1" is matched. Bytes are taken one at a time, and the
-                ' collected text is cleared whenever it stops being a prefix of "S1", so anything
-                ' arriving before the echo is skipped.
-                While handShakeCompler = False
+                ' The loop exits when "S1" is matched, or after 10 s without it, when the start has
+                ' failed. Bytes are taken one at a time, and the collected text is cleared whenever
+                ' it stops being a prefix of "S1", so anything arriving before the echo is skipped.
+                While handShakeCompler = False And timer.ElapsedMilliseconds < 10000
                     Thread.Sleep(5)
                     If _Connection.Available > 0 Then
 
@@ -426,6 +428,7 @@ Namespace Devices
                         Next
                     End If
                 End While
+                If Not handShakeCompler Then Return StartResultCode.GeneralFailure
 
                 ' _acquiring is set only after the echo, so OnNewData leaves the handshake bytes
                 ' alone. The data buffer is already allocated by then.
@@ -585,8 +588,8 @@ Namespace Devices
                 Dim timer As New Stopwatch
                 timer.Start()
 
-                ' This wait has no time limit and continues until 12 bytes are buffered.
-                Do Until _Connection.Available >= 12
+                ' This waits up to 10 s for 12 bytes to be buffered.
+                Do Until _Connection.Available >= 12 Or timer.ElapsedMilliseconds >= 10000
 
                     Thread.Sleep(10)
                 Loop
@@ -1088,7 +1091,7 @@ Namespace Devices
                 timer = New Stopwatch
 
                 'this is a dummy to make sure the returned characters are acceptable
-                returnString = Char.MinValue & "X" & CInt(_ClockDivider(1)).ToString("X2")
+                returnString = Char.MinValue & "X" & CInt(_ClockDivider(0)).ToString("X2")
                 _Connection.Write(Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
 
                 timer.Start()
@@ -1140,7 +1143,7 @@ Namespace Devices
                 timer = New Stopwatch
 
                 'this is a dummy to make sure the port number is correct
-                returnString = Char.MinValue & "X" & CInt(_ClockDivider(1)).ToString("X2")
+                returnString = Char.MinValue & "X" & CInt(_ClockDivider(0)).ToString("X2")
                 _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
 
                 timer.Start()
@@ -1268,7 +1271,7 @@ Namespace Devices
                                 ' one, so the oldest value is dropped.
                                 If analog._TailIndex = analog._HeadIndex Then
                                     analog._TailIndex += 1
-                                    If analog._TailIndex >= Me._DataBuffer.Length Then
+                                    If analog._TailIndex >= 1000000 Then
                                         analog._TailIndex = 0
                                     End If
                                 End If
@@ -1319,7 +1322,7 @@ Namespace Devices
                                 digital._HeadIndex = writeCh1
                                 If digital._TailIndex = digital._HeadIndex Then
                                     digital._TailIndex += 1
-                                    If digital._TailIndex >= Me._DataBuffer.Length Then
+                                    If digital._TailIndex >= 1000000 Then
                                         digital._TailIndex = 0
                                     End If
                                 End If
@@ -1516,11 +1519,13 @@ Namespace Devices
                     If _PGHFlag = True Or minimumStorageDivider < 13 Then
                         For primaryDivider = 0 To 255
                             ' For each P, S is the nearest whole number to (base / rate) / (P + 1)
-                            ' - channels. Math.Round rounds halves to even. Only the upper end is
-                            ' capped, at 32767.
+                            ' - channels. Math.Round rounds halves to even. S is kept within 0 to
+                            ' 32767.
                             storageDivider = (Math.Round((_BaseClockFrequency / _SampleRate) / (primaryDivider + 1) - ((_channelsEnabled) + (_StorageEnabled))))
                             If storageDivider > 32767 Then
                                 storageDivider = 32767
+                            ElseIf storageDivider < 0 Then
+                                storageDivider = 0
                             End If
                             candidateRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + storageDivider) * (primaryDivider + 1))
                             candidateFitness = Abs(candidateRate - _SampleRate)
@@ -1544,6 +1549,8 @@ Namespace Devices
                             storageDivider = (Math.Round((_BaseClockFrequency / _SampleRate) / (primaryDivider + 1) - ((_channelsEnabled) + (_StorageEnabled))))
                             If storageDivider > 32767 Then
                                 storageDivider = 32767
+                            ElseIf storageDivider < 0 Then
+                                storageDivider = 0
                             End If
                             candidateRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + storageDivider) * (primaryDivider + 1))
                             candidateFitness = Abs(candidateRate - _SampleRate)

@@ -46,6 +46,8 @@ Public Class DI245
 #Region "Public Properties"
 
     Public Sub New()
+        ' The connection made with the device is decoded too, like one assigned to Connection.
+        AddHandler _Connection.NewData, AddressOf OnNewData
         System.Array.Clear(_Channels, 0, _Channels.Count)
         ' ch0 to ch4 mirror _Channels(0) to _Channels(4). Slot 4 stays the digital input because
         ' ChangeChannelType never replaces it.
@@ -106,9 +108,9 @@ Public Class DI245
     Public Property Connection As IConnection Implements IDevice.Connection
         Set(value As IConnection)
             _Connection = CType(value, UsbConnection)
-            ' No Handles clause uses the field's initial connection, so decoding starts only once
-            ' a connection is assigned here. Each assignment adds another handler and none is
-            ' removed. A value that is not a UsbConnection throws on the cast.
+            ' The constructor attaches the field's initial connection, and each assignment here
+            ' adds another handler; none is removed. A value that is not a UsbConnection throws
+            ' on the cast.
             AddHandler _Connection.NewData, AddressOf OnNewData
         End Set
         Get
@@ -749,7 +751,7 @@ Public Class DI245
                                 'increment tailIndex to take data off the end of the accumulating buffer
                                 'when this happens old data is overwritten by new data w/out having been read first
                                 DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex += 1
-                                If DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                If DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex >= 1000000 Then
                                     DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex = 0
                                 End If
                             End If
@@ -796,7 +798,7 @@ Public Class DI245
                                 'increment tailIndex to take data off the end of the accumulating buffer
                                 'when this happens old data is overwritten by new data w/out having been read first
                                 DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex += 1
-                                If DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex >= _DataBuffer.Length Then
+                                If DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex >= 1000000 Then
                                     DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex = 0
                                 End If
                             End If
@@ -834,13 +836,13 @@ Public Class DI245
                             DirectCast(_Channels(channelNum), DI245DigitalIn)._channelBuffer(currentReadIndex \ ChannelsEnabled) = _DataBuffer(currentReadIndex)
                             ' The digital sample above packs two input bits into a value from 0 to
                             ' 3: bit 1 of the second byte and bit 7 of the first.
-                            DirectCast(_Channels(channelNum), DI245DigitalIn)._headIndex = (currentReadIndex \ ChannelsEnabled) + 1
+                            DirectCast(_Channels(channelNum), DI245DigitalIn)._headIndex = ((currentReadIndex \ ChannelsEnabled) + 1) Mod 1000000
                             If DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex = DirectCast(_Channels(channelNum), DI245DigitalIn)._headIndex Then
                                 'the accumulating buffer has wrapped and is at the stale tailIndex: this data is unrecoverable
                                 'increment tailIndex to take data off the end of the accumulating buffer
                                 'when this happens old data is overwritten by new data w/out having been read first
                                 DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex += 1
-                                If DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                If DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex >= 1000000 Then
                                     DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex = 0
                                 End If
                             End If

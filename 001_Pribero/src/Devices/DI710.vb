@@ -304,14 +304,15 @@ Public Class DI710
         Get
             'This property iterates through the Channels list
             'and reports how many channels are enabled.
-            _channelsEnabled = 0
+            Dim enabled As Integer = 0
             ' The fixed range 0 to 16 relies on the 17 channels added in the constructor. Reading
             ' this property also refreshes _channelsEnabled, which the clock divider search and
-            ' the decoder both use.
+            ' the decoder both use, but only while not acquiring, so a running stream keeps it.
             For i As Integer = 0 To 16
-                If Channels(i).Enabled Then _channelsEnabled = _channelsEnabled + 1
+                If Channels(i).Enabled Then enabled = enabled + 1
             Next
-            Return _channelsEnabled
+            If Not _acquiring Then _channelsEnabled = enabled
+            Return enabled
         End Get
     End Property
 
@@ -416,9 +417,9 @@ Public Class DI710
             Dim Stopwatch As New Stopwatch
             Stopwatch.Start()
             ' buf2 only ever holds a prefix of "S1", and a byte that breaks the prefix clears it.
-            ' Example: "x" clears it, "S" is kept, and "1" completes the echo. This loop has no
-            ' timeout. It ends only when the echo is seen or the connection throws.
-            While SC1EchoFound = False
+            ' Example: "x" clears it, "S" is kept, and "1" completes the echo. This loop waits up
+            ' to 10 s for the echo; without it the start has failed.
+            While SC1EchoFound = False And Stopwatch.ElapsedMilliseconds < 10000
                 System.Threading.Thread.Sleep(5)
                 If DirectCast(_Connection, IConnectionIO).Available > 0 Then
                     resultCode = DirectCast(_Connection, IConnectionIO).Read(buf, 0, 1)
@@ -432,6 +433,7 @@ Public Class DI710
                     Next
                 End If
             End While
+            If Not SC1EchoFound Then Return StartResultCode.GeneralFailure
             ' The flags are set only after the echo, so OnNewData starts decoding only once the
             ' device has confirmed the start.
             _acquiring = True
@@ -565,8 +567,8 @@ Public Class DI710
             DirectCast(_Connection, IConnectionIO).Write(cmdBuffer, 0, Len(cmd))
             Dim serialNumberTimer As New Stopwatch
             serialNumberTimer.Start()
-            ' This wait has no timeout. If fewer than 12 bytes ever arrive, the call blocks.
-            While DirectCast(_Connection, IConnectionIO).Available < 12
+            ' This waits up to 10 s for at least 12 bytes.
+            While DirectCast(_Connection, IConnectionIO).Available < 12 And serialNumberTimer.ElapsedMilliseconds < 10000
                 Thread.Sleep(10)
             End While
             serialNumberTimer.Stop()
@@ -945,9 +947,9 @@ Public Class DI710
             End If
             'this needs to handle both single channel mode and multichannel mode
             Dim Stopwatch As New Stopwatch
-            ' "X2" pads to at least two digits, and larger values produce more, so 300 is sent as
-            ' "12C". Both commands here send _ClockDivider(1).
-            Dim result As String = vbNullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            ' X takes the burst divider, _ClockDivider(0), as two hex digits ("X2" pads to at least
+            ' two), and M the counter divider, _ClockDivider(1), as four.
+            Dim result As String = vbNullChar & "X" & CInt(_ClockDivider(0)).ToString("X2")
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(result), 0, Len(result))
             Stopwatch.Start()
             While (DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < 10000)
@@ -989,7 +991,7 @@ Public Class DI710
                 DirectCast(_Connection, IConnectionIO).Read(bytesToDiscard, 0, bytesWaiting)
             End If
             Dim Stopwatch As New Stopwatch
-            Dim result As String = vbNullChar & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            Dim result As String = vbNullChar & "X" & CInt(_ClockDivider(0)).ToString("X2")
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(result), 0, Len(result))
             Stopwatch.Start()
             While (DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < 10000)
@@ -1106,7 +1108,7 @@ Public Class DI710
                                 ' dropped.
                                 If adcDataIn._TailIndex = adcDataIn._HeadIndex Then
                                     adcDataIn._TailIndex += 1
-                                    If adcDataIn._TailIndex >= _DataBuffer.Length Then
+                                    If adcDataIn._TailIndex >= 1000000 Then
                                         adcDataIn._TailIndex = 0
                                     End If
                                 End If
@@ -1148,7 +1150,7 @@ Public Class DI710
                                 dioDataIn._HeadIndex = bufferIndex
                                 If dioDataIn._TailIndex = dioDataIn._HeadIndex Then
                                     dioDataIn._TailIndex += 1
-                                    If dioDataIn._TailIndex >= _DataBuffer.Length Then
+                                    If dioDataIn._TailIndex >= 1000000 Then
                                         dioDataIn._TailIndex = 0
                                     End If
                                 End If
@@ -1307,6 +1309,7 @@ Public Class DI710
                     DBDF = CInt(Math.Round(_BaseClockFrequency / _SampleRate / (RTDF + 1) - (_channelsEnabled + _StorageEnabled)))
                     ' DBDF is capped at 32767 before the rate it gives is evaluated.
                     If DBDF > 32767 Then DBDF = 32767
+                    If DBDF < 0 Then DBDF = 0
                     ESR = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + DBDF) * (RTDF + 1))
                     SampleDelta = Math.Abs((ESR) - _SampleRate)
                     If SampleDelta < SampleRateDeltaMin Then
@@ -1320,6 +1323,7 @@ Public Class DI710
                 For RTDF = 13 To 255
                     DBDF = CInt(Math.Round(_BaseClockFrequency / _SampleRate / (RTDF + 1) - (_channelsEnabled + _StorageEnabled)))
                     If DBDF > 32767 Then DBDF = 32767
+                    If DBDF < 0 Then DBDF = 0
                     ESR = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + DBDF) * (RTDF + 1))
                     SampleDelta = Math.Abs((ESR) - _SampleRate)
                     If SampleDelta < SampleRateDeltaMin Then

@@ -281,16 +281,17 @@ Namespace Devices
 
         Public ReadOnly Property ChannelsEnabled As Integer
             Get
-                ' Reading this property recounts the enabled channels and overwrites
-                ' _channelsEnabled. During acquisition, that field is the divisor
-                ' ProcessBinaryData uses to split the stream.
-                _channelsEnabled = 0
+                ' Reading this property recounts the enabled channels. The count is stored in
+                ' _channelsEnabled, the divisor ProcessBinaryData uses to split the stream, only
+                ' while not acquiring, so a running stream keeps its divisor.
+                Dim enabled As Integer = 0
                 For i As Int32 = 0 To Me.Channels.Count - 1
                     If Me.Channels(i).Enabled = True Then
-                        _channelsEnabled += 1
+                        enabled += 1
                     End If
                 Next i
-                Return _channelsEnabled
+                If Not _acquiring Then _channelsEnabled = enabled
+                Return enabled
             End Get
         End Property
 
@@ -414,7 +415,8 @@ Namespace Devices
                 _instring = ""
                 sw = New Stopwatch
                 sw.Start()
-                Do Until sFlg1 = True
+                ' The echo is awaited up to 10 s; without it the start has failed.
+                Do Until sFlg1 = True Or sw.ElapsedMilliseconds >= 10000
                     System.Threading.Thread.Sleep(5)
                     If DirectCast(_Connection, IConnectionIO).Available > 0 Then
                         Dim inBufferCount As Int32 = DirectCast(_Connection, IConnectionIO).Read(inBuffer, 0, 1)
@@ -429,6 +431,7 @@ Namespace Devices
                         Next
                     End If
                 Loop
+                If Not sFlg1 Then Return StartResultCode.GeneralFailure
 
                 ' _acquiring is set only after the echo. Until then OnNewData ignores incoming
                 ' bytes, so the configuration replies are consumed by the polling reads above and
@@ -599,9 +602,8 @@ Namespace Devices
                 'create a timer
                 sw = New Stopwatch
                 sw.Start()
-                ' This wait has no time limit. Connect and SerialNumber block until at least 12
-                ' bytes arrive.
-                Do Until DirectCast(_Connection, IConnectionIO).Available >= 12
+                ' Connect and SerialNumber wait here up to 10 s for at least 12 bytes.
+                Do Until DirectCast(_Connection, IConnectionIO).Available >= 12 Or sw.ElapsedMilliseconds >= 10000
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -944,7 +946,7 @@ Namespace Devices
                 Dim sw As New Stopwatch
 
                 'Program the device
-                cmd = Chr(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
+                cmd = Chr(0) & "X" & CInt(_ClockDivider(0)).ToString("X2")
                 DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(cmd), 0, Len(cmd))
                 sw.Start()
                 Do While (DirectCast(_Connection, IConnectionIO).Available < 3) And
@@ -1005,7 +1007,7 @@ Namespace Devices
                 Dim sw As New Stopwatch
 
                 'Program the device
-                cmd = Chr(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
+                cmd = Chr(0) & "X" & CInt(_ClockDivider(0)).ToString("X2")
                 DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(cmd), 0, Len(cmd))
                 sw.Start()
                 Do While (DirectCast(_Connection, IConnectionIO).Available < 3) And
@@ -1141,9 +1143,8 @@ Namespace Devices
 
                                 If chan._TailIndex = chan._HeadIndex Then
                                     chan._TailIndex += 1
-                                    ' Each channel's tail is compared with the full interleaved
-                                    ' length, while its head wraps at 1,000,000.
-                                    If chan._TailIndex >= _DataBuffer.Length Then
+                                    ' Each channel's tail wraps at 1,000,000, as its head does.
+                                    If chan._TailIndex >= 1000000 Then
                                         chan._TailIndex = 0
                                     End If
                                 End If
@@ -1180,7 +1181,7 @@ Namespace Devices
 
                                 If chan._TailIndex = chan._HeadIndex Then
                                     chan._TailIndex += 1
-                                    If chan._TailIndex >= _DataBuffer.Length Then
+                                    If chan._TailIndex >= 1000000 Then
                                         chan._TailIndex = 0
                                     End If
                                 End If
@@ -1408,6 +1409,8 @@ Namespace Devices
                         ' reach very low targets.
                         If x > 32767 Then
                             x = 32767
+                        ElseIf x < 0 Then
+                            x = 0
                         End If
                         rate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + x) * (y + 1))
                         delta = Math.Abs(rate - _SampleRate)
@@ -1430,6 +1433,8 @@ Namespace Devices
                         x = CInt(Math.Round(_BaseClockFrequency / _SampleRate / (y + 1) - (_channelsEnabled + _StorageEnabled)))
                         If x > 32767 Then
                             x = 32767
+                        ElseIf x < 0 Then
+                            x = 0
                         End If
                         rate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + x) * (y + 1))
                         delta = Math.Abs(rate - _SampleRate)

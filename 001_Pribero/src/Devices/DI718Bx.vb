@@ -202,7 +202,6 @@ Public Class DI718Bx
                                 Else
                                     _previousWrapCount = _currentWrapCount - 1
                                 End If
-                                _previousWrapCount = _currentWrapCount
                             End If
                         End If
                         scansPerChunkLeft -= scansPerChunk
@@ -243,15 +242,16 @@ Public Class DI718Bx
     Public ReadOnly Property ChannelsEnabled() As Integer
         Get
             ' Reading this property overwrites _channelsEnabled, which sets the point stride in
-            ' ProcessBinaryData and the ring-buffer arithmetic. Changing which channels are
-            ' enabled and then reading it while running changes that stride mid-stream.
-            _channelsEnabled = 0
+            ' ProcessBinaryData and the ring-buffer arithmetic, but only while not acquiring, so
+            ' the stride never changes mid-stream.
+            Dim enabled As Integer = 0
             For i As Integer = 0 To 16
                 If Channels.Item(i).Enabled Then
-                    _channelsEnabled += 1
+                    enabled += 1
                 End If
             Next
-            Return _channelsEnabled
+            If Not _acquiring Then _channelsEnabled = enabled
+            Return enabled
         End Get
     End Property
 
@@ -345,9 +345,10 @@ Public Class DI718Bx
             Dim response = ""
             Dim duration As Stopwatch = New Stopwatch
             duration.Start()
-            ' Blocks until the device echoes S1. A byte that stops response from being a prefix of
-            ' "S1" clears what was collected: "x" is dropped, then "S" and "S1" match.
-            While (Not startConfirmed)
+            ' Waits up to 10 s for the device to echo S1, and fails without it. A byte that stops
+            ' response from being a prefix of "S1" clears what was collected: "x" is dropped, then
+            ' "S" and "S1" match.
+            While (Not startConfirmed) And duration.ElapsedMilliseconds < 10000
                 Thread.Sleep(5)
                 If (CType(_Connection, IConnectionIO).Available > 0) Then
                     Dim ch1 As Integer = CType(_Connection, IConnectionIO).Read(buffer1, 0, 1)
@@ -362,6 +363,7 @@ Public Class DI718Bx
                     Next
                 End If
             End While
+            If Not startConfirmed Then Return StartResultCode.GeneralFailure
             ' Until this flag is set, OnNewData does nothing, so bytes arriving during setup stay
             ' unread in the connection.
             _acquiring = True
@@ -473,8 +475,8 @@ Public Class DI718Bx
             CType(_Connection, IConnectionIO).Write(commandBytes, 0, Len(command))
             Dim watch As Stopwatch = New Stopwatch
             watch.Start()
-            ' No time limit: this waits until at least 12 bytes arrive.
-            While CType(_Connection, IConnectionIO).Available < 12
+            ' This waits up to 10 s for at least 12 bytes.
+            While CType(_Connection, IConnectionIO).Available < 12 And watch.ElapsedMilliseconds < 10000
                 Thread.Sleep(10)
             End While
             watch.Stop()
@@ -851,7 +853,7 @@ Public Class DI718Bx
             End If
             Dim duration As Stopwatch = New Stopwatch
             ' X2 is only a minimum width: 140 gives "8C", but 300 gives "12C".
-            Dim command = ChrW(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            Dim command = ChrW(0) & "X" & CInt(_ClockDivider(0)).ToString("X2")
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             duration.Start()
 
@@ -895,7 +897,7 @@ Public Class DI718Bx
                 CType(_Connection, IConnectionIO).Read(flushedBytes, 0, bytesAvailable)
             End If
             Dim duration As Stopwatch = New Stopwatch
-            Dim command = ChrW(0) & "X" & CInt(_ClockDivider(1)).ToString("X2")
+            Dim command = ChrW(0) & "X" & CInt(_ClockDivider(0)).ToString("X2")
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             duration.Start()
 
@@ -1006,7 +1008,7 @@ Public Class DI718Bx
                                 ' dropping the oldest sample instead of reporting an empty buffer.
                                 If analogChan._TailIndex = analogChan._HeadIndex Then
                                     analogChan._TailIndex += 1
-                                    If analogChan._TailIndex >= _DataBuffer.Length Then analogChan._TailIndex = 0
+                                    If analogChan._TailIndex >= 1000000 Then analogChan._TailIndex = 0
                                 End If
                                 pointIndex = Interlocked.Increment(pointIndex)
                                 ' Each pass over the end of the interleaved buffer increments the
@@ -1048,7 +1050,7 @@ Public Class DI718Bx
                                 digitalChan._HeadIndex = temp
                                 If digitalChan._TailIndex = digitalChan._HeadIndex Then
                                     digitalChan._TailIndex += 1
-                                    If digitalChan._TailIndex >= _DataBuffer.Length Then digitalChan._TailIndex = 0
+                                    If digitalChan._TailIndex >= 1000000 Then digitalChan._TailIndex = 0
                                 End If
                                 pointIndex = Interlocked.Increment(pointIndex)
                                 If pointIndex >= _DataBuffer.Length Then
@@ -1197,6 +1199,7 @@ Public Class DI718Bx
                     ' The sample divider is capped at 32767; very low rates therefore cannot be
                     ' matched and leave a larger error.
                     If sampleRateDivider > 32767 Then sampleRateDivider = 32767
+                    If sampleRateDivider < 0 Then sampleRateDivider = 0
 
                     ' Compute the sample rate.
                     actualRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + sampleRateDivider) * (scanRateDivider + 1))
@@ -1223,6 +1226,7 @@ Public Class DI718Bx
                     ' Compute the sample rate divider for this scan rate divider.
                     sampleRateDivider = Math.Round((_BaseClockFrequency / _SampleRate / (scanRateDivider + 1)) - (_channelsEnabled + _StorageEnabled))
                     If sampleRateDivider > 32767 Then sampleRateDivider = 32767
+                    If sampleRateDivider < 0 Then sampleRateDivider = 0
 
                     ' Compute the sample rate.
                     actualRate = _BaseClockFrequency / ((_channelsEnabled + _StorageEnabled + sampleRateDivider) * (scanRateDivider + 1))

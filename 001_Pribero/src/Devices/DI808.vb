@@ -73,7 +73,7 @@ Namespace Devices
 
         Public Sub New()
 
-            _Connection = New UsbConnection(GetType(DI808))
+            Connection = New UsbConnection(GetType(DI808))
             _scanList = New List(Of IChannel)
 
             Array.Clear(_Channels, 0, _Channels.Count)
@@ -378,6 +378,7 @@ Namespace Devices
                 Dim c2 As IIn
                 For Each c2 In Channels
                     If c2.Enabled Then
+                        a = 0
                         While a < scans
                             a = c2.Available()
                         End While
@@ -517,9 +518,9 @@ Namespace Devices
             AF = tempAF
             If AF = 0 Then
                 ' SF has a floor of 3 when AF is 0, which caps this formula at 8000 / 4 = 2000 Hz.
-                ' SF below 16 turns Sinc4 on.
+                ' SF below 16 turns Sinc4 on, and 16 or more turns it off.
                 If SF < 3 Then SF = 3
-                If SF < 16 Then Sinc4 = 1
+                If SF < 16 Then Sinc4 = 1 Else Sinc4 = 0
                 ' The return value is the rate the chosen settings actually give, which can differ
                 ' from the request.
                 Return (8000 / (SF + 1))
@@ -841,7 +842,7 @@ Namespace Devices
                                 ' oldest unread scan of that channel is dropped.
                                 If CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex = CType(_Channels(channel), DI808AnalogVoltageIn)._headIndex Then
                                     CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex += 1
-                                    If CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex = 0  ' circle back if needed
+                                    If CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex >= 1000000 Then CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex = 0  ' circle back if needed
                                 End If
 
                                 '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
@@ -857,11 +858,7 @@ Namespace Devices
                                 If headIndex >= _DataBuffer.Length Then
                                     headIndex = 0 ' circle back to beginning of the array
                                     _currentWrapCount = Interlocked.Increment(_currentWrapCount)
-                                    Interlocked.Exchange(CType(ch0, DI808AnalogVoltageIn)._currentWrapCount, _currentWrapCount)
-                                    CType(ch1, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch2, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch3, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch4, DI808DigitalIn)._currentWrapCount = _currentWrapCount
+                                    CopyWrapCountToChannels()
                                 End If
                             ElseIf TypeOf _Channels(channel) Is DI808ThermocoupleIn Then
                                 ' Thermocouple samples use the same 14-bit packing and the same
@@ -873,7 +870,7 @@ Namespace Devices
                                 CType(_Channels(channel), DI808ThermocoupleIn)._headIndex = localHI
                                 If CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex = CType(_Channels(channel), DI808ThermocoupleIn)._headIndex Then
                                     CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex += 1
-                                    If CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex >= _DataBuffer.Length Then CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex = 0  ' circle back if needed
+                                    If CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex >= 1000000 Then CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex = 0  ' circle back if needed
                                 End If
 
                                 '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
@@ -889,11 +886,7 @@ Namespace Devices
                                 If headIndex >= _DataBuffer.Length Then
                                     headIndex = 0 ' circle back to beginning of the array
                                     _currentWrapCount = Interlocked.Increment(_currentWrapCount)
-                                    Interlocked.Exchange(CType(ch0, DI808ThermocoupleIn)._currentWrapCount, _currentWrapCount)
-                                    CType(ch1, DI808ThermocoupleIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch2, DI808ThermocoupleIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch3, DI808ThermocoupleIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch4, DI808DigitalIn)._currentWrapCount = _currentWrapCount
+                                    CopyWrapCountToChannels()
                                 End If
 
                             ElseIf TypeOf _Channels(channel) Is DI808DigitalIn Then
@@ -902,10 +895,10 @@ Namespace Devices
                                 ' value is 0..3.
                                 _DataBuffer(headIndex) = CShort(((data(i + 1) And &H2) Or ((data(i) And &H80) >> 7)))
                                 CType(_Channels(channel), DI808DigitalIn)._channelBuffer(headIndex \ ScanCount) = _DataBuffer(headIndex)
-                                CType(_Channels(channel), DI808DigitalIn)._headIndex = (headIndex \ ScanCount + 1)
+                                CType(_Channels(channel), DI808DigitalIn)._headIndex = (headIndex \ ScanCount + 1) Mod 1000000
                                 If CType(_Channels(channel), DI808DigitalIn)._tailIndex = CType(_Channels(channel), DI808DigitalIn)._headIndex Then
                                     CType(_Channels(channel), DI808DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(channel), DI808DigitalIn)._tailIndex >= _DataBuffer.Length Then CType(_Channels(channel), DI808DigitalIn)._tailIndex = 0  ' circle back if needed
+                                    If CType(_Channels(channel), DI808DigitalIn)._tailIndex >= 1000000 Then CType(_Channels(channel), DI808DigitalIn)._tailIndex = 0  ' circle back if needed
                                 End If
 
                                 '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
@@ -921,11 +914,7 @@ Namespace Devices
                                 If headIndex >= _DataBuffer.Length Then
                                     headIndex = 0 ' circle back to beginning of the array
                                     _currentWrapCount += 1
-                                    CType(ch0, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch1, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch2, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch3, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                                    CType(ch4, DI808DigitalIn)._currentWrapCount = _currentWrapCount
+                                    CopyWrapCountToChannels()
                                 End If
                             Else
                                 Throw New NotImplementedException
@@ -943,11 +932,7 @@ Namespace Devices
                         If headIndex >= _DataBuffer.Length Then
                             headIndex = 0 ' circle back to beginning of the array
                             _currentWrapCount += 1
-                            CType(ch0, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                            CType(ch1, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                            CType(ch2, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                            CType(ch3, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
-                            CType(ch4, DI808DigitalIn)._currentWrapCount = _currentWrapCount
+                            CopyWrapCountToChannels()
                         End If
 
                         '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
@@ -986,6 +971,18 @@ Namespace Devices
                 Return (-1)
             End Try
         End Function
+
+        ''' <summary>
+        ''' Gives every channel, whatever its kind, the wrap count of the interleaved buffer, whose
+        ''' wrap is also the wrap of each channel's ring.
+        ''' </summary>
+        Private Sub CopyWrapCountToChannels()
+            For Each channel As IChannel In _Channels
+                If TypeOf channel Is DI808AnalogVoltageIn Then CType(channel, DI808AnalogVoltageIn)._currentWrapCount = _currentWrapCount
+                If TypeOf channel Is DI808ThermocoupleIn Then CType(channel, DI808ThermocoupleIn)._currentWrapCount = _currentWrapCount
+                If TypeOf channel Is DI808DigitalIn Then CType(channel, DI808DigitalIn)._currentWrapCount = _currentWrapCount
+            Next
+        End Sub
         Private Function SetUpScanList() As Integer
             Dim channelKey As Integer
             _scanList.Clear()

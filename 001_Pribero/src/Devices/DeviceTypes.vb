@@ -38,7 +38,7 @@ Namespace Devices
         Private _serialNumber As String
 
         Public Sub New()
-            _Connection = New Connections.UsbConnection(Me.GetType)
+            Connection = New Connections.UsbConnection(Me.GetType)
             _scanList = New List(Of IChannel)
             Array.Clear(_Channels, 0, _Channels.Count)
             ch0 = New Channels.DI145AnalogVoltageIn(Me)
@@ -281,10 +281,10 @@ Namespace Devices
             replyTimer = New System.Diagnostics.Stopwatch()
             replyTimer.Start()
 
-            ' Blocks until the unit echoes "start" plus carriage return exactly. Bytes are read
-            ' one at a time, and the partial echo is cleared whenever it stops being a prefix of
-            ' the command. The loop ends only on a full match.
-            While Not status
+            ' Waits up to 10 s for the unit to echo "start" plus carriage return exactly. Bytes are
+            ' read one at a time, and the partial echo is cleared whenever it stops being a prefix
+            ' of the command. Without the echo the start has failed.
+            While Not status And replyTimer.ElapsedMilliseconds < 10000
                 System.Threading.Thread.Sleep(5)
 
                 If _Connection.Available > 0 Then
@@ -304,6 +304,7 @@ Namespace Devices
 
                 End If
             End While
+            If Not status Then Return StartResultCode.GeneralFailure
 
             ' Only from here does OnNewData decode, so the echo bytes read above are never taken
             ' as samples.
@@ -638,7 +639,7 @@ Namespace Devices
                                 ' Advance the channel tail when it has been reached by the head
                                 If DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex = DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._headIndex Then
                                     DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex >= _DataBuffer.Length Then
+                                    If DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex >= 1000000 Then
                                         DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -664,10 +665,10 @@ Namespace Devices
                                 ' give 30 Or 1 = 31.
                                 _DataBuffer(dataIndex) = CType(rxBytes(i + 1) And 30 Or (rxBytes(i) And 128) >> 7, Int16)
                                 DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._channelBuffer(dataIndex \ _channelsEnabled) = _DataBuffer(dataIndex)
-                                DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._headIndex = (dataIndex \ _channelsEnabled) + 1
+                                DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._headIndex = ((dataIndex \ _channelsEnabled) + 1) Mod 1000000
                                 If DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex = DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._headIndex Then
                                     DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex >= _DataBuffer.Length Then
+                                    If DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex >= 1000000 Then
                                         DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex = 0
                                     End If
 
@@ -818,8 +819,9 @@ Namespace Devices
             ' Wait until the reply has arrived
             Dim replyTimer As New System.Diagnostics.Stopwatch()
             replyTimer.Start()
-            ' Waits for at least 12 bytes; ReadExisting then takes whatever has arrived by then.
-            While _Connection._SerialPort.BytesToRead < 12
+            ' Waits up to 10 s for at least 12 bytes; ReadExisting then takes whatever has arrived
+            ' by then.
+            While _Connection._SerialPort.BytesToRead < 12 And replyTimer.ElapsedMilliseconds < 10000
                 Thread.Sleep(10)
             End While
             replyTimer.Stop()
