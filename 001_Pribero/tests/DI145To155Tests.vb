@@ -3,7 +3,10 @@ Public Class DI145To155Tests
     <Fact>
     Public Sub DI145AcquiresAnalogAndDigitalInputs()
         Using standIn As StandIn = StandIn.OnPty("DI-145", "SN145001", 1000, -300, 21)
-            Dim device As DI145 = standIn.Attach(New DI145())
+            ' The connection the device makes itself, given the port, decodes as an assigned one does.
+            Dim device As New DI145()
+            DirectCast(device.Connection, UsbConnection).Port = standIn.Path
+            Assert.Equal(StartResultCode.Success, device.Connect())
             Assert.Equal("SN145001", device.SerialNumber)
             device.Channels(0).Enabled = True
             device.Channels(1).Enabled = True
@@ -18,6 +21,7 @@ Public Class DI145To155Tests
             analog.GetData(own, 0, 1)
             Assert.Equal(-300 * 20 / 4096, analog.ConvertToVolts(Of Short, Double)(own)(0), 9)
             device.Stop()
+            device.Disconnect()
         End Using
     End Sub
 
@@ -103,6 +107,27 @@ Public Class DI145To155Tests
         connection.Read(bytes, 0, bytes.Length)
         Return Text.Encoding.ASCII.GetString(bytes)
     End Function
+
+    ''' <summary>
+    ''' A unit that echoes nothing and answers the serial-number query with 11 bytes (as the DI-245
+    ''' stand-in does): the serial number comes back empty and Start fails, each after its wait.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(DI145))>
+    <InlineData(GetType(DI149))>
+    <InlineData(GetType(DI155))>
+    Public Sub SerialNumberAndStartEndWhenTheUnitDoesNotAnswer(ByVal model As Type)
+        Using standIn As StandIn = StandIn.OnPty("DI-245", "SN000001")
+            Dim device As IDevice = standIn.Attach(Of IDevice)(Activator.CreateInstance(model))
+            Dim serial = Threading.Tasks.Task.Run(Function() device.SerialNumber)
+            Assert.True(serial.Wait(30000), "SerialNumber did not end")
+            Assert.Equal("", serial.Result)
+            device.Channels(0).Enabled = True
+            Dim start = Threading.Tasks.Task.Run(Function() device.Start())
+            Assert.True(start.Wait(30000), "Start did not end")
+            Assert.Equal(StartResultCode.GeneralFailure, start.Result)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub ChannelTypesAreFixedAndDescriptionIsKept()

@@ -71,9 +71,11 @@ Public Class DI245Tests
         Assert.Equal(-210, thermocouple.InputRange.Minimum)
     End Sub
 
-    <Fact>
-    Public Sub DeriveSampleRateClearsSinc4AtLowRates()
-        Dim device As New DI245()
+    <Theory>
+    <InlineData(GetType(DI245))>
+    <InlineData(GetType(DI808))>
+    Public Sub DeriveSampleRateClearsSinc4AtLowRates(ByVal model As Type)
+        Dim device As Object = Activator.CreateInstance(model)
         Dim sf, af As Integer
         Dim sinc4 As Integer = 0
         device.DeriveSampleRate(1000, 1, sf, af, sinc4)

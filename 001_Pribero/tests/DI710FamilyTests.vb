@@ -42,6 +42,9 @@ Public Class DI710FamilyTests
             DirectCast(device.Channels(0), DI710AnalogVoltageIn).InputRange = Range(1)
             AcquireAndCheck(device, 2)
             Assert.Equal(StartResultCode.Success, device.DisConnect())
+            ' Once the connection's reading thread has ended, the same connection opens again.
+            Threading.Thread.Sleep(500)
+            Assert.Equal(StartResultCode.Success, device.Connect())
         End Using
     End Sub
 
@@ -50,6 +53,7 @@ Public Class DI710FamilyTests
         Using standIn As StandIn = StandIn.OnPty("DI-710", "SN710002", "cal=7000", 1000, -400, 77)
             Dim device As DI710 = standIn.Attach(New DI710())
             Assert.Equal("SN710002", device.SerialNumber)
+            Assert.Equal(38400, DirectCast(device.Connection, UsbConnection)._SerialPort.BaudRate)
             AcquireAndCheck(device, 20)
         End Using
     End Sub
@@ -126,6 +130,67 @@ Public Class DI710FamilyTests
         Dim fromChannel As List(Of Double) = device.BurstRateDivider
         Assert.Equal(14400 / ((1 + fromChannel(1)) * (fromChannel(0) + 1)), device.Channels(0).SampleRate, 6)
         Assert.True(fromChannel(0) < 13, "the search from 0 finds an exact pair below 13")
+    End Sub
+
+    ''' <summary>
+    ''' With two inputs, 57.3 Hz is nearest with a counter divider of -1; the search keeps to 0 and
+    ''' above.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(DI710))>
+    <InlineData(GetType(DI718))>
+    Public Sub ChannelRateSearchKeepsTheCounterDividerAtZeroOrAbove(ByVal model As Type)
+        Dim device As IDevice = Activator.CreateInstance(model)
+        device.Channels(0).Enabled = True
+        device.Channels(1).Enabled = True
+        device.Channels(0).SampleRate = 57.3
+        Assert.InRange(device.BurstRateDivider(1), 0, 32767)
+    End Sub
+
+    ''' <summary>
+    ''' A unit that takes the connection and never answers: Connect fails once the wait for the
+    ''' serial number is over.
+    ''' </summary>
+    <Theory>
+    <InlineData(GetType(DI710), 17131)>
+    <InlineData(GetType(DI161), 17132)>
+    <InlineData(GetType(DI718), 17133)>
+    <InlineData(GetType(DI718Bx), 17134)>
+    Public Sub ConnectFailsWhenTheUnitDoesNotAnswer(ByVal model As Type, ByVal port As Integer)
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, port)
+        listener.Start()
+        Dim device As Object = Activator.CreateInstance(model)
+        Dim connection As New TCPConnection(model)
+        connection.IPAddress = "127.0.0.1"
+        connection.Port = port
+        connection.ReadTimeout = 500
+        device.Connection = connection
+        Dim connect = Threading.Tasks.Task.Run(Function() CType(device.Connect(), StartResultCode))
+        Assert.True(connect.Wait(30000), "Connect did not end")
+        Assert.Equal(StartResultCode.GeneralFailure, connect.Result)
+        connection.Disconnect()
+        listener.Stop()
+    End Sub
+
+    ''' <summary>
+    ''' A host whose one place in its queue of connections is taken leaves the next connection
+    ''' waiting: each attempt is given up at the read timeout.
+    ''' </summary>
+    <Fact>
+    Public Sub TcpConnectGivesUpEachAttemptAtItsWait()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 17135)
+        listener.Start(0)
+        Using queued As New Net.Sockets.TcpClient("127.0.0.1", 17135)
+            Dim connection As New TCPConnection(GetType(DI710))
+            connection.IPAddress = "127.0.0.1"
+            connection.Port = 17135
+            connection.ReadTimeout = 200
+            Dim connect = Threading.Tasks.Task.Run(Sub() connection.Connect())
+            Assert.True(connect.Wait(10000), "Connect did not end")
+            Assert.False(connection.IsConnected)
+            connection.Disconnect()
+        End Using
+        listener.Stop()
     End Sub
 
     <Fact>

@@ -3,7 +3,10 @@ Public Class DI808Tests
     <Fact>
     Public Sub AcquiresAnalogThermocoupleAndDigitalInputs()
         Using standIn As StandIn = StandIn.OnPty("DI-808", "SN808001", 1000, -500, 3)
-            Dim device As DI808 = standIn.Attach(New DI808())
+            ' The connection the device makes itself, given the port, decodes as an assigned one does.
+            Dim device As New DI808()
+            DirectCast(device.Connection, UsbConnection).Port = standIn.Path
+            Assert.Equal(StartResultCode.Success, device.Connect())
             Dim analog As DI808AnalogVoltageIn = device.Channels(0)
             Dim range As New Range(Of Double)
             range.Minimum = -10

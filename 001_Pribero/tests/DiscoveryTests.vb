@@ -46,3 +46,33 @@ Public Class DiscoveryTests
     End Sub
 
 End Class
+
+''' <summary>
+''' Ethernet discovery of an instrument at 127.0.0.4 that answers the identification request and
+''' never the request for its model.
+''' </summary>
+Public Class DiscoveryOfAnUnnamedInstrumentTests
+
+    <Fact>
+    Public Sub DiscoveryEndsWithoutIt()
+        Pribero.My.MySettings.Default("DiscoveryBroadcastAddress") = "127.0.0.1"
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Parse("127.0.0.4"), 10001)
+        listener.Start()
+        Dim instrument = Threading.Tasks.Task.Run(
+            Sub()
+                Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                    Dim request(2) As Byte
+                    client.GetStream.Read(request, 0, request.Length)
+                    client.GetStream.Write(Text.Encoding.ASCII.GetBytes("A0PRIBERO"))
+                    Threading.Thread.Sleep(15000)
+                End Using
+            End Sub)
+        Using responder As StandIn = StandIn.Responder("127.0.0.4=00:80:A3:00:00:04")
+            Dim found = Threading.Tasks.Task.Run(Function() Discovery.DiscoverAll())
+            Assert.True(found.Wait(30000), "discovery did not end")
+            Assert.Empty(found.Result)
+        End Using
+        listener.Stop()
+    End Sub
+
+End Class

@@ -297,7 +297,6 @@ Partial Public Class DI155
             For Each ch As Channels.IChannel In Me.Channels
                 If GetType(Channels.IIn).IsAssignableFrom(ch.GetType) AndAlso ch.Enabled Then
                     ' Spins without sleeping while available is below scans, and holds no lock.
-                    available = 0
                     While available < scans
                         available = CType(ch, Channels.IIn).Available
                     End While

@@ -378,7 +378,6 @@ Namespace Devices
                 Dim c2 As IIn
                 For Each c2 In Channels
                     If c2.Enabled Then
-                        a = 0
                         While a < scans
                             a = c2.Available()
                         End While
