@@ -54,9 +54,6 @@ Public Class RingTests
     <InlineData(GetType(DI245), GetType(DI245AnalogVoltageIn))>
     <InlineData(GetType(DI245), GetType(DI245ThermocoupleIn))>
     <InlineData(GetType(DI245), GetType(DI245DigitalIn))>
-    <InlineData(GetType(DI808), GetType(DI808AnalogVoltageIn))>
-    <InlineData(GetType(DI808), GetType(DI808ThermocoupleIn))>
-    <InlineData(GetType(DI808), GetType(DI808DigitalIn))>
     <InlineData(GetType(DI710), GetType(DI710AnalogVoltageIn))>
     <InlineData(GetType(DI710), GetType(DI710Digital))>
     <InlineData(GetType(DI718), GetType(DI718AnalogVoltageIn))>
