@@ -1,4 +1,3 @@
-Imports Pribero.Common
 Imports Pribero.Devices
 Imports Pribero.Connections
 

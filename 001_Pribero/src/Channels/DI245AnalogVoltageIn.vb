@@ -1,5 +1,4 @@
 Imports Pribero.Devices
-Imports Pribero.Common
 Namespace Channels
 ''' <summary>
 ''' Analog voltage input channel. Samples are Int16 values in a circular buffer of 1,000,000 points.

@@ -1,5 +1,4 @@
 Imports Pribero.Devices
-Imports Pribero.Common
 Namespace Channels
 ''' <summary>
 ''' Thermocouple input channel. Type selects the temperature range and gain index. Samples use the

@@ -1,6 +1,5 @@
 Imports System.IO.Ports
 Imports Pribero.Channels
-Imports PribeRo.Common
 Imports System.Threading
 
 Namespace Devices

@@ -3,7 +3,6 @@ Imports System.IO.Ports
 Imports Pribero.Devices
 Imports Pribero.Connections
 Imports Pribero.Channels
-Imports Pribero.Common
 
 Namespace Devices
     Public Class DI808
