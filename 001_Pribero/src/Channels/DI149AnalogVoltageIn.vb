@@ -286,7 +286,6 @@ Namespace Channels
 
                 Return -1
             Catch ex As Exception
-                Dim msg As String = ex.Message
                 Return -1
             End Try
         End Function

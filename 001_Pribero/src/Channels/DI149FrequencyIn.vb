@@ -82,11 +82,6 @@ Namespace Channels
 
             Dim i10000, i5000, i2000, i1000, i500, i200, i100, i50, i20, i10, i5 As Range(Of Double)
 
-            Dim zeroTopception As New Range(Of Double)
-            zeroTopception.Maximum = 0
-            zeroTopception.Minimum = 0
-
-
             ' Entries run from the widest maximum down, and every minimum is 0. GetIputRange keeps
             ' the earlier entry on a tie, so this order decides which range wins.
             i10000 = New Range(Of Double)
@@ -377,7 +372,6 @@ Namespace Channels
 
                 Return -1
             Catch ex As Exception
-                Dim msg As String = ex.Message
                 Return -1
             End Try
         End Function

@@ -342,7 +342,6 @@ Namespace Channels
                 'Invalid case return -1
 
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return -1
             End Try
             Return -1

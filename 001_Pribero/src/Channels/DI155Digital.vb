@@ -166,7 +166,6 @@ Public Class DI155DigitalIn
         End Get
     End Property
     Public Function GetData(Of T)(buffer() As T, offset As Integer, size As Integer) As Integer Implements IIn.GetData
-        Dim _srcIndex As Integer
         Dim _dstIndex As Integer
 
         Dim _samplesCopied As Integer
@@ -306,7 +305,6 @@ Public Class DI155DigitalIn
             End If
 
         Catch ex As Exception
-            Dim msg As String = ex.Message
             Return -1
         End Try
 

@@ -180,19 +180,12 @@ Public Class DI718AnalogVoltageIn
                 SyncLock _Device
                     availablePoints = CalculateAvailablePoints()
                 End SyncLock
-                If (availablePoints < 0) Then
-                    Dim foo As Integer = 0
-                ElseIf (availablePoints = 0) Then
-                    Dim foo As Integer = 0
-                Else
+                If (availablePoints > 0) Then
                     SyncLock _Device 'Shared Lock to prevent SBS
                         ' Copy no more than the caller still needs, nor more than is waiting.
                         If (availablePoints > remaining) Then
                             region1 = remaining
                         Else : region1 = availablePoints
-                        End If
-                        If (region1 < 0) Then
-                            Dim foo As Integer = 0
                         End If
                         ' get all the samples in region 1.
                         ' Two steps are required. 
@@ -204,9 +197,6 @@ Public Class DI718AnalogVoltageIn
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, localOffset, firstPortion)
                             localOffset = localOffset + firstPortion
                             Dim secondportion As Integer = region1 - firstPortion
-                            If (secondportion <= 0) Then
-                                Dim foo As Integer = 0
-                            End If
 
                             Array.Copy(_ChannelBuffer, 0, buffer, localOffset, secondportion)
                             localOffset = localOffset + secondportion

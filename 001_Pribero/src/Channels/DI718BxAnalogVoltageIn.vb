@@ -452,13 +452,11 @@ Namespace Channels
                 Dim difference As Double
                 Dim divider1 As Integer = 0 'clock divider1 [0..255]
                 Dim divider2 As Integer = 0 'clock divider2 [0..32767]
-                Dim minimumDiff As Double = 0
                 Dim lowestDiff As Double = 0
                 lowestDiff = _Device._BaseClockFrequency 'used to find the lowest difference from requested rate
                 Dim newSampleRate As Double = 0.0
                 Dim bestDivider1 As Integer = 0
                 Dim bestDivider2 As Integer = 0
-                Dim actualSampleRate As Double = 0.0
                 'Connect the clock, the number of channels and the interpacket gap time to recalculate the clock dividers
                 'the 718 takes 2 clock cycles to load each packet into storage, this gives a minimum combined divider pair value of 
                 'the highest resulution available.

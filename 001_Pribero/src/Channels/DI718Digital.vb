@@ -149,18 +149,11 @@ Public Class DI718Digital
                 SyncLock _Device
                     availablePoints = CalculateAvailablePoints()
                 End SyncLock
-                If (availablePoints < 0) Then
-                    Dim foo As Integer = 0
-                ElseIf (availablePoints = 0) Then
-                    Dim foo As Integer = 0
-                Else
+                If (availablePoints > 0) Then
                     SyncLock _Device 'Shared Lock to prevent SBS
                         If (availablePoints > remaining) Then
                             region1 = remaining
                         Else : region1 = availablePoints
-                        End If
-                        If (region1 < 0) Then
-                            Dim foo As Integer = 0
                         End If
                         ' get all the samples in region 1.
                         ' Two steps are required. 
@@ -171,9 +164,6 @@ Public Class DI718Digital
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, localOffset, firstPortion)
                             localOffset = localOffset + firstPortion
                             Dim secondportion As Integer = region1 - firstPortion
-                            If (secondportion <= 0) Then
-                                Dim foo As Integer = 0
-                            End If
 
                             Array.Copy(_ChannelBuffer, 0, buffer, localOffset, secondportion)
                             localOffset = localOffset + secondportion

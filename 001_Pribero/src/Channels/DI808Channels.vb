@@ -877,7 +877,6 @@ Public Class DI808ThermocoupleIn
         Dim availablePoints As Integer = 0
         Dim currentOffest As Integer = offset
         Dim nextSizeToCopy As Integer
-        Dim result As Integer
         Try
             While remaining > 0
                 SyncLock _Device

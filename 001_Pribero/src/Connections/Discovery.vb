@@ -393,7 +393,6 @@ Public NotInheritable Class Discovery
                 End If
             End While
         Catch ex As Exception
-            Dim strError = ex.Message
         End Try
 
     End Sub

@@ -339,14 +339,10 @@ Namespace Devices
                 Dim bufferIndex As Integer = offset
 
                 Dim channel As Channels.IIn
-                Dim scan As Integer
                 Dim channelDataQueue As Queue(Of Int16)
                 Dim bufferAdv As Integer
 
-                Dim requestScans As Integer = scans
-                Dim dataAvailable As Integer = 0
                 Dim scansAvailable As Integer = 0
-                Dim maxChannels As Integer = 0
 
                 'Create channel data buffers
                 Dim channelData As New List(Of Queue(Of Int16))
@@ -370,7 +366,6 @@ Namespace Devices
                     End If
                 Next
 
-                Dim i As Integer
                 'Build interleaved data output
                 For bufferAdv = 0 To scans - 1
                     For chan = 0 To _channelsEnabled - 1
@@ -549,15 +544,10 @@ Namespace Devices
             Dim bytesRemaining As Integer         'Used for buffer fill to end of buffer
             Dim bytesBuffered As Integer
             Dim dataScansAvailable As Integer
-            Dim digEnabled As Boolean = _Channels(4).Enabled
-            Dim digChanNum As Int16 = 0
             Dim channelNum As Integer = 0
-            Dim indexName As String
             Dim dataIndex As Integer
-            Dim initialHead As Integer
             Dim rxBytes() As Byte
             Dim i As Integer = 0
-            Dim j As Integer = 0
 
             If _channelsEnabled > 0 Then
                 ' Every sample is two bytes, so only whole scans are taken and any partial scan

@@ -336,7 +336,6 @@ Namespace Devices
                         Dim rawDataBuffers As List(Of Queue(Of Int16))
                         Dim rawBuffer() As Int16
                         Dim index As Integer
-                        Dim exception As Exception
 
                         Try
                                 indexWrapCounter = 0
@@ -422,7 +421,7 @@ Namespace Devices
                         If Me._acquiring = True Then
 
                                 ' process data here
-                                Dim actual As Integer = Me.ProcessBinaryData()
+                                Me.ProcessBinaryData()
 
                         End If
 
@@ -464,7 +463,6 @@ Namespace Devices
                 Private Function DeriveChannelCounter(ByVal _SampleRate As Double) As Integer
 
                         Dim baseClock As Double
-                        Dim baseFrequency As Double
 
                         ' This recounts enabled channels across all 12 slots, including output
                         ' channel 11. SetUpScanList skips channel 11, so the two counts can
@@ -656,19 +654,12 @@ Namespace Devices
                 ''' <remarks></remarks>
                 Private Function ProcessAscData() As Integer
 
-                        Dim timer As Stopwatch
-                        Dim count As Integer
-                        Dim offset As Integer
                         Dim bytesToRead As Integer
-                        Dim Adata As Char
-                        Dim parseBuffer As Byte()
                         Dim receiveBuffer As Byte()
-                        Dim pauseAt As Integer
                         Dim str() As String
                         Dim MaxScansAvailable As Integer
                         Dim scanData As String
                         Dim scanCount As Integer
-                        Dim eventCounter As Integer
                         Dim newAscData As NewDataEventArgs = New NewDataEventArgs
                         Dim gapInfo As GapEventArgs = New GapEventArgs
 

@@ -159,7 +159,7 @@ Partial Public Class DI155
         Dim oneByte() As Byte
         ' Also recounts _channelsEnabled over all eight slots; SetUpScanList then replaces that
         ' count with the number of enabled inputs.
-        Dim derivedRate As Double = DeriveSampleRate(_SampleRate)
+        DeriveSampleRate(_SampleRate)
         If Not _Connection.IsConnected Then
             _Connection.Connect()
         End If
@@ -767,7 +767,6 @@ Partial Public Class DI155
             End If
             Return -1
         Catch ex As Exception
-            Dim m As String = ex.Message
             Return -1
         End Try
     End Function

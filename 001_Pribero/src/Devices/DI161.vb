@@ -202,10 +202,7 @@ Namespace Devices
                 numberOfScansToUnload = scans
                 Dim channelIndex As Integer = 0
                 Dim availableSamples As Integer = 0
-                Dim numberAvailable As Integer = 0
-                Dim channelNumber As Integer = 0
                 Dim currentPosition As Integer = offset
-                Dim scanIndex As Integer = 0
                 Dim iloop As Integer = 0
                 Dim shortBufferList As New List(Of Queue(Of Short))
                 For Each channel In Channels
@@ -345,7 +342,7 @@ Namespace Devices
 
                 ResetChannels()
                 _channelsEnabled = ChannelsEnabled
-                Dim actualSampleRate As Double = DeriveSampleRate(_SampleRate)
+                DeriveSampleRate(_SampleRate)
 
                 If _Connection.IsConnected = False Then
                     _Connection.Connect()
@@ -473,7 +470,7 @@ Namespace Devices
 
             ' Bytes arriving while not acquiring stay in the connection.
             If _acquiring Then
-                Dim dataBytes As Integer = ProcessBinaryData()
+                ProcessBinaryData()
 
             End If
 
@@ -1475,7 +1472,6 @@ Namespace Devices
                 End Select
 
             Catch ex As Exception
-                Dim _Message As String = ex.Message
                 Return -1
             End Try
 
@@ -1501,11 +1497,9 @@ Namespace Devices
                     Dim primaryDivider As Integer = 0
                     Dim storageDivider As Integer = 0
                     Dim minimumStorageDivider As Double = 0.0#
-                    Dim fitness As Double = 0.0#
                     ' The first candidate closer than the base frequency wins. If none is closer,
                     ' both dividers become 0.
                     Dim minimumFitness As Double = _BaseClockFrequency
-                    Dim maximumStorageDivider As Double = 0.0#
                     Dim fittestStorageDivider As Integer = 0
                     Dim fittestPrimaryDivider As Integer = 0
                     Dim candidateFitness As Double = 0.0#

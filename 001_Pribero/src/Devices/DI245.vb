@@ -326,14 +326,8 @@ Public Class DI245
     End Sub
     Public Function GetInterleavedData(Of T)(buffer() As T, ByVal offset As Integer, ByVal scans As Integer) As Integer Implements IDevice.GetInterleavedData
         Try
-            Dim WriteToBufferBuffer As Integer = 0
             Dim BytesRead As Integer = 0
-            Dim ScansRead As Integer
-            Dim ScansRetreived As Integer = 0
             Dim scansAvailable As Integer = 0
-            Dim BytesPerChannel As Integer = 0
-            Dim requestedScans As Integer = scans
-            Dim startChannel As Integer = 0
             Dim currentChannel As Integer = offset
             Dim channelIndex As Integer = 0
             Dim Scan As Integer
@@ -559,7 +553,6 @@ Public Class DI245
                     Return -1
             End Select
         Catch ex As Exception
-            Dim desc As String = ex.Message
             Return -1
         End Try
     End Function
@@ -617,7 +610,6 @@ Public Class DI245
     Private Function ResetChannels() As Integer
         Try
             _scanList.Clear()
-            Dim countHead As Integer = 0
             For Each Channel As IChannel In _Channels
                 If TypeOf Channel Is DI245AnalogVoltageIn Then
                     DirectCast(Channel, DI245AnalogVoltageIn)._headIndex = 0
@@ -649,7 +641,6 @@ Public Class DI245
         Dim InputMaxVoltage As Double
         Dim InputMinVoltage As Double
         Dim slope As Double
-        Dim offset As Double
         For Each Channel As IChannel In scanList
             If GetType(IAnalogVoltage).IsAssignableFrom(Channel.GetType) = True Then
                 InputMaxVoltage = DirectCast(Channel, DI245AnalogVoltageIn).InputRange.Maximum
@@ -677,7 +668,6 @@ Public Class DI245
         Dim DIEnabled As Boolean
         Dim ChannelsEnabled As Integer
         Dim currentReadIndex As Integer
-        Dim NumDigitalCh As Integer = 0
         Dim Value As Short = 0
         DIEnabled = _Channels(4).Enabled
         If DIEnabled Then
@@ -693,7 +683,6 @@ Public Class DI245
         Dim rawData() As Byte
         Dim bufferLeft As Integer
         Dim subIndex As Integer = 0
-        Dim scanIndex As Integer = 0
         Dim channelNum As Integer = 0
         Dim tempIndex As Integer
         ' Only whole scans are consumed, at two bytes per sample, and bytesReadable counts samples

@@ -223,11 +223,9 @@ Public Class DI710
         Try
             Dim channelData As List(Of Queue(Of Int16))
             Dim dataRead As Int16()
-            Dim scansAvailable As Integer = 0
             Dim chan As IIn
             Dim i, j, k As Integer
             Dim scansRead As Integer = 0
-            Dim numberOfScansObtainedFromDigitalChannels As Integer = 0
             Dim returnScans As Integer
 
             'enqueue each channel's data in a list - List(i)
@@ -362,7 +360,7 @@ Public Class DI710
             ResetChannels()
 
             _channelsEnabled = ChannelsEnabled
-            Dim derivedSampleRate As Double = DeriveSampleRate(_SampleRate)
+            DeriveSampleRate(_SampleRate)
 
             'make sure the device is connected and the message buffer is read
             'before sending additional messages.
@@ -373,8 +371,7 @@ Public Class DI710
                 'read any existing data and chuck it
                 Dim messageLength As Integer = DirectCast(_Connection, IConnectionIO).Available
                 Dim messageBuffer(0 To messageLength - 1) As Byte
-                Dim bytesRead As Integer = DirectCast(_Connection, IConnectionIO).Read(messageBuffer, 0, messageLength)
-                Dim tempStr As String = System.Text.Encoding.ASCII.GetString(messageBuffer)
+                DirectCast(_Connection, IConnectionIO).Read(messageBuffer, 0, messageLength)
             End If
 
             'get these values from the device:
@@ -475,7 +472,7 @@ Public Class DI710
         ' next run.
         If _acquiring Then
             'read data and process the data
-            Dim processCount As Integer = ProcessBinaryData()
+            ProcessBinaryData()
         End If
     End Sub
 
@@ -1267,7 +1264,6 @@ Public Class DI710
             'bad wrap condition - flag error
             Return -1
         Catch ex As Exception
-            Dim msg As String = ex.Message
             Return -1
         End Try
 

@@ -206,10 +206,7 @@ Namespace Devices
                                                 Implements IDevice.GetInterleavedData
             Try
                 Dim channelsRead As Integer = 0
-                Dim requestedScans As Integer = scans
-                Dim scansRead As Integer = 0
                 Dim scansAvailable As Integer = 0
-                Dim requestedChannels As Integer = 0
                 Dim i As Integer
                 Dim j As Integer = 0
                 Dim cnt As Integer = offset
@@ -365,7 +362,6 @@ Namespace Devices
                     Dim inBufferAvail As Int32 = DirectCast(_Connection, IConnectionIO).Available
                     Dim br(inBufferAvail - 1) As Byte
                     Dim inBufferCount As Int32 = DirectCast(_Connection, IConnectionIO).Read(br, 0, inBufferAvail)
-                    Dim asciiBuffer As String = System.Text.Encoding.ASCII.GetString(br)
                 End If
 
                 dataElements = GetCalConstants()
@@ -585,7 +581,7 @@ Namespace Devices
                 Dim inBufferCntAvail As Int32 = DirectCast(_Connection, IConnectionIO).Available
                 If inBufferCntAvail > 0 Then
                     Dim buffer(inBufferCntAvail - 1) As Byte            'the (-1 is there to allow for 0 indexing
-                    Dim incnt As Int32 = DirectCast(_Connection, IConnectionIO).Read(buffer, 0, inBufferCntAvail)
+                    DirectCast(_Connection, IConnectionIO).Read(buffer, 0, inBufferCntAvail)
                 End If
 
                 Dim cmd As String
@@ -1051,7 +1047,6 @@ Namespace Devices
         Private Function ProcessBinaryData() As Integer
 
             Dim cntr As Int32 = 0
-            Dim scansRemaining As Int32 = 0
             Dim interleavedHeadIndex As Int32 = _headIndex
             Dim numElements As Int32 = 0
             Dim pos As Int32 = 0
@@ -1277,7 +1272,6 @@ Namespace Devices
 
             Dim isAvail, scanHt As Int32
             Dim storeDiv As Int32 = 0
-            Dim davail As Int32 = 0
             Dim tailHeadDelta As Int32 = 0
             Dim Result As Int32 = 0
             Dim chan As Int32 = 0

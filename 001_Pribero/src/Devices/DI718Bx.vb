@@ -147,7 +147,6 @@ Public Class DI718Bx
         Try
             Dim scansPerChunk As Integer = 0
             Dim scansPerChunkLeft As Integer = scans
-            Dim scansRead As Integer = 0
             Dim availableScans As Integer = 0
             Dim chunk1Points As Integer = 0
             Dim readSize As Integer = 0
@@ -163,7 +162,6 @@ Public Class DI718Bx
                 End SyncLock
                 If availableScans <= 0 Then
                     Thread.Sleep(50)
-                    Dim readyFlag = 0
                     loops += 1
                 Else
                     SyncLock Me
@@ -297,7 +295,7 @@ Public Class DI718Bx
             ' The enabled channels are counted first, so the dividers fit them. DeriveSampleRate
             ' also overwrites _SampleRate.
             _channelsEnabled = ChannelsEnabled
-            Dim derivedSampleRate As Double = DeriveSampleRate(_SampleRate)
+            DeriveSampleRate(_SampleRate)
             If Not _Connection.IsConnected Then
                 _Connection.Connect()
             End If
@@ -306,8 +304,7 @@ Public Class DI718Bx
             If CType(_Connection, IConnectionIO).Available > 0 Then 'clear existing Data
                 Dim bytesAvailable = CType(_Connection, IConnectionIO).Available
                 Dim bytesBuffer(bytesAvailable - 1) As Byte
-                Dim readCount As Integer = CType(_Connection, IConnectionIO).Read(bytesBuffer, 0, bytesAvailable)
-                Dim bufferAscii = System.Text.Encoding.ASCII.GetString(bytesBuffer)
+                CType(_Connection, IConnectionIO).Read(bytesBuffer, 0, bytesAvailable)
             End If
 
             Dim resultCode As Integer = 0
@@ -400,7 +397,7 @@ Public Class DI718Bx
 #Region " Events "
     Protected Overridable Sub OnNewData(ByVal sender As Object, ByVal e As System.EventArgs)
         If _acquiring Then
-            Dim dataGroupsStored As Integer = ProcessBinaryData()
+            ProcessBinaryData()
         End If
     End Sub
     Protected Overridable Sub OnGap(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -414,7 +411,6 @@ Public Class DI718Bx
     Private Function ResetChannels() As Integer
         Try
             _scanList.Clear()
-            Dim channelCounter = 0
             For Each channel In _Channels
                 If TypeOf (channel) Is DI718BxAnalogVoltageIn Then
                     CType(channel, DI718BxAnalogVoltageIn)._HeadIndex = 0
@@ -1158,7 +1154,6 @@ Public Class DI718Bx
                 End Select
             End If
         Catch ex As Exception
-            Dim msg = ex.Message
             Return -1
         End Try
     End Function
@@ -1178,9 +1173,7 @@ Public Class DI718Bx
             Dim scanRateDivider As Integer = 0
             Dim sampleRateDivider As Integer = 0
             Dim desiredScanRate As Double = 0
-            Dim bestActualRate As Double = 0
             Dim bestScanRateError As Double = _BaseClockFrequency
-            Dim actualScanRate As Double = 0
             Dim bestSampleRateDivider As Integer = 0
             Dim bestScanRateDivider As Integer = 0
             Dim absoluteScanRateError As Double = 0

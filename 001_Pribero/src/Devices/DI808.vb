@@ -360,13 +360,9 @@ Namespace Devices
                 Dim i As Integer
                 Dim j As Integer
                 Dim count As Integer = 0
-                Dim sensorCount As Integer = scans
-                Dim Nt As Integer = 0
                 Dim temp As Integer = 0
                 Dim c As Integer = 0
-                Dim tPos As Integer = 0
                 Dim index As Integer = offset
-                Dim span As Integer = 0
                 Dim a As Integer = 0
 
                 'if there is not enough data wait until there is
@@ -644,7 +640,6 @@ Namespace Devices
                 End Select
 
             Catch ex As Exception
-                Dim message As String = ex.Message
                 Return (-1)
             End Try
         End Function
@@ -789,7 +784,6 @@ Namespace Devices
             Dim j As Integer = 0
             Dim headIndex = _headIndex
             Dim channel As Integer = 0
-            Dim channelsEnabled As Integer = 0
 
             Try
                 If availableSamples >= 1 Then
