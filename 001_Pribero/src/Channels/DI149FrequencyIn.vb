@@ -41,7 +41,7 @@ Namespace Channels
         Friend _inputRangeList As New List(Of Range(Of Double))
 
         ''' <summary>
-        ''' One-based position in _inputRangeList of the range last chosen by GetIputRange. A value
+        ''' One-based position in _inputRangeList of the range last chosen by GetInputRange. A value
         ''' of 1 matches the default 0 to 10000 range.
         ''' </summary>
         Friend _gainIndex As Integer
@@ -82,7 +82,7 @@ Namespace Channels
 
             Dim i10000, i5000, i2000, i1000, i500, i200, i100, i50, i20, i10, i5 As Range(Of Double)
 
-            ' Entries run from the widest maximum down, and every minimum is 0. GetIputRange keeps
+            ' Entries run from the widest maximum down, and every minimum is 0. GetInputRange keeps
             ' the earlier entry on a tie, so this order decides which range wins.
             i10000 = New Range(Of Double)
             i10000.Maximum = 10000
@@ -208,7 +208,7 @@ Namespace Channels
             Set(ByVal value_desired As Pribero.Channels.Range(Of Double))
                 ' Stores the closest list entry itself rather than the caller's object, and
                 ' updates _gainIndex as a side effect.
-                _InputRange = GetIputRange(value_desired)
+                _InputRange = GetInputRange(value_desired)
             End Set
         End Property
 
@@ -433,7 +433,7 @@ Namespace Channels
         ''' maximum 300 picks 0 to 200 (distance 100 against 200) and sets _gainIndex to 6. Maximum
         ''' 7,500 is 2,500 from both 10,000 and 5,000, so 10,000 stays. The list must not be empty.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
             Dim deltaUpper As Double
             Dim deltaLower As Double
             Dim selectedIndex As Integer = 0

@@ -173,7 +173,7 @@ Namespace Channels
                 Return _InputRange
             End Get
             Set(ByVal Value As Range(Of Double))
-                _InputRange = GetIputRange(Value)
+                _InputRange = GetInputRange(Value)
                 ' Volts per count over the 16384-count data span, e.g. ±50 V gives 100 / 16384,
                 ' about 0.0061 V.
                 _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
@@ -183,7 +183,7 @@ Namespace Channels
 
         Public ReadOnly Property PossibleInputRanges() As List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
             Get
-                ' Callers get the live list, not a copy, so changing it changes what GetIputRange
+                ' Callers get the live list, not a copy, so changing it changes what GetInputRange
                 ' can pick.
                 Return _inputRangeList
             End Get
@@ -217,7 +217,7 @@ Namespace Channels
                 Dim bytesRemaining As Integer = size
                 Dim bytesToTransfer As Integer = 0
                 Dim pointsAvailable As Integer = 0
-                Dim currentOffest As Integer = offset
+                Dim currentOffset As Integer = offset
 
                 While bytesRemaining > 0
                     SyncLock _Device
@@ -246,23 +246,23 @@ Namespace Channels
                             ' reader catches up to the writer's wrap count.
                             If _tailIndex + bytesToTransfer > 1000000 Then
                                 Dim firstPart As Integer = 1000000 - _tailIndex
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, firstPart)
-                                currentOffest += firstPart
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, firstPart)
+                                currentOffset += firstPart
                                 Dim secondPart As Integer = bytesToTransfer - firstPart
-                                Array.Copy(_channelBuffer, 0, buffer, currentOffest, secondPart)
-                                currentOffest += secondPart
+                                Array.Copy(_channelBuffer, 0, buffer, currentOffset, secondPart)
+                                currentOffset += secondPart
                                 _tailIndex = bytesToTransfer - firstPart
                                 Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
                             ElseIf _tailIndex + bytesToTransfer = 1000000 Then
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, bytesToTransfer)
-                                currentOffest += bytesToTransfer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
+                                currentOffset += bytesToTransfer
                                 _tailIndex = 0
                                 Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
                             Else
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, bytesToTransfer)
-                                currentOffest += bytesToTransfer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
+                                currentOffset += bytesToTransfer
                                 _tailIndex += bytesToTransfer
                                 ' Reached only when the writer is two or more wraps ahead of the
                                 ' reader.
@@ -354,7 +354,7 @@ Namespace Channels
         ''' that entry's 0-based position. E.g. ±7 gives ±6.25 (index 4), while ±11.25 ties ±12.5
         ''' and ±10 on both ends and keeps ±12.5 (index 2).
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
             Dim counter As Integer = 0
 
             'Set index of the analog input range to 0

@@ -171,7 +171,7 @@ Namespace Channels
                 Dim bytesRemaining As Integer = size
                 Dim bytesToTransfer As Integer = 0
                 Dim pointsAvailable As Integer = 0
-                Dim currentOffest As Integer = offset
+                Dim currentOffset As Integer = offset
 
                 While bytesRemaining > 0
                     SyncLock _Device
@@ -194,20 +194,20 @@ Namespace Channels
                             ' the start, and the tail ends at 500.
                             If _tailIndex + bytesToTransfer > 1000000 Then
                                 Dim firstPart As Integer = 1000000 - _tailIndex
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, firstPart)
-                                currentOffest += firstPart
-                                Array.Copy(_channelBuffer, 0, buffer, currentOffest, bytesToTransfer - firstPart)
-                                currentOffest += bytesToTransfer - firstPart
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, firstPart)
+                                currentOffset += firstPart
+                                Array.Copy(_channelBuffer, 0, buffer, currentOffset, bytesToTransfer - firstPart)
+                                currentOffset += bytesToTransfer - firstPart
                                 _tailIndex = bytesToTransfer - firstPart
                                 _previousWrapCount = _currentWrapCount
                             ElseIf _tailIndex + bytesToTransfer = 1000000 Then
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, bytesToTransfer)
-                                currentOffest += bytesToTransfer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
+                                currentOffset += bytesToTransfer
                                 _tailIndex = 0
                                 _previousWrapCount = _currentWrapCount
                             Else
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, bytesToTransfer)
-                                currentOffest += bytesToTransfer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
+                                currentOffset += bytesToTransfer
                                 _tailIndex += bytesToTransfer
                                 If _previousWrapCount + 1 < _currentWrapCount Then
                                     If _headIndex > _tailIndex Then

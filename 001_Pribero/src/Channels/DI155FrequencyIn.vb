@@ -120,7 +120,7 @@ Namespace Channels
         ''' position plus 1, so 10000 gives 1 and 5 gives 11. E.g. 0..300 picks 200 (off by 100,
         ''' against 200 for 500), index 6. 0..15 ties 20 and 10 and keeps 20, index 9.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
             Dim counter As Integer = 0
             ' initialize index of array to 0
 
@@ -219,7 +219,7 @@ Namespace Channels
                 Return _InputRange
             End Get
             Set(ByVal Value As Range(Of Double))
-                _InputRange = GetIputRange(Value)
+                _InputRange = GetInputRange(Value)
                 ' Units per count over 16384 counts, e.g. 0..10000 gives about 0.61.
                 _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
             End Set
@@ -227,7 +227,7 @@ Namespace Channels
 
         Public ReadOnly Property PossibleInputRanges() As List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
             Get
-                ' Callers get the live list, not a copy, so changing it changes what GetIputRange
+                ' Callers get the live list, not a copy, so changing it changes what GetInputRange
                 ' can pick.
                 Return _inputRangeList
             End Get
@@ -265,7 +265,7 @@ Namespace Channels
                 Dim bytesRemaining As Integer = size
                 Dim bytesToTransfer As Integer = 0
                 Dim pointsAvailable As Integer = 0
-                Dim currentOffest As Integer = offset
+                Dim currentOffset As Integer = offset
 
                 While bytesRemaining > 0
                     SyncLock _Device
@@ -294,23 +294,23 @@ Namespace Channels
                             ' reader catches up to the writer's wrap count.
                             If _tailIndex + bytesToTransfer > 1000000 Then
                                 Dim firstPart As Integer = 1000000 - _tailIndex
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, firstPart)
-                                currentOffest += firstPart
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, firstPart)
+                                currentOffset += firstPart
                                 Dim secondPart As Integer = bytesToTransfer - firstPart
-                                Array.Copy(_channelBuffer, 0, buffer, currentOffest, secondPart)
-                                currentOffest += secondPart
+                                Array.Copy(_channelBuffer, 0, buffer, currentOffset, secondPart)
+                                currentOffset += secondPart
                                 _tailIndex = bytesToTransfer - firstPart
                                 Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
                             ElseIf _tailIndex + bytesToTransfer = 1000000 Then
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, bytesToTransfer)
-                                currentOffest += bytesToTransfer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
+                                currentOffset += bytesToTransfer
                                 _tailIndex = 0
                                 Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
                             Else
-                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffest, bytesToTransfer)
-                                currentOffest += bytesToTransfer
+                                Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
+                                currentOffset += bytesToTransfer
                                 _tailIndex += bytesToTransfer
                                 ' Reached only when the writer is two or more wraps ahead of the
                                 ' reader.

@@ -57,7 +57,7 @@ Public Class DI245AnalogVoltageIn
 
         'setup the possible input ranges
         Dim range_50 As Range(Of Double) = New Range(Of Double)
-        ' Keep this order. GetIputRange maps list positions 0 to 5 (±50 to ±1) to gain indices 8
+        ' Keep this order. GetInputRange maps list positions 0 to 5 (±50 to ±1) to gain indices 8
         ' to 13, and positions 6 to 11 (±0.5 to ±0.01) to gain indices 0 to 5.
         range_50.Maximum = 50
         range_50.Minimum = -50
@@ -108,7 +108,7 @@ Public Class DI245AnalogVoltageIn
         _inputRangeList.Add(range_0_01)
 
         Me.InputRange = New Range(Of Double)
-        ' Assigning through the property runs GetIputRange, so _slope, _offset and _gainIndex are
+        ' Assigning through the property runs GetInputRange, so _slope, _offset and _gainIndex are
         ' set here. ±50 gives gain index 8, slope 100 / 32768 ≈ 0.00305 and offset 0.
         Me.InputRange = range_50
 
@@ -336,7 +336,7 @@ Public Class DI245AnalogVoltageIn
             ' The request is snapped to a listed range before the constants are built. _offset
             ' reads the snapped range, so it must follow this line. Example ±10: slope 20 / 32768
             ' ≈ 0.00061, offset 0.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             'setup the unit conversion constants
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 32768
             _offset = (Me.InputRange.Maximum + Me.InputRange.Minimum) / 2
@@ -344,7 +344,7 @@ Public Class DI245AnalogVoltageIn
     End Property
 
     ''' <summary>
-    ''' Returns the internal list itself, so changing it changes what GetIputRange can choose.
+    ''' Returns the internal list itself, so changing it changes what GetInputRange can choose.
     ''' </summary>
     Public ReadOnly Property PossibleInputRanges As System.Collections.Generic.List(Of Range(Of Double)) Implements IIn.PossibleInputRanges
         Get
@@ -397,7 +397,7 @@ Public Class DI245AnalogVoltageIn
     ''' Minimum. Comparisons are strict, so the earliest list entry wins a full tie. The choice can
     ''' be below the request: ±3 gives ±2.5 at position 4, gain index 12.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+    Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
         Dim _channelActualRange As Range(Of Double)
 
         ' Starts from position 0 (±50) with gain index 8, which is kept when no entry is nearer.

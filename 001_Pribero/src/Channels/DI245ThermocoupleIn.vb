@@ -53,7 +53,7 @@ Public Class DI245ThermocoupleIn
         _tCRange_J.Maximum = 1200
         _tCRange_J.Minimum = -210
         ' The list order J, K, T, B, S, E, N is not gain-index order and has no R entry.
-        ' GetIputRange works from the type alone and never reads this list.
+        ' GetInputRange works from the type alone and never reads this list.
         _inputRangeList.Add(_tCRange_J)
 
         Dim _tCRange_K As New Range(Of Double)
@@ -198,10 +198,10 @@ Public Class DI245ThermocoupleIn
         End Get
         Set(ByVal value As TCType)
             ' _TCType is stored before the range lookup. An unsupported value therefore leaves the
-            ' new type in place while GetIputRange throws NotSupportedException, and the range,
+            ' new type in place while GetInputRange throws NotSupportedException, and the range,
             ' slope and offset keep their old values.
             _TCType = value
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             'setup the unit conversion constants
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 32768
             ' Me.InputRange returns the _InputRange just set, so this must follow the range
@@ -373,7 +373,7 @@ Public Class DI245ThermocoupleIn
     ''' Returns a new Range on each call and sets _gainIndex as a side effect: B 0, E 1, J 2, K 3, N
     ''' 4, R 5, S 6, T 7. R and S share -50 to 1768 but keep distinct gain indices.
     ''' </summary>
-    Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
+    Private Function GetInputRange(ByVal value As TCType) As Range(Of Double)
         Dim _tcRange As New Range(Of Double)
         Select Case value
             Case TCType.J

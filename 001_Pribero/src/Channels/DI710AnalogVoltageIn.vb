@@ -163,7 +163,7 @@ Namespace Channels
             Set(ByVal Value As Range(Of Double))
                 ' Snaps the request to the nearest entry of PossibleInputRanges and sets
                 ' _GainIndex as a side effect.
-                _InputRange = GetIputRange(Value)
+                _InputRange = GetInputRange(Value)
                 ' Range width over 16384 counts. For example, ±10 gives 20 / 16384 ≈ 0.00122 per
                 ' count and ±2.5 gives about 0.000305.
                 _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
@@ -376,7 +376,7 @@ Namespace Channels
         ''' ±2.5 and _GainIndex 2. The parameter shadows the field of the same name, and the field
         ''' is not updated. The list always has four entries, so index 0 exists.
         ''' </summary>
-        Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
             Dim i As Integer = 0
             _GainIndex = 0
             Dim tr As Range(Of Double) = _InputRangeList(0)

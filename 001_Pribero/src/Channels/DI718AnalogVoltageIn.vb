@@ -81,9 +81,9 @@ Public Class DI718AnalogVoltageIn
             Return _InputRange
         End Get
         Set(ByVal value As Range(Of Double))
-            'This value looks at what is requested and asks GetIputRange to return the next 
+            'This value looks at what is requested and asks GetInputRange to return the next 
             'closest value for input range.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             'Calculate the slope (the volts per count) of the resultant new range
             'so this can be used in the get data command to scale the return data
             _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
@@ -270,7 +270,7 @@ Public Class DI718AnalogVoltageIn
     ''' Always returns the first listed range, whatever is requested, and resets _GainIndex to 0.
     ''' The list must hold at least one entry, or the indexing throws.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+    Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
         Dim _InputRange As Range(Of Double)
         _GainIndex = 0
         'Gains of the DI718V can be set so the input range is +/-5V. 

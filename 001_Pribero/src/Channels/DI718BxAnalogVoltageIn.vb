@@ -47,7 +47,7 @@ Namespace Channels
             _GainIndex = 0
             _sampleRate = 100.0
             _ChannelCounter = 0.0
-            ' The list is filled from the widest range down. GetIputRange depends on this order,
+            ' The list is filled from the widest range down. GetInputRange depends on this order,
             ' because on a tie it keeps the earlier, wider entry. Entries are added only when
             ' _Device._PGHFlag is set; otherwise the list stays empty.
             _InputRangeList = New List(Of Range(Of Double))
@@ -117,8 +117,8 @@ Namespace Channels
             End Get
             Set(value As Range(Of Double))
                 ' The value stored is the closest list entry, so reading InputRange back can
-                ' differ from what was set. With an empty list GetIputRange throws here.
-                _InputRange = GetIputRange(value)
+                ' differ from what was set. With an empty list GetInputRange throws here.
+                _InputRange = GetInputRange(value)
 
                 ' The span is split over 16384 counts, the width of DataRange (-8192..8192). For
                 ' ±2.5 V: 5 / 16384 ≈ 0.000305 V per count.
@@ -128,7 +128,7 @@ Namespace Channels
 
         Private _InputRangeList As List(Of Range(Of Double))
         ''' <summary>
-        ''' This returns the list field itself, so a caller's change to it alters what GetIputRange
+        ''' This returns the list field itself, so a caller's change to it alters what GetInputRange
         ''' chooses from.
         ''' </summary>
         Public ReadOnly Property PossibleInputRanges As List(Of Range(Of Double)) Implements IAnalogVoltage.PossibleInputRanges
@@ -386,7 +386,7 @@ Namespace Channels
         ''' a requested maximum of 2.0 the distances are 3, 0.5, 0.75 and 1.375, giving ±2.5 and
         ''' _GainIndex 1. The parameter hides the _DesiredInputRange field, which is left unchanged.
         ''' </summary>
-        Private Function GetIputRange(_DesiredInputRange As Range(Of Double)) As Range(Of Double)
+        Private Function GetInputRange(_DesiredInputRange As Range(Of Double)) As Range(Of Double)
             'examine all gain ranges
             Dim index As Integer = 0
             ' Reset before the search. It ends as the index of the returned entry in

@@ -70,12 +70,12 @@ Public Class DI808AnalogVoltageIn
     ''' </summary>
     Friend _Available As Integer = 0
     ''' <summary>
-    ''' Twelve symmetric ranges from ±50 V down to ±0.01 V. GetIputRange derives the gain code from
+    ''' Twelve symmetric ranges from ±50 V down to ±0.01 V. GetInputRange derives the gain code from
     ''' the position in this list, so do not reorder or insert entries.
     ''' </summary>
     Friend _inputRangeList As New List(Of Range(Of Double))
     ''' <summary>
-    ''' Gain code set by GetIputRange: list positions 0 to 5 give codes 8 to 13, and positions 6 to
+    ''' Gain code set by GetInputRange: list positions 0 to 5 give codes 8 to 13, and positions 6 to
     ''' 11 give codes 0 to 5.
     ''' </summary>
     Friend _gainIndex As Integer
@@ -253,7 +253,7 @@ Public Class DI808AnalogVoltageIn
         Dim remaining As Integer = size
         Dim sizeToCopy As Integer = 0
         Dim availablePoints As Integer = 0
-        Dim currentOffest As Integer = offset
+        Dim currentOffset As Integer = offset
         Dim nextSizeToCopy As Integer
         Dim result As Integer
         Try
@@ -280,12 +280,12 @@ Public Class DI808AnalogVoltageIn
                         If (Me._tailIndex + sizeToCopy) > 1000000 Then
                             'We need to copy in two stages
                             nextSizeToCopy = 1000000 - Me._tailIndex
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, nextSizeToCopy)
-                            currentOffest = currentOffest + nextSizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, nextSizeToCopy)
+                            currentOffset = currentOffset + nextSizeToCopy
                             Dim length As Integer = sizeToCopy - nextSizeToCopy
                             'Buffer will wrap to a second time
-                            Array.Copy(Me._channelBuffer, 0, buffer, currentOffest, length)
-                            currentOffest = currentOffest + length
+                            Array.Copy(Me._channelBuffer, 0, buffer, currentOffset, length)
+                            currentOffset = currentOffset + length
 
                             ' The tail has wrapped onto the head's lap, so the wrap counts are
                             ' made equal.
@@ -295,13 +295,13 @@ Public Class DI808AnalogVoltageIn
                         ElseIf (Me._tailIndex + sizeToCopy) = 1000000 Then
                             'Buffer will get filled completly, the tail will wrap to the
                             'beginning and the previous will now be the last
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, sizeToCopy)
-                            currentOffest = currentOffest + sizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
+                            currentOffset = currentOffset + sizeToCopy
                             Me._tailIndex = 0
                             Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                         Else
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, sizeToCopy)
-                            currentOffest = currentOffest + sizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
+                            currentOffset = currentOffset + sizeToCopy
 
                             Me._tailIndex = Me._tailIndex + sizeToCopy
 
@@ -357,7 +357,7 @@ Public Class DI808AnalogVoltageIn
             ' can differ from value. The slope is spread over 16384 counts: ±10 V gives 20 / 16384
             ' ≈ 0.00122 V per count with offset 0. The offset reads InputRange, which already
             ' returns the new range, so this line must stay after the assignment.
-            _InputRange = GetIputRange(value)
+            _InputRange = GetInputRange(value)
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
             _offset = (InputRange.Maximum + InputRange.Minimum) / 2
         End Set
@@ -413,10 +413,10 @@ Public Class DI808AnalogVoltageIn
     ''' only breaks ties, and on a full tie the earlier entry wins. For a desired 0 to 7 V, ±5 is 2
     ''' away and ±10 is 3 away, so ±5 with gain code 11 is chosen.
     ''' </summary>
-    Private Function GetIputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
+    Private Function GetInputRange(ByVal _DesiredInputRange As Range(Of Double)) As Range(Of Double)
         ' Code 8 belongs to list entry 0, the starting candidate below.
         Me._gainIndex = 8
-        Dim diplayRange As New Range(Of Double)
+        Dim displayRange As New Range(Of Double)
         Dim nearestRange As Range(Of Double)
         Dim displayMax, displayMin As Double
         nearestRange = Me._inputRangeList(0)
@@ -424,15 +424,15 @@ Public Class DI808AnalogVoltageIn
         displayMin = Math.Abs(nearestRange.Minimum - _DesiredInputRange.Minimum)
         ' Entries 0 to 5, ±50 V to ±1 V, map to gain codes 8 to 13.
         For index As Integer = 0 To 5
-            diplayRange = Me._inputRangeList(index)
-            If displayMax > Math.Abs(diplayRange.Maximum - _DesiredInputRange.Maximum) Then
-                nearestRange = diplayRange
+            displayRange = Me._inputRangeList(index)
+            If displayMax > Math.Abs(displayRange.Maximum - _DesiredInputRange.Maximum) Then
+                nearestRange = displayRange
                 Me._gainIndex = index + 8
                 displayMax = Math.Abs(nearestRange.Maximum - _DesiredInputRange.Maximum)
                 displayMin = Math.Abs(nearestRange.Minimum - _DesiredInputRange.Minimum)
-            ElseIf displayMax = Math.Abs(diplayRange.Maximum - _DesiredInputRange.Maximum) Then
-                If displayMin > Math.Abs(diplayRange.Minimum - _DesiredInputRange.Minimum) Then
-                    nearestRange = diplayRange
+            ElseIf displayMax = Math.Abs(displayRange.Maximum - _DesiredInputRange.Maximum) Then
+                If displayMin > Math.Abs(displayRange.Minimum - _DesiredInputRange.Minimum) Then
+                    nearestRange = displayRange
                     Me._gainIndex = index + 8
                     displayMax = Math.Abs(nearestRange.Maximum - _DesiredInputRange.Maximum)
                     displayMin = Math.Abs(nearestRange.Minimum - _DesiredInputRange.Minimum)
@@ -441,15 +441,15 @@ Public Class DI808AnalogVoltageIn
         Next
         ' Entries 6 to 11, ±0.5 V to ±0.01 V, map to gain codes 0 to 5.
         For index As Integer = 6 To 11
-            diplayRange = Me._inputRangeList(index)
-            If displayMax > Math.Abs(diplayRange.Maximum - _DesiredInputRange.Maximum) Then
-                nearestRange = diplayRange
+            displayRange = Me._inputRangeList(index)
+            If displayMax > Math.Abs(displayRange.Maximum - _DesiredInputRange.Maximum) Then
+                nearestRange = displayRange
                 Me._gainIndex = index - 6
                 displayMax = Math.Abs(nearestRange.Maximum - _DesiredInputRange.Maximum)
                 displayMin = Math.Abs(nearestRange.Minimum - _DesiredInputRange.Minimum)
-            ElseIf displayMax = Math.Abs(diplayRange.Maximum - _DesiredInputRange.Maximum) Then
-                If displayMin > Math.Abs(diplayRange.Minimum - _DesiredInputRange.Minimum) Then
-                    nearestRange = diplayRange
+            ElseIf displayMax = Math.Abs(displayRange.Maximum - _DesiredInputRange.Maximum) Then
+                If displayMin > Math.Abs(displayRange.Minimum - _DesiredInputRange.Minimum) Then
+                    nearestRange = displayRange
                     Me._gainIndex = index - 6
                     displayMax = Math.Abs(nearestRange.Maximum - _DesiredInputRange.Maximum)
                     displayMin = Math.Abs(nearestRange.Minimum - _DesiredInputRange.Minimum)
@@ -618,7 +618,7 @@ Public Class DI808DigitalIn
         Dim remaining As Integer = size
         Dim sizeToCopy As Integer = 0
         Dim availablePoints As Integer = 0
-        Dim currentOffest As Integer = offset
+        Dim currentOffset As Integer = offset
         Dim nextSizeToCopy As Integer
         Dim result As Integer
         Try
@@ -644,12 +644,12 @@ Public Class DI808DigitalIn
                         If (Me._tailIndex + sizeToCopy) > 1000000 Then
                             'We need to copy in two stages
                             nextSizeToCopy = 1000000 - Me._tailIndex
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, nextSizeToCopy)
-                            currentOffest = currentOffest + nextSizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, nextSizeToCopy)
+                            currentOffset = currentOffset + nextSizeToCopy
                             Dim length As Integer = sizeToCopy - nextSizeToCopy
                             'Buffer will wrap to a second time
-                            Array.Copy(Me._channelBuffer, 0, buffer, currentOffest, length)
-                            currentOffest = currentOffest + length
+                            Array.Copy(Me._channelBuffer, 0, buffer, currentOffset, length)
+                            currentOffset = currentOffset + length
 
                             Me._tailIndex = sizeToCopy - nextSizeToCopy
                             'The head is moved once, the tail is moved twice
@@ -657,13 +657,13 @@ Public Class DI808DigitalIn
                         ElseIf (Me._tailIndex + sizeToCopy) = 1000000 Then
                             'Buffer will get filled completly, the tail will wrap to the
                             'beginning and the previous will now be the last
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, sizeToCopy)
-                            currentOffest = currentOffest + sizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
+                            currentOffset = currentOffset + sizeToCopy
                             Me._tailIndex = 0
                             Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                         Else
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, sizeToCopy)
-                            currentOffest = currentOffest + sizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
+                            currentOffset = currentOffset + sizeToCopy
 
                             Me._tailIndex = Me._tailIndex + sizeToCopy
 
@@ -811,7 +811,7 @@ Public Class DI808ThermocoupleIn
         Me._DataRange.Maximum = 65536
         Me._gainIndex = 0
         Me._TCType = TCType.J
-        ' Ranges are listed in the order J, K, T, B, R, E, N. Type S has a case in GetIputRange
+        ' Ranges are listed in the order J, K, T, B, R, E, N. Type S has a case in GetInputRange
         ' but no entry here.
         Dim TcType_J As New Range(Of Double)
         TcType_J.Maximum = 1200
@@ -875,7 +875,7 @@ Public Class DI808ThermocoupleIn
         Dim remaining As Integer = size
         Dim sizeToCopy As Integer = 0
         Dim availablePoints As Integer = 0
-        Dim currentOffest As Integer = offset
+        Dim currentOffset As Integer = offset
         Dim nextSizeToCopy As Integer
         Try
             While remaining > 0
@@ -900,12 +900,12 @@ Public Class DI808ThermocoupleIn
                         If (Me._tailIndex + sizeToCopy) > 1000000 Then
                             'We need to copy in two stages
                             nextSizeToCopy = 1000000 - Me._tailIndex
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, nextSizeToCopy)
-                            currentOffest = currentOffest + nextSizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, nextSizeToCopy)
+                            currentOffset = currentOffset + nextSizeToCopy
                             Dim length As Integer = sizeToCopy - nextSizeToCopy
                             'Buffer will wrap to a second time
-                            Array.Copy(Me._channelBuffer, 0, buffer, currentOffest, length)
-                            currentOffest = currentOffest + length
+                            Array.Copy(Me._channelBuffer, 0, buffer, currentOffset, length)
+                            currentOffset = currentOffset + length
 
                             Me._tailIndex = sizeToCopy - nextSizeToCopy
                             'The head is moved once, the tail is moved twice
@@ -913,13 +913,13 @@ Public Class DI808ThermocoupleIn
                         ElseIf (Me._tailIndex + sizeToCopy) = 1000000 Then
                             'Buffer will get filled completly, the tail will wrap to the
                             'beginning and the previous will now be the last
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, sizeToCopy)
-                            currentOffest = currentOffest + sizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
+                            currentOffset = currentOffset + sizeToCopy
                             Me._tailIndex = 0
                             Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
                         Else
-                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffest, sizeToCopy)
-                            currentOffest = currentOffest + sizeToCopy
+                            Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
+                            currentOffset = currentOffset + sizeToCopy
 
                             Me._tailIndex = Me._tailIndex + sizeToCopy
 
@@ -1047,7 +1047,7 @@ Public Class DI808ThermocoupleIn
         End Get
         Set(ByVal value As TCType)
             Me._TCType = value
-            Me._InputRange = GetIputRange(value)
+            Me._InputRange = GetInputRange(value)
             _slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
             _offset = (InputRange.Maximum + InputRange.Minimum) / 2
         End Set
@@ -1091,7 +1091,7 @@ Public Class DI808ThermocoupleIn
     ''' Fixed table from type to range and gain code. R and S share a range but have different
     ''' codes.
     ''' </summary>
-    Private Function GetIputRange(ByVal value As TCType) As Range(Of Double)
+    Private Function GetInputRange(ByVal value As TCType) As Range(Of Double)
 
         Dim result As New Range(Of Double)
         Select Case value

@@ -822,8 +822,8 @@ Namespace Devices
             ' yields "".
             If Len(dataIn) >= 18 Then
                 Try
-                    Dim strp As Integer = dataIn.IndexOf("info 6")
-                    dataIn = dataIn.Substring(strp + 7, 8)
+                    Dim infoIndex As Integer = dataIn.IndexOf("info 6")
+                    dataIn = dataIn.Substring(infoIndex + 7, 8)
                 Catch ex As Exception
                     dataIn = ""
                 End Try

@@ -504,37 +504,37 @@ Namespace Devices
                                 For Each channel As IChannel In Me._Channels
 
                                         If TypeOf channel Is DI149AnalogVoltageIn Then
-                                                Dim Achannel As DI149AnalogVoltageIn = DirectCast(channel, DI149AnalogVoltageIn)
-                                                Achannel._headIndex = 0
-                                                Achannel._tailIndex = 0
-                                                Achannel._currentWrapCount = 0
-                                                Achannel._previousWrapCount = 0
-                                                Achannel._Available = 0
+                                                Dim analogChannel As DI149AnalogVoltageIn = DirectCast(channel, DI149AnalogVoltageIn)
+                                                analogChannel._headIndex = 0
+                                                analogChannel._tailIndex = 0
+                                                analogChannel._currentWrapCount = 0
+                                                analogChannel._previousWrapCount = 0
+                                                analogChannel._Available = 0
 
                                         ElseIf TypeOf channel Is DI149DigitalIn Then
-                                                Dim Dchannel As DI149DigitalIn = DirectCast(channel, DI149DigitalIn)
-                                                Dchannel._headIndex = 0
-                                                Dchannel._tailIndex = 0
-                                                Dchannel._currentWrapCount = 0
-                                                Dchannel._previousWrapCount = 0
-                                                Dchannel._Available = 0
+                                                Dim digitalChannel As DI149DigitalIn = DirectCast(channel, DI149DigitalIn)
+                                                digitalChannel._headIndex = 0
+                                                digitalChannel._tailIndex = 0
+                                                digitalChannel._currentWrapCount = 0
+                                                digitalChannel._previousWrapCount = 0
+                                                digitalChannel._Available = 0
 
                                         ElseIf TypeOf channel Is DI149FrequencyIn Then
-                                                Dim Fchannel As DI149FrequencyIn = DirectCast(channel, DI149FrequencyIn)
-                                                Fchannel._headIndex = 0
-                                                Fchannel._tailIndex = 0
-                                                Fchannel._currentWrapCount = 0
-                                                Fchannel._previousWrapCount = 0
-                                                Fchannel._Available = 0
+                                                Dim frequencyChannel As DI149FrequencyIn = DirectCast(channel, DI149FrequencyIn)
+                                                frequencyChannel._headIndex = 0
+                                                frequencyChannel._tailIndex = 0
+                                                frequencyChannel._currentWrapCount = 0
+                                                frequencyChannel._previousWrapCount = 0
+                                                frequencyChannel._Available = 0
 
 
                                         ElseIf TypeOf channel Is DI149CounterIn Then
-                                                Dim Cchannel As DI149CounterIn = DirectCast(channel, DI149CounterIn)
-                                                Cchannel._headIndex = 0
-                                                Cchannel._tailIndex = 0
-                                                Cchannel._currentWrapCount = 0
-                                                Cchannel._previousWrapCount = 0
-                                                Cchannel._Available = 0
+                                                Dim counterChannel As DI149CounterIn = DirectCast(channel, DI149CounterIn)
+                                                counterChannel._headIndex = 0
+                                                counterChannel._tailIndex = 0
+                                                counterChannel._currentWrapCount = 0
+                                                counterChannel._previousWrapCount = 0
+                                                counterChannel._Available = 0
 
                                         End If
                                 Next

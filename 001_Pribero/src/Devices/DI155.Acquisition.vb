@@ -74,7 +74,7 @@ Partial Public Class DI155
     ''' </summary>
     Friend _currentWrapCount As Integer = 0
     Friend _previousWrapCount As Integer = 0
-    Private _avaialableScans As Integer = 0
+    Private _availableScans As Integer = 0
     '*********************************************************************************************************************
 
 #End Region
@@ -149,7 +149,7 @@ Partial Public Class DI155
         Dim started As Boolean = False
         _headIndex = 0
         _interleavedTailIndex = 0
-        _avaialableScans = 0
+        _availableScans = 0
         _currentWrapCount = 0
         _previousWrapCount = 0
         _asciData = ""
@@ -233,7 +233,7 @@ Partial Public Class DI155
         _headIndex = 0
         _interleavedTailIndex = 0
         _currentWrapCount = 0
-        _avaialableScans = 0
+        _availableScans = 0
         ' Start waits up to 10 s for the device to echo the whole start command, CR included,
         ' and fails without it. Bytes read here are consumed and never decoded.
         startCommand = "start" & vbCr
@@ -492,7 +492,7 @@ Partial Public Class DI155
 
     Private _asciData As String = ""
     Private Function ProcessAscData() As Integer
-        Return _avaialableScans
+        Return _availableScans
     End Function
 
     Private _gainIndex As Integer = 0
@@ -716,12 +716,12 @@ Partial Public Class DI155
             End SyncLock
 
             SyncLock Me
-                _avaialableScans = CalculateAvailableScans()
+                _availableScans = CalculateAvailableScans()
             End SyncLock
             ' Raised outside the lock, so handlers can call NumberOfScansAvailable.
-            If Me._avaialableScans >= Me._newDataMinimum Then
+            If Me._availableScans >= Me._newDataMinimum Then
                 buffargs.ChannelsEnabled = _channelsEnabled
-                buffargs.Scans = _avaialableScans
+                buffargs.Scans = _availableScans
 
                 RaiseEvent NewData(Me, buffargs)
             End If

@@ -49,7 +49,7 @@ Partial Public Class DI155
         _Description = ""
         _Running = False
         _acquiring = False
-        _avaialableScans = 0
+        _availableScans = 0
         _newDataMinimum = 0
         ' 750000 / 7500 = 100, the same rate as the default _SampleRate above.
         _BaseClockFrequency = 750000.0

@@ -46,7 +46,7 @@ Namespace Devices
         Friend _currentWrapCount As Integer = 0
         Friend _previousWrapCount As Integer = 0
         Private _asciData As String = ""
-        Private _avaialableScans As Integer = 0
+        Private _availableScans As Integer = 0
         ''' <summary>
         ''' Indexed by a channel's gain index and filled from the device by GetCalConstants.
         ''' </summary>
@@ -118,7 +118,7 @@ Namespace Devices
 
                 _Running = False
                 _acquiring = False
-                _avaialableScans = 0
+                _availableScans = 0
                 _newDataMinimum = 0
 
                 _BaseClockFrequency = 14400.0#
@@ -323,7 +323,7 @@ Namespace Devices
             ' Resets the ring state, configures the device, and waits for its start echo. Each
             ' setup step that returns a negative result aborts with GeneralFailure, and so does
             ' any exception.
-            Dim handShakeCompler As Boolean = False
+            Dim handshakeComplete As Boolean = False
             Dim returnCode As Integer
             Try
 
@@ -335,7 +335,7 @@ Namespace Devices
                 Dim returnString As String
                 _headIndex = 0
                 _interleavedTailIndex = 0
-                _avaialableScans = 0
+                _availableScans = 0
                 _currentWrapCount = 0
                 _previousWrapCount = 0
                 _asciData = ""
@@ -350,9 +350,9 @@ Namespace Devices
                 ' Bytes left from earlier traffic are discarded so they are not taken as replies.
                 If _Connection.Available > 0 Then
                     readCount = _Connection.Available
-                    Dim junk(readCount - 1) As Byte
-                    writeCount = _Connection.Read(junk, 0, readCount)
-                    writeString = Text.Encoding.ASCII.GetString(junk)
+                    Dim discardedBytes(readCount - 1) As Byte
+                    writeCount = _Connection.Read(discardedBytes, 0, readCount)
+                    writeString = Text.Encoding.ASCII.GetString(discardedBytes)
 
                 End If
 
@@ -374,7 +374,7 @@ Namespace Devices
                 End If
 
 
-                returnCode = SetCounterOnDevice1(_SampleRate)
+                returnCode = SetCounterOnDevice(_SampleRate)
 
                 If returnCode < 0 Then
                     Return StartResultCode.GeneralFailure
@@ -388,7 +388,7 @@ Namespace Devices
                 _headIndex = 0
                 _interleavedTailIndex = 0
                 _currentWrapCount = 0
-                _avaialableScans = 0
+                _availableScans = 0
 
 
                 '**************** Start to send data
@@ -406,7 +406,7 @@ Namespace Devices
                 ' The loop exits when "S1" is matched, or after 10 s without it, when the start has
                 ' failed. Bytes are taken one at a time, and the collected text is cleared whenever
                 ' it stops being a prefix of "S1", so anything arriving before the echo is skipped.
-                While handShakeCompler = False And timer.ElapsedMilliseconds < 10000
+                While handshakeComplete = False And timer.ElapsedMilliseconds < 10000
                     Thread.Sleep(5)
                     If _Connection.Available > 0 Then
 
@@ -415,7 +415,7 @@ Namespace Devices
                         returnString += Text.Encoding.ASCII.GetString(byteBuffer)
 
                         'The string build match the writeString, end loop then
-                        If returnString = writeString Then handShakeCompler = True
+                        If returnString = writeString Then handshakeComplete = True
 
                         'The string builder string does not  match this write string, reset the string builder
                         For i As Integer = 0 To Len(returnString) - 1
@@ -425,7 +425,7 @@ Namespace Devices
                         Next
                     End If
                 End While
-                If Not handShakeCompler Then Return StartResultCode.GeneralFailure
+                If Not handshakeComplete Then Return StartResultCode.GeneralFailure
 
                 ' _acquiring is set only after the echo, so OnNewData leaves the handshake bytes
                 ' alone. The data buffer is already allocated by then.
@@ -522,7 +522,7 @@ Namespace Devices
 
         End Function
 
-        Private Function GetSerialNumber1() As String
+        Private Function GetSerialNumberOverUsb() As String
             Dim returnString As String
             Dim signature As String
 
@@ -575,8 +575,8 @@ Namespace Devices
 
                 readCount = _Connection.Available()
                 If readCount > 0 Then
-                    Dim junk(readCount - 1) As Byte
-                    _Connection.Read(junk, 0, readCount)
+                    Dim discardedBytes(readCount - 1) As Byte
+                    _Connection.Read(discardedBytes, 0, readCount)
                 End If
 
                 Dim writeString As String = Char.MinValue & "N0"
@@ -721,8 +721,8 @@ Namespace Devices
             'GetCalConstants we don't need to do anything with the values
             numberOfBytesAvailable = _Connection.Available
             If numberOfBytesAvailable >= 0 Then
-                Dim junk(numberOfBytesAvailable - 1) As Byte
-                _Connection.Read(junk, 0, numberOfBytesAvailable)
+                Dim discardedBytes(numberOfBytesAvailable - 1) As Byte
+                _Connection.Read(discardedBytes, 0, numberOfBytesAvailable)
             End If
 
             'Save the calibration constants here!
@@ -739,10 +739,10 @@ Namespace Devices
             numberOfBytesAvailable = _Connection.Available
             If numberOfBytesAvailable >= 0 Then
 
-                Dim junk(numberOfBytesAvailable - 1) As Byte
+                Dim discardedBytes(numberOfBytesAvailable - 1) As Byte
 
-                _Connection.Read(junk, 0, numberOfBytesAvailable)
-                returnString = Text.Encoding.ASCII.GetString(junk)
+                _Connection.Read(discardedBytes, 0, numberOfBytesAvailable)
+                returnString = Text.Encoding.ASCII.GetString(discardedBytes)
 
             Else
                 returnString = ""
@@ -907,8 +907,8 @@ Namespace Devices
 
                 numberOfBytesAvailable = _Connection.Available
                 If numberOfBytesAvailable >= 0 Then
-                    Dim junk(numberOfBytesAvailable - 1) As Byte
-                    _Connection.Read(junk, 0, numberOfBytesAvailable)
+                    Dim discardedBytes(numberOfBytesAvailable - 1) As Byte
+                    _Connection.Read(discardedBytes, 0, numberOfBytesAvailable)
                 End If
 
                 ' The count is sent as two hex digits, so 10 is sent as "0A".
@@ -922,8 +922,8 @@ Namespace Devices
 
                 numberOfBytesAvailable = _Connection.Available
                 If numberOfBytesAvailable >= 0 Then
-                    Dim junk(numberOfBytesAvailable - 1) As Byte
-                    _Connection.Read(junk, 0, numberOfBytesAvailable)
+                    Dim discardedBytes(numberOfBytesAvailable - 1) As Byte
+                    _Connection.Read(discardedBytes, 0, numberOfBytesAvailable)
                 End If
 
                 Return _scanList.Count
@@ -992,7 +992,7 @@ Namespace Devices
 
         End Function
 
-        Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
+        Private Function SetCounterOnDeviceOld(ByVal _SampleRate As Double) As Integer
 
             ' Only a UsbConnection is accepted here. Input is cleared before commands, and each
             ' reply is read and dropped after waiting for at most 10 s.
@@ -1071,7 +1071,7 @@ Namespace Devices
 
         End Function
 
-        Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+        Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
 
             ' Sends the storage divider _ClockDivider(1) twice, first as two and then as four hex
             ' digits. Example: S = 7 sends "X07" and then "M0007". Replies are read and dropped,
@@ -1099,8 +1099,8 @@ Namespace Devices
 
                 numberOfBytesAvailable = _Connection.Available
                 If numberOfBytesAvailable >= 0 Then
-                    Dim junk(numberOfBytesAvailable - 1) As Byte
-                    _Connection.Read(junk, 0, numberOfBytesAvailable)
+                    Dim discardedBytes(numberOfBytesAvailable - 1) As Byte
+                    _Connection.Read(discardedBytes, 0, numberOfBytesAvailable)
                 End If
 
                 returnString = Char.MinValue & "M" & CInt(_ClockDivider(1)).ToString("X4")
@@ -1114,8 +1114,8 @@ Namespace Devices
 
                 numberOfBytesAvailable = _Connection.Available
                 If numberOfBytesAvailable >= 0 Then
-                    Dim junk(numberOfBytesAvailable - 1) As Byte
-                    _Connection.Read(junk, 0, numberOfBytesAvailable)
+                    Dim discardedBytes(numberOfBytesAvailable - 1) As Byte
+                    _Connection.Read(discardedBytes, 0, numberOfBytesAvailable)
                 End If
 
                 Return 0
@@ -1124,7 +1124,7 @@ Namespace Devices
                 Return -1
             End Try
         End Function
-        Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+        Private Function SetCounterOnDeviceOverUsb(ByVal _SampleRate As Double) As Integer
 
             ' The first exchange goes through IConnection and the second through the UsbConnection
             ' serial port. A connection of any other type fails the cast and returns -1.
@@ -1376,15 +1376,15 @@ Namespace Devices
                     SyncLock Me
 
                         ' calculate the number of scans available
-                        _avaialableScans = CalculateAvailableScans()
+                        _availableScans = CalculateAvailableScans()
                     End SyncLock
 
                     ' A minimum of 0 raises NewData for every batch. A -1 from
                     ' CalculateAvailableScans never meets a non-negative minimum, so no event is
                     ' raised then.
-                    If _avaialableScans >= Me._newDataMinimum Then
+                    If _availableScans >= Me._newDataMinimum Then
                         newDataEvent.ChannelsEnabled = _channelsEnabled
-                        newDataEvent.Scans = _avaialableScans
+                        newDataEvent.Scans = _availableScans
                         RaiseEvent NewData(Me, newDataEvent)
                     End If
 

@@ -516,7 +516,7 @@ Public Class DI245
             If _channelsEnabled < 0 Then
                 Return -1
             End If
-            Dim telemetry As Integer
+            Dim availableScans As Integer
             ' Select Case takes the first match, so the two-wraps-behind test must stay ahead of
             ' the one-wrap test, which a count two behind would also satisfy. A reader two or more
             ' wraps behind sees a full buffer.
@@ -524,18 +524,18 @@ Public Class DI245
                 Case Is = _currentWrapCount
                     ' Example: head 300, tail 60 and three channels give 80 scans; a negative
                     ' difference reports 0.
-                    telemetry = (_headIndex - _interleavedTailIndex) \ _channelsEnabled
-                    If telemetry < 0 Then
-                        telemetry = 0
+                    availableScans = (_headIndex - _interleavedTailIndex) \ _channelsEnabled
+                    If availableScans < 0 Then
+                        availableScans = 0
                     End If
-                    Return telemetry
+                    Return availableScans
                 Case Is < (_currentWrapCount - 1)
                     'if the reader gets more than one wrap behind in srcbuff
-                    telemetry = 1000000
-                    If telemetry < 0 Then
-                        telemetry = 0
+                    availableScans = 1000000
+                    If availableScans < 0 Then
+                        availableScans = 0
                     End If
-                    Return telemetry
+                    Return availableScans
                 Case Is < _currentWrapCount
                     If (_headIndex >= _interleavedTailIndex) Then
                         Return 1000000
@@ -543,11 +543,11 @@ Public Class DI245
                         ' Unread samples run from the tail to the end of the buffer and on from 0
                         ' to the head. Example with three channels: tail 2,999,700 and head 150
                         ' give 1,000,000 - 999,850 = 150 scans.
-                        telemetry = 1000000 - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
-                        If telemetry < 0 Then
-                            telemetry = 0
+                        availableScans = 1000000 - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
+                        If availableScans < 0 Then
+                            availableScans = 0
                         End If
-                        Return telemetry
+                        Return availableScans
                     End If
                 Case Else
                     Return -1

@@ -31,7 +31,7 @@ Public Class DI710
     Friend _currentWrapCount As Integer = 0
     Friend _previousWrapCount As Integer = 0
     Private _asciData As String = ""
-    Private _avaialableScans As Integer = 0
+    Private _availableScans As Integer = 0
     Friend _StorageEnabled As Integer = 0
     Friend _PGHFlag As Boolean = False
     Private _CalConstant(3) As Double
@@ -132,7 +132,7 @@ Public Class DI710
         _Description = ""
         _Running = False
         _acquiring = False
-        _avaialableScans = 0
+        _availableScans = 0
         _newDataMinimum = 0
         _BaseClockFrequency = 14400.0
         _ClockDivider = New List(Of Double)
@@ -352,7 +352,7 @@ Public Class DI710
             Dim SC1EchoFound As Boolean = False
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
             _asciData = ""
@@ -391,7 +391,7 @@ Public Class DI710
                 Return StartResultCode.GeneralFailure
             End If
             'set the divider and such for the next scan
-            resultCode = SetCounterOnDevice1(_SampleRate)
+            resultCode = SetCounterOnDevice(_SampleRate)
             If resultCode < 0 Then Return StartResultCode.GeneralFailure
             ' _DataBuffer holds 1000000 scans. For 4 channels that is 4,000,000 Int16 values (8
             ' MB). With 0 channels the array is empty.
@@ -404,7 +404,7 @@ Public Class DI710
             _headIndex = 0
             _interleavedTailIndex = 0
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
 
             Dim stcmd As String = vbNullChar & "S" & "1"
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(stcmd), 0, Len(stcmd))
@@ -521,7 +521,7 @@ Public Class DI710
     ''' "00" clear _PGHFlag, and any other value sets it. DeriveClockDividers reads that flag to
     ''' choose where its search starts.
     ''' </summary>
-    Private Function GetSerialNumber1() As String
+    Private Function GetSerialNumberOverUsb() As String
         'discard any existing data in the buffer:
         DirectCast(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
         DirectCast(_Connection, UsbConnection)._SerialPort.Write(vbNullChar & "N0")
@@ -882,7 +882,7 @@ Public Class DI710
         End Try
     End Function
 
-    Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDeviceOld(ByVal _SampleRate As Double) As Integer
         Try
             'this needs to handle both single channel mode and multichannel mode
             DirectCast(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
@@ -934,7 +934,7 @@ Public Class DI710
         End Try
     End Function
 
-    Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
         Try
             'discard any existing data in the buffer:
             Dim bytesWaiting As Integer = DirectCast(_Connection, IConnectionIO).Available
@@ -979,7 +979,7 @@ Public Class DI710
         End Try
     End Function
 
-    Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDeviceOverUsb(ByVal _SampleRate As Double) As Integer
         Try
             'this needs to handle both single channel mode and multichannel mode
             Dim bytesWaiting As Integer = DirectCast(_Connection, IConnectionIO).Available
@@ -1190,13 +1190,13 @@ Public Class DI710
                     ' The count is taken under the same lock as NumberOfScansAvailable. NewData is
                     ' raised outside that lock, so a handler does not run while holding Me.
                     SyncLock Me
-                        _avaialableScans = CalculateAvailableScans()
+                        _availableScans = CalculateAvailableScans()
                     End SyncLock
                     ' With _newDataMinimum at 0, every batch of one or more scans raises NewData.
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
                         'enough scans are available - raise the new data event.
                         eventData.ChannelsEnabled = _channelsEnabled
-                        eventData.Scans = _avaialableScans
+                        eventData.Scans = _availableScans
                         RaiseEvent NewData(Me, eventData)
                     End If
                     Return dataToTransfer

@@ -39,7 +39,7 @@ Namespace Devices
         Friend _currentWrapCount As Int32 = 0
         Friend _previousWrapCount As Int32 = 0
         Private _asciData As String = ""
-        Private _avaialableScans As Int32 = 0
+        Private _availableScans As Int32 = 0
         Friend _StorageEnabled As Int32 = 0
         Friend _PGHFlag As Boolean = False
         Private _CalConstant(7) As Double
@@ -124,7 +124,7 @@ Namespace Devices
             _Description = ""
             _Running = False
             _acquiring = False
-            _avaialableScans = 0
+            _availableScans = 0
             _newDataMinimum = 0
             _BaseClockFrequency = 14400
             ' This second block overrides the values set earlier in the constructor. The dividers
@@ -340,7 +340,7 @@ Namespace Devices
                 'initialize so reattempts work as expected
                 _headIndex = 0
                 _interleavedTailIndex = 0
-                _avaialableScans = 0
+                _availableScans = 0
                 _currentWrapCount = 0
                 _previousWrapCount = 0
                 _asciData = ""
@@ -379,7 +379,7 @@ Namespace Devices
                     Exit Function
                 End If
 
-                dataElements = SetCounterOnDevice1(_SampleRate)
+                dataElements = SetCounterOnDevice(_SampleRate)
                 If dataElements < 0 Then
                     Start = StartResultCode.GeneralFailure
                     Exit Function
@@ -397,7 +397,7 @@ Namespace Devices
                 _headIndex = 0
                 _interleavedTailIndex = 0
                 _currentWrapCount = 0
-                _avaialableScans = 0
+                _availableScans = 0
 
                 ' Start does not return until the device echoes "S1". Bytes are read one at a
                 ' time, and the partial echo is cleared whenever it stops matching the start of
@@ -520,7 +520,7 @@ Namespace Devices
 
         End Function
 
-        Private Function GetSerialNumber1() As String
+        Private Function GetSerialNumberOverUsb() As String
 
             ' clear the incoming serial buffer
             DirectCast(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
@@ -585,15 +585,15 @@ Namespace Devices
                 End If
 
                 Dim cmd As String
-                Dim ascListFILL As Byte()
+                Dim commandBytes As Byte()
                 Dim sw As Stopwatch
 
                 cmd = Chr(0) & "N0"
 
-                ascListFILL = System.Text.Encoding.ASCII.GetBytes(cmd)
+                commandBytes = System.Text.Encoding.ASCII.GetBytes(cmd)
 
                 'write the message
-                DirectCast(_Connection, IConnectionIO).Write(ascListFILL, 0, Len(cmd))
+                DirectCast(_Connection, IConnectionIO).Write(commandBytes, 0, Len(cmd))
 
                 'create a timer
                 sw = New Stopwatch
@@ -926,7 +926,7 @@ Namespace Devices
         ''' DeriveClockDividers stored. Returns 0 once both commands are written and -1 on an
         ''' exception.
         ''' </summary>
-        Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+        Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
 
             Try
                 Dim dataElements As Int32
@@ -987,7 +987,7 @@ Namespace Devices
 
         End Function
 
-        Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+        Private Function SetCounterOnDeviceOverUsb(ByVal _SampleRate As Double) As Integer
 
             Try
                 Dim dataElements As Int32
@@ -1225,14 +1225,14 @@ Namespace Devices
 
                     'Find out how many scans are currently available
                     SyncLock Me
-                        _avaialableScans = CalculateAvailableScans()
+                        _availableScans = CalculateAvailableScans()
                     End SyncLock
 
                     ' With the default minimum of 0, NewData is raised after every batch that held
                     ' at least one full scan.
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
                         NewDataArgs.ChannelsEnabled = _channelsEnabled
-                        NewDataArgs.Scans = _avaialableScans
+                        NewDataArgs.Scans = _availableScans
                         RaiseEvent NewData(Me, NewDataArgs)
                     End If
 

@@ -28,7 +28,7 @@ Public Class DI718Bx
     Friend _currentWrapCount As Integer = 0
     Friend _previousWrapCount As Integer = 0
     Private _asciData As String = ""
-    Private _avaialableScans As Integer = 0
+    Private _availableScans As Integer = 0
     Public Event NewData As NewDataEventHandler Implements IDevice.NewData
     Public Event Gap As GapEventHandler Implements IDevice.Gap
     Friend _StorageEnabled As Integer = 0
@@ -85,7 +85,7 @@ Public Class DI718Bx
         Me._Description = ""
         Me._Running = False
         _acquiring = False
-        Me._avaialableScans = 0
+        Me._availableScans = 0
         Me._newDataMinimum = 0
         Me._BaseClockFrequency = 14400
         Me._ClockDivider = New List(Of Double)
@@ -286,7 +286,7 @@ Public Class DI718Bx
             Dim startConfirmed As Boolean = False
             _headIndex = 0
             _interleavedTailIndex = 0
-            _avaialableScans = 0
+            _availableScans = 0
             _currentWrapCount = 0
             _previousWrapCount = 0
             _asciData = ""
@@ -319,7 +319,7 @@ Public Class DI718Bx
                 Return StartResultCode.GeneralFailure
             End If
 
-            resultCode = SetCounterOnDevice1(_SampleRate)
+            resultCode = SetCounterOnDevice(_SampleRate)
             If resultCode < 0 Then
                 Return StartResultCode.GeneralFailure
             End If
@@ -333,7 +333,7 @@ Public Class DI718Bx
             _headIndex = 0
             _interleavedTailIndex = 0
             _currentWrapCount = 0
-            _avaialableScans = 0
+            _availableScans = 0
             Dim command = ChrW(0) & "S1"
             ' Len(command) equals the byte count only because every character here is ASCII.
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
@@ -434,7 +434,7 @@ Public Class DI718Bx
     End Function
 
 #Region " Device Setup "
-    Private Function GetSerialNumber1() As String
+    Private Function GetSerialNumberOverUsb() As String
 
         CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
         CType(_Connection, UsbConnection)._SerialPort.Write(ChrW(0) & "N0")
@@ -780,7 +780,7 @@ Public Class DI718Bx
         End Try
     End Function
 
-    Private Function SetCounterOnDevice1old(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDeviceOld(ByVal _SampleRate As Double) As Integer
         Try
             ' Internal rate generators.
             CType(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
@@ -840,7 +840,7 @@ Public Class DI718Bx
             Return -1
         End Try
     End Function
-    Private Function SetCounterOnDevice1(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
         Try
             Dim bytesAvailable = CType(_Connection, IConnectionIO).Available
             If bytesAvailable > 0 Then 'clear existing Data
@@ -885,7 +885,7 @@ Public Class DI718Bx
         End Try
     End Function
 
-    Private Function SetCounterOnDevice(ByVal _SampleRate As Double) As Integer
+    Private Function SetCounterOnDeviceOverUsb(ByVal _SampleRate As Double) As Integer
         Try
             Dim bytesAvailable As Integer = CType(_Connection, IConnectionIO).Available
             If bytesAvailable > 0 Then 'clear existing Data
@@ -1087,12 +1087,12 @@ Public Class DI718Bx
 
                     'Standard Practice to not call the RaiseEvent within a SyncLock block.
                     SyncLock Me
-                        _avaialableScans = CalculateAvailableScans()
+                        _availableScans = CalculateAvailableScans()
                     End SyncLock
                     ' With NewDataMinimum at 0, every batch of stored scans raises NewData.
-                    If _avaialableScans >= _newDataMinimum Then
+                    If _availableScans >= _newDataMinimum Then
                         dataArgs.ChannelsEnabled = _channelsEnabled
-                        dataArgs.Scans = _avaialableScans
+                        dataArgs.Scans = _availableScans
                         RaiseEvent NewData(Me, dataArgs)
                     End If
 

@@ -1059,9 +1059,9 @@ Namespace Devices
             ' The offset splits into a 512-byte sector base and a position inside it. 1024 gives
             ' base 1024 and position 0, and 1030 would give base 1024 and position 6.
             Dim r As Integer = offset Mod 512
-            Dim addy As Integer = offset - r 'base address for command
+            Dim sectorAddress As Integer = offset - r 'base address for command
 
-            Dim command As String = "ewrite -1 " & addy.ToString & Chr(13) 'open sector
+            Dim command As String = "ewrite -1 " & sectorAddress.ToString & Chr(13) 'open sector
 
             Dim buf() As Byte = System.Text.Encoding.ASCII.GetBytes(command)
             _Connection.Write(buf, 0, buf.GetUpperBound(0) + 1)
