@@ -192,7 +192,7 @@ Namespace Devices
                         ' The Double result is rounded into the Integer. Example: 100 Hz gives
                         ' 750000 / 100 = 7500, so "srate 7500" is sent.
                         Me._channelCounter = 750000 / Me.Channels(0).SampleRate
-                        Dim sRate As String = "srate " & CStr(Me._channelCounter) & Chr(13)
+                        Dim sRate As String = "srate " & Me._channelCounter & Chr(13)
                         Dim sRateBuffer As Byte() = System.Text.Encoding.ASCII.GetBytes(sRate)
 
                         Me._Connection.Write(sRateBuffer, 0, Len(sRate))
@@ -350,7 +350,7 @@ Namespace Devices
                                 rawDataBuffers = New List(Of Queue(Of Int16))
 
                                 For Each enabledChannels In Me.Channels.OfType(Of IIn)()
-                                        If CType(enabledChannels, IChannel).Enabled = True Then
+                                        If enabledChannels.Enabled = True Then
 
                                                 'make sure all enabled channels have at least required scans
                                                 While availableScans < scans
@@ -571,7 +571,7 @@ Namespace Devices
                                         If channel.Enabled Then
                                                 ' need to create unique slist, add channel to scan list,  write it to the Pribero, then read back from Pribero to confirm
                                                 Me._scanList.Add(channel)    'add channel to scanList
-                                                newSlist = "slist " & cnt & " " & CStr(channel.Number) & Chr(13)
+                                                newSlist = "slist " & cnt & " " & channel.Number & Chr(13)
                                                 Me._Connection.Write(System.Text.Encoding.ASCII.GetBytes(newSlist), 0, Len(newSlist))
                                                 cnt += 1
                                                 Thread.Sleep(100)
@@ -588,7 +588,7 @@ Namespace Devices
                                         If channel.Enabled Then
                                                 ' need to create unique slist, add channel to scan list,  write it to the Pribero, then read back from Pribero to confirm
                                                 Me._scanList.Add(channel)    'add channel to scanList
-                                                newSlist = "slist " & cnt & " " & CStr(channel.Number) & Chr(13)
+                                                newSlist = "slist " & cnt & " " & channel.Number & Chr(13)
                                                 Me._Connection.Write(System.Text.Encoding.ASCII.GetBytes(newSlist), 0, Len(newSlist))
                                                 cnt += 1
                                                 Thread.Sleep(100)
@@ -610,7 +610,7 @@ Namespace Devices
                                                 ' channel number. Example: gain index 2 on channel 9
                                                 ' gives (2 << 8) + 9 = 521.
                                                 ResultCode = (ResultCode << 8) + FrequencyChan.Number
-                                                newSlist = "slist " & cnt & " " & CStr(ResultCode) & Chr(13)
+                                                newSlist = "slist " & cnt & " " & ResultCode & Chr(13)
                                                 cnt += 1
                                                 Me._Connection.Write(System.Text.Encoding.ASCII.GetBytes(newSlist), 0, Len(newSlist))
                                                 Thread.Sleep(100)
@@ -625,7 +625,7 @@ Namespace Devices
                                         If channel.Enabled Then
                                                 ' need to create unique slist, add channel to scan list,  write it to the Pribero, then read back from Pribero to confirm
                                                 Me._scanList.Add(channel)    'add channel to scanList
-                                                newSlist = "slist " & cnt & " " & CStr(channel.Number) & Chr(13)
+                                                newSlist = "slist " & cnt & " " & channel.Number & Chr(13)
                                                 Me._Connection.Write(System.Text.Encoding.ASCII.GetBytes(newSlist), 0, Len(newSlist))
                                                 cnt += 1
                                                 Thread.Sleep(100)

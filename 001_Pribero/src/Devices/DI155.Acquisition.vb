@@ -194,7 +194,7 @@ Partial Public Class DI155
         ' the division gives Infinity and CInt throws. Channel 0's rate is used for every channel.
         ' Example: 4 inputs at 100 scans/s give 750000 / 400 = 1875.
         _channelCounter = CInt(750000.0 / (Me.Channels(0).SampleRate * _channelsEnabled))
-        cmd = "srate " & CStr(_channelCounter) & vbCr
+        cmd = "srate " & _channelCounter & vbCr
         cmdBytes = System.Text.Encoding.ASCII.GetBytes(cmd)
         _Connection.Write(cmdBytes, 0, Len(cmd))
         Thread.Sleep(100)

@@ -338,7 +338,7 @@ Public Class DI245
             Dim ChannelData() As Short
             ' Every item of Channels must also be an IIn, or the cast throws and -1 is returned.
             For Each ChannelBuffer In Channels
-                If DirectCast(ChannelBuffer, IChannel).Enabled Then
+                If ChannelBuffer.Enabled Then
                     ' Blocks, spinning with no sleep or timeout, until the channel reports at
                     ' least the requested number of scans.
                     While scansAvailable < scans
@@ -942,14 +942,14 @@ Public Class DI245
                     _scanList.Add(Channel)
                     ' Example: gain index 2 on channel 1 gives 513 Or &HE000 = 57857, which is
                     ' sent in decimal.
-                    chSpec = DirectCast(Channel, DI245AnalogVoltageIn)._gainIndex * 256 + CInt(Channel.Number)
+                    chSpec = DirectCast(Channel, DI245AnalogVoltageIn)._gainIndex * 256 + Channel.Number
                     chSpec = chSpec Or &HE000
                     ScanString = "chn " + CStr(boundary) + " " + chSpec.ToString + vbCr
                     boundary += 1
                 ElseIf TypeOf (Channel) Is DI245ThermocoupleIn Then
                     _scanList.Add(Channel)
                     ' Example: gain index 0 on channel 3 gives &H1000 + 3 = 4099.
-                    chSpec = (&H1000 + (DirectCast(Channel, DI245ThermocoupleIn)._gainIndex * 256 + CInt(Channel.Number)))
+                    chSpec = (&H1000 + (DirectCast(Channel, DI245ThermocoupleIn)._gainIndex * 256 + Channel.Number))
                     ScanString = "chn " + CStr(boundary) + " " + chSpec.ToString + vbCr
                     boundary += 1
                 ElseIf TypeOf (Channel) Is DI245DigitalIn Then

@@ -806,7 +806,7 @@ Public Class DI710
                 DirectCast(_Connection, IConnectionIO).Read(discardBuffer, 0, bytesWaiting)
             End If
             'discard any messages returned in the buffer
-            Dim ALE As String = vbNullChar & "C" & CStr(_channelsEnabled.ToString("X2"))
+            Dim ALE As String = vbNullChar & "C" & _channelsEnabled.ToString("X2")
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(ALE), 0, Len(ALE))
             Stopwatch.Restart()
             While DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < 10000
@@ -865,7 +865,7 @@ Public Class DI710
             Stopwatch.Stop()
             Dim discard As String = DirectCast(_Connection, UsbConnection)._SerialPort.ReadExisting()
             'discard any messages returned in the buffer
-            discard = vbNullChar & "C" & CStr(_channelsEnabled.ToString("X2"))
+            discard = vbNullChar & "C" & _channelsEnabled.ToString("X2")
             Stopwatch.Restart()
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(discard)
             Stopwatch.Start()
@@ -1364,7 +1364,7 @@ Public Class DI710
             Else
                 Return ""
             End If
-            Return CStr(channelData.ToString("X4"))
+            Return channelData.ToString("X4")
         Catch ex As Exception
             Return ""
         End Try

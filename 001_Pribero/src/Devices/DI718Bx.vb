@@ -1116,9 +1116,9 @@ Public Class DI718Bx
     ''' </summary>
     Private Function CalculateAvailableScans() As Integer
         Try
-            If _channelsEnabled = 0 Then Return CInt(0)
+            If _channelsEnabled = 0 Then Return 0
             If _channelsEnabled < 0 Then
-                Return CInt(-1)
+                Return -1
             Else
                 ' The wrap counts tell empty from full when head and tail indices coincide. If
                 ' previous equals current, the data lies between tail and head. If previous is
@@ -1169,7 +1169,7 @@ Public Class DI718Bx
             ' A negative rate or no enabled channels returns -1 with the dividers unchanged. A
             ' rate of 0 is not caught here, but converting the infinite quotient to Integer
             ' throws, so it also returns -1.
-            If _SampleRate < 0 Or _channelsEnabled < 1 Then Return CInt(-1)
+            If _SampleRate < 0 Or _channelsEnabled < 1 Then Return -1
             Dim scanRateDivider As Integer = 0
             Dim sampleRateDivider As Integer = 0
             Dim desiredScanRate As Double = 0
@@ -1242,8 +1242,8 @@ Public Class DI718Bx
             End If
 
             ' Save clock divider values to class variable
-            _ClockDivider(0) = CDbl(bestScanRateDivider)
-            _ClockDivider(1) = CDbl(bestSampleRateDivider)
+            _ClockDivider(0) = bestScanRateDivider
+            _ClockDivider(1) = bestSampleRateDivider
             Return 0
         Catch ex As Exception
             Return -1
