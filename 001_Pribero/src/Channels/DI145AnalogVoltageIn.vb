@@ -48,9 +48,7 @@ Namespace Channels
 
             _channelQueue = New Queue
 
-            ' This holds indices 0 to 999999. The 1000000 used in GetData and
-            ' CalculateAvailablePoints must equal this length.
-            _channelBuffer = New Short(999999) {}
+            _channelBuffer = New Short(DEFAULT_DATA_BUFFER_SIZE - 1) {}
             _headIndex = 0
             _tailIndex = 0
             _Device = device
@@ -200,9 +198,9 @@ Namespace Channels
                             ' The read crosses the end of the buffer. For example, tail 999000 and
                             ' 1500 points copy 1000 from the end and 500 from the start, leaving
                             ' the tail at 500.
-                            If _tailIndex + copyPoints > 1000000 Then
+                            If _tailIndex + copyPoints > DEFAULT_DATA_BUFFER_SIZE Then
                                 'copy up to the end of the buffer
-                                Dim extra As Integer = (1000000 - _tailIndex)
+                                Dim extra As Integer = (DEFAULT_DATA_BUFFER_SIZE - _tailIndex)
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, extra)
                                 bufferOffset += extra
                                 'copy the remaining points from the beginning of the buffer
@@ -213,7 +211,7 @@ Namespace Channels
                                 ' The reader has finished the lap the writer started, so both lap
                                 ' counts are level again.
                                 System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                            ElseIf _tailIndex + copyPoints = 1000000 Then 'special case where the end of the segment is the end of the buffer
+                            ElseIf _tailIndex + copyPoints = DEFAULT_DATA_BUFFER_SIZE Then 'special case where the end of the segment is the end of the buffer
                                 'copy up to the end of the buffer
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, copyPoints)
                                 bufferOffset += copyPoints
@@ -269,16 +267,16 @@ Namespace Channels
                     Return pointsAvailable
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                     ' More than one lap behind, so the whole buffer counts as unread.
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 Else
                     If _previousWrapCount < _currentWrapCount Then
                         If _headIndex >= _tailIndex Then
                             ' One lap behind with the head at or past the tail means the writer
                             ' has overwritten the tail, so the whole buffer counts.
-                            Return 1000000
+                            Return DEFAULT_DATA_BUFFER_SIZE
                         Else
                             ' Tail 999000 and head 500 give 1000000 - 998500 = 1500.
-                            pointsAvailable = (1000000 - (_tailIndex - _headIndex))
+                            pointsAvailable = (DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex))
                             If pointsAvailable < 0 Then pointsAvailable = 0
                             Return pointsAvailable
                         End If

@@ -39,9 +39,7 @@ Namespace Channels
         Friend Sub New(ByVal device As IDevice)
             _channelQueue = New Queue
 
-            ' 1,000,000 elements. The 1000000 constant in GetData and CalculateAvailablePoints
-            ' must match this size.
-            _channelBuffer = New Short(999999) {}
+            _channelBuffer = New Short(DEFAULT_DATA_BUFFER_SIZE - 1) {}
 
             ' local variables initializations
             _headIndex = 0
@@ -206,8 +204,8 @@ Namespace Channels
 
                         ' When the copy crosses the array end it is split. Example: tail 999,999
                         ' and 2 points copies 1, then 1, and leaves the tail at 1.
-                        If (_tailIndex + bytesTransferred) > 1000000 Then
-                            distance = 1000000 - _tailIndex
+                        If (_tailIndex + bytesTransferred) > DEFAULT_DATA_BUFFER_SIZE Then
+                            distance = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, distance)
                             bufferOffset += distance
                             Dim doubleCopyLength As Integer = bytesTransferred - distance
@@ -217,7 +215,7 @@ Namespace Channels
                             _tailIndex = bytesTransferred - distance
                             Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
-                        ElseIf (_tailIndex + bytesTransferred) = 1000000 Then
+                        ElseIf (_tailIndex + bytesTransferred) = DEFAULT_DATA_BUFFER_SIZE Then
                             ' we will reach the end but not beyond it 
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, bytesTransferred)
                             bufferOffset += bytesTransferred
@@ -269,15 +267,15 @@ Namespace Channels
                     Return availableSamples
                 ElseIf (_previousWrapCount < _currentWrapCount - 1) Then
                     'they are at least two wraps apart which means data has been lost;
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 ElseIf (_previousWrapCount < _currentWrapCount) Then
 
                     If (_headIndex >= _tailIndex) Then
                         'data has not been lost ?
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     End If
 
-                    Dim availableSamples As Integer = 1000000 - (_tailIndex - _headIndex)
+                    Dim availableSamples As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                     If (availableSamples < 0) Then
                         availableSamples = 0
                     End If

@@ -35,9 +35,7 @@ Namespace Channels
         Friend _sampleRate As Double = 0.0
 
         Friend Sub New(device As IDevice)
-            ' An upper bound of 999999 gives exactly 1,000,000 slots, the size every wrap check
-            ' below assumes.
-            _channelBuffer = New Short(999999) {}
+            _channelBuffer = New Short(DEFAULT_DATA_BUFFER_SIZE - 1) {}
             _headIndex = 0
             _tailIndex = 0
             _Device = device
@@ -189,8 +187,8 @@ Namespace Channels
                             ' The copy crosses the end. For example, a tail of 999,000 and 3,000
                             ' points copies 1,000 points, then 2,000 from the start, leaving the
                             ' tail at 2,000.
-                            If _tailIndex + numPointsToCopy > 1000000 Then
-                                Dim segment1SizeToCopy As Integer = 1000000 - _tailIndex
+                            If _tailIndex + numPointsToCopy > DEFAULT_DATA_BUFFER_SIZE Then
+                                Dim segment1SizeToCopy As Integer = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, position, segment1SizeToCopy)
                                 position = position + segment1SizeToCopy
 
@@ -205,7 +203,7 @@ Namespace Channels
                                 ' again.
                                 Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
-                            ElseIf _tailIndex + numPointsToCopy = 1000000 Then
+                            ElseIf _tailIndex + numPointsToCopy = DEFAULT_DATA_BUFFER_SIZE Then
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, position, numPointsToCopy)
                                 position = position + numPointsToCopy
 
@@ -259,17 +257,17 @@ Namespace Channels
 
                 ' More than one lap behind, so the whole buffer is reported.
                 If _previousWrapCount < (_currentWrapCount - 1) Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 End If
 
                 If _previousWrapCount < _currentWrapCount Then
                     ' One lap behind with head at or past tail means the buffer is full.
                     If _headIndex >= _tailIndex Then
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     End If
 
                     ' A tail of 900,000 and a head of 100,000 give 200,000.
-                    Dim numPoints As Integer = 1000000 - (_tailIndex - _headIndex)
+                    Dim numPoints As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                     If numPoints < 0 Then
                         numPoints = 0
                     End If

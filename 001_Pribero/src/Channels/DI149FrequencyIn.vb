@@ -52,9 +52,7 @@ Namespace Channels
 
 #Region "Constructors"
         Friend Sub New(ByVal device As IDevice)
-            ' New Short(999999) allocates 1,000,000 elements. This must stay equal to the 1000000
-            ' limit used in GetData and CalculateAvailablePoints, so change them together.
-            _channelBuffer = New Short(999999) {}
+            _channelBuffer = New Short(DEFAULT_DATA_BUFFER_SIZE - 1) {}
             _headIndex = 0
             _tailIndex = 0
 
@@ -289,8 +287,8 @@ Namespace Channels
                         ' In the wrap case the first copy runs to the end of the array and the
                         ' second continues from index 0. Example: tail 999,990 and 30 points
                         ' copies 10, then 20, and leaves the tail at 20.
-                        If (_tailIndex + bytesTransferred) > 1000000 Then
-                            distance = 1000000 - _tailIndex
+                        If (_tailIndex + bytesTransferred) > DEFAULT_DATA_BUFFER_SIZE Then
+                            distance = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, distance)
                             bufferOffset += distance
                             Dim doubleCopyLength As Integer = bytesTransferred - distance
@@ -300,7 +298,7 @@ Namespace Channels
                             _tailIndex = bytesTransferred - distance
                             Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
-                        ElseIf (_tailIndex + bytesTransferred) = 1000000 Then
+                        ElseIf (_tailIndex + bytesTransferred) = DEFAULT_DATA_BUFFER_SIZE Then
                             ' we will reach the end but not beyond it 
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferOffset, bytesTransferred)
                             bufferOffset += bytesTransferred
@@ -355,15 +353,15 @@ Namespace Channels
                     Return availableSamples
                 ElseIf (_previousWrapCount < _currentWrapCount - 1) Then
                     'they are at least two wraps apart which means data has been lost;
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 ElseIf (_previousWrapCount < _currentWrapCount) Then
 
                     If (_headIndex >= _tailIndex) Then
                         'data has not been lost ?
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     End If
 
-                    Dim availableSamples As Integer = 1000000 - (_tailIndex - _headIndex)
+                    Dim availableSamples As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                     If (availableSamples < 0) Then
                         availableSamples = 0
                     End If

@@ -15,7 +15,7 @@ Namespace Channels
         'Implementation of IIN for DI155AnalogVoltage channel
 
         Public Sub New(ByVal device As IDevice)
-            _channelBuffer = New Short(1000000 - 1) {}
+            _channelBuffer = New Short(DEFAULT_DATA_BUFFER_SIZE - 1) {}
             'Initialize head and tail indices to 0
             _headIndex = 0
             _tailIndex = 0
@@ -244,8 +244,8 @@ Namespace Channels
                             ' 999,000 and 3,000 to read, it takes 1,000 from the end and 2,000
                             ' from the start, and the tail ends at 2,000. Having wrapped, the
                             ' reader catches up to the writer's wrap count.
-                            If _tailIndex + bytesToTransfer > 1000000 Then
-                                Dim firstPart As Integer = 1000000 - _tailIndex
+                            If _tailIndex + bytesToTransfer > DEFAULT_DATA_BUFFER_SIZE Then
+                                Dim firstPart As Integer = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, firstPart)
                                 currentOffset += firstPart
                                 Dim secondPart As Integer = bytesToTransfer - firstPart
@@ -254,7 +254,7 @@ Namespace Channels
                                 _tailIndex = bytesToTransfer - firstPart
                                 Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
-                            ElseIf _tailIndex + bytesToTransfer = 1000000 Then
+                            ElseIf _tailIndex + bytesToTransfer = DEFAULT_DATA_BUFFER_SIZE Then
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
                                 currentOffset += bytesToTransfer
                                 _tailIndex = 0
@@ -323,15 +323,15 @@ Namespace Channels
 
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                     'max number of points ready for retrieval
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 ElseIf _previousWrapCount < _currentWrapCount Then
                     'calculate points at head and tail
                     If _headIndex >= _tailIndex Then
 
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     Else
 
-                        Dim bytesavailable As Integer = 1000000 - (_tailIndex - _headIndex)
+                        Dim bytesavailable As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                         If bytesavailable < 0 Then
                             bytesavailable = 0
                         End If

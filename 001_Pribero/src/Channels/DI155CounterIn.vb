@@ -14,7 +14,7 @@ Namespace Channels
         'Implementation of IIN for DI155Counter channel
 
         Friend Sub New(ByVal device As IDevice)
-            _channelBuffer = New Short(1000000 - 1) {}
+            _channelBuffer = New Short(DEFAULT_DATA_BUFFER_SIZE - 1) {}
             'Initialize head and tail indices to 0
             _headIndex = 0
             _tailIndex = 0
@@ -192,15 +192,15 @@ Namespace Channels
                             ' This copy is split across the end of the buffer. E.g. with tail
                             ' 999,500 and 1,000 to read, it takes 500 from the end and 500 from
                             ' the start, and the tail ends at 500.
-                            If _tailIndex + bytesToTransfer > 1000000 Then
-                                Dim firstPart As Integer = 1000000 - _tailIndex
+                            If _tailIndex + bytesToTransfer > DEFAULT_DATA_BUFFER_SIZE Then
+                                Dim firstPart As Integer = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, firstPart)
                                 currentOffset += firstPart
                                 Array.Copy(_channelBuffer, 0, buffer, currentOffset, bytesToTransfer - firstPart)
                                 currentOffset += bytesToTransfer - firstPart
                                 _tailIndex = bytesToTransfer - firstPart
                                 _previousWrapCount = _currentWrapCount
-                            ElseIf _tailIndex + bytesToTransfer = 1000000 Then
+                            ElseIf _tailIndex + bytesToTransfer = DEFAULT_DATA_BUFFER_SIZE Then
                                 Array.Copy(_channelBuffer, _tailIndex, buffer, currentOffset, bytesToTransfer)
                                 currentOffset += bytesToTransfer
                                 _tailIndex = 0
@@ -257,15 +257,15 @@ Namespace Channels
 
                 ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                     'max number of points ready for retrieval
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 ElseIf _previousWrapCount < _currentWrapCount Then
                     'calculate points at head and tail
                     If _headIndex >= _tailIndex Then
 
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     Else
 
-                        Dim bytesavailable As Integer = 1000000 - (_tailIndex - _headIndex)
+                        Dim bytesavailable As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                         If bytesavailable < 0 Then
                             bytesavailable = 0
                         End If

@@ -39,9 +39,7 @@ Public Class DI155DigitalIn
 
 
     Friend Sub New(ByVal device As IDevice)
-        ' The ring holds 1,000,000 samples. GetData and CalculateAvailablePoints use the same
-        ' literal, so all three must change together.
-        Me._channelBuffer = New Int16((1000000) - 1) {}
+        Me._channelBuffer = New Int16((DEFAULT_DATA_BUFFER_SIZE) - 1) {}
         _headIndex = 0
         _tailIndex = 0
         _Device = device
@@ -196,12 +194,12 @@ Public Class DI155DigitalIn
                         ' When the copy runs past the end of the ring, it is split in two: with
                         ' _tailIndex 999,990 and 30 samples, 10 come from the end, 20 from the
                         ' start, and _tailIndex becomes 20.
-                        If _tailIndex + _samplesCopied > 1000000 Then
+                        If _tailIndex + _samplesCopied > DEFAULT_DATA_BUFFER_SIZE Then
                             '-----------------------------------------------
                             '|     |||||||||copied||||||||||||  |   |     |
                             '|     |                      _head|   | _tail
                             '-----------------------------------------------
-                            _firstCopy = (1000000) - _tailIndex
+                            _firstCopy = (DEFAULT_DATA_BUFFER_SIZE) - _tailIndex
                             Array.Copy(_channelBuffer, _tailIndex, buffer, _dstIndex, _firstCopy)
                             _dstIndex += _firstCopy
                             Dim _secondCopy = _samplesCopied - _firstCopy
@@ -212,7 +210,7 @@ Public Class DI155DigitalIn
                             'reset the wrap count
                             System.Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
 
-                        ElseIf _tailIndex + _samplesCopied = 1000000 Then
+                        ElseIf _tailIndex + _samplesCopied = DEFAULT_DATA_BUFFER_SIZE Then
 
                             Array.Copy(_channelBuffer, _tailIndex, buffer, _dstIndex, _samplesCopied)
                             _dstIndex += _samplesCopied
@@ -283,18 +281,18 @@ Public Class DI155DigitalIn
                 If avail < 0 Then avail = 0
                 CalculateAvailablePoints = avail
             ElseIf (_previousWrapCount < _currentWrapCount - 1) Then
-                CalculateAvailablePoints = 1000000
+                CalculateAvailablePoints = DEFAULT_DATA_BUFFER_SIZE
             ElseIf _previousWrapCount < _currentWrapCount Then
                 '-----------------------------------------------
                 '|     |              |||||            |        |
                 '|     |       _head  |||    _tail    |        |
                 '-----------------------------------------------
                 If _headIndex >= _tailIndex Then
-                    CalculateAvailablePoints = 1000000
+                    CalculateAvailablePoints = DEFAULT_DATA_BUFFER_SIZE
                 Else
                     ' The writer is one lap ahead and behind the tail. For example, tail 999,000
                     ' and head 500 give 1,000 + 500 = 1,500 samples.
-                    Dim _availableSamples = (1000000) - (_tailIndex - _headIndex)
+                    Dim _availableSamples = (DEFAULT_DATA_BUFFER_SIZE) - (_tailIndex - _headIndex)
                     If _availableSamples < 0 Then
                         _availableSamples = 0
                     End If

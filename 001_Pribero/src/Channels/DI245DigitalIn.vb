@@ -30,9 +30,7 @@ Public Class DI245DigitalIn
 
     Public Sub New(ByVal device As Pribero.Devices.IDevice)
         _inputRangeList = New List(Of Range(Of Double))
-        ' The length is 1,000,000, matching the 1000000 literals in GetData and
-        ' CalculateAvailablePoints.
-        _channelBuffer = New Int16(999999) {}
+        _channelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
         _headIndex = 0
         _tailIndex = 0
         _Device = device
@@ -204,9 +202,9 @@ Public Class DI245DigitalIn
                             copyNow = currentAvailable
                         End If
                         'see if there is some data wrap-around
-                        If _tailIndex + copyNow > 1000000 Then
+                        If _tailIndex + copyNow > DEFAULT_DATA_BUFFER_SIZE Then
                             'must do a two part copy because we need to wrap around the circular Queue
-                            firstPartCount = 1000000 - _tailIndex
+                            firstPartCount = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                             ' Worked example: tail 999,999 and copyNow 3 copy one point from the
                             ' end and two from the start, leaving the tail at 2.
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstPartCount)
@@ -218,7 +216,7 @@ Public Class DI245DigitalIn
                             ' The tail is now in the head's lap, so the wrap counts are made
                             ' equal.
                             Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                        ElseIf _tailIndex + copyNow = 1000000 Then
+                        ElseIf _tailIndex + copyNow = DEFAULT_DATA_BUFFER_SIZE Then
                             'just my luck, meet the boundary of the circular area on the nose, advance wrap to 0 and save the count
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, copyNow)
                             bufferIndex = bufferIndex + copyNow
@@ -314,14 +312,14 @@ Public Class DI245DigitalIn
                 Return avail
             ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                 'current index slipped in a full loop, return entire sample buffer as avail
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf _previousWrapCount < _currentWrapCount Then
                 'current index slipped in as least one more time so see how much is avail
                 'make sure currentHead is head-1 so that we don't incorrectly flag condition
                 If _headIndex >= _tailIndex Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 End If
-                Dim avail As Integer = 1000000 - (_tailIndex - _headIndex)
+                Dim avail As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                 If avail < 0 Then
                     avail = 0
                 End If

@@ -32,8 +32,7 @@ Public Class DI245ThermocoupleIn
 
     Public Sub New(ByVal device As Pribero.Devices.IDevice)
         _inputRangeList = New List(Of Range(Of Double))
-        ' The length is 1,000,000, matching the 1000000 literals used for wrapping.
-        _channelBuffer = New Int16(999999) {}
+        _channelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
         _headIndex = 0
         _tailIndex = 0
         _Available = 0
@@ -254,9 +253,9 @@ Public Class DI245ThermocoupleIn
                             copyNow = currentAvailable
                         End If
                         'see if there is some data wrap-around
-                        If _tailIndex + copyNow > 1000000 Then
+                        If _tailIndex + copyNow > DEFAULT_DATA_BUFFER_SIZE Then
                             'must do a two part copy because we need to wrap around the circular Queue
-                            firstPartCount = 1000000 - _tailIndex
+                            firstPartCount = DEFAULT_DATA_BUFFER_SIZE - _tailIndex
                             ' Worked example: tail 999,500 and copyNow 800 copy 500 points from
                             ' the end, then 300 from index 0; the tail ends at 300.
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, firstPartCount)
@@ -268,7 +267,7 @@ Public Class DI245ThermocoupleIn
                             ' The tail is now in the head's lap, so the wrap counts are made
                             ' equal.
                             Threading.Interlocked.Exchange(_previousWrapCount, _currentWrapCount)
-                        ElseIf _tailIndex + copyNow = 1000000 Then
+                        ElseIf _tailIndex + copyNow = DEFAULT_DATA_BUFFER_SIZE Then
                             'just my luck, meet the boundary of the circular area on the nose, advance wrap to 0 and save the count
                             Array.Copy(_channelBuffer, _tailIndex, buffer, bufferIndex, copyNow)
                             bufferIndex = bufferIndex + copyNow
@@ -350,14 +349,14 @@ Public Class DI245ThermocoupleIn
                 Return avail
             ElseIf _previousWrapCount < _currentWrapCount - 1 Then
                 'current index slipped in a full loop, return entire sample buffer as avail
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf _previousWrapCount < _currentWrapCount Then
                 'current index slipped in as least one more time so see how much is avail
                 'make sure currentHead is head-1 so that we don't incorrectly flag condition
                 If _headIndex >= _tailIndex Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 End If
-                Dim avail As Integer = 1000000 - (_tailIndex - _headIndex)
+                Dim avail As Integer = DEFAULT_DATA_BUFFER_SIZE - (_tailIndex - _headIndex)
                 If avail < 0 Then
                     avail = 0
                 End If

@@ -17,10 +17,6 @@ Namespace Channels
         Private _DesiredInputRange As Range(Of Double)
         Private _Slope As Double
         Private _Offset As Double
-        ''' <summary>
-        ''' Holds 1,000,000 samples, since 999999 in the ReDim is the upper bound. knBUFSIZE and
-        ''' kdINNERBUFSIZE must stay equal to this length or the wrap arithmetic goes past the end.
-        ''' </summary>
         Friend _ChannelBuffer() As Short
         Friend _ChannelNumber As Integer
         Friend _HeadIndex As Integer = 0
@@ -66,7 +62,7 @@ Namespace Channels
             End With
             _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
             _Offset = 0
-            ReDim _ChannelBuffer(999999)
+            ReDim _ChannelBuffer(DEFAULT_DATA_BUFFER_SIZE - 1)
             _HeadIndex = 0
             _TailIndex = 0
             _CurrentWrapCount = 0
@@ -255,7 +251,6 @@ Namespace Channels
         ''' + size, give -1.
         ''' </summary>
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IAnalogVoltage.GetData
-            Const knBUFSIZE As Integer = 1000000
             Try
                 Dim s As Integer = size
                 Dim n As Integer = 0
@@ -281,8 +276,8 @@ Namespace Channels
                             ' The read crosses the end of the ring, so it copies up to the end and
                             ' then the rest from index 0. For example, tail 999,990 and n 25 copy
                             ' 10 and then 15, leaving the tail at 15.
-                            If (_TailIndex + n) > knBUFSIZE Then
-                                ntc = knBUFSIZE - _TailIndex
+                            If (_TailIndex + n) > DEFAULT_DATA_BUFFER_SIZE Then
+                                ntc = DEFAULT_DATA_BUFFER_SIZE - _TailIndex
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, ntc)
                                 bo += ntc
                                 bic = n - ntc
@@ -292,7 +287,7 @@ Namespace Channels
                                 ' The tail has wrapped into the head's cycle, so both wrap counts
                                 ' now match.
                                 Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-                            ElseIf (_TailIndex + n) = knBUFSIZE Then
+                            ElseIf (_TailIndex + n) = DEFAULT_DATA_BUFFER_SIZE Then
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, n)
                                 bo += n
                                 ' Ending exactly at the last entry also wraps the tail to 0 and
@@ -338,7 +333,6 @@ Namespace Channels
         ''' GetData then polls again.
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
-            Const kdINNERBUFSIZE As Integer = 1000000
             Dim cwtc As Integer = _PreviousWrapCount
             'Data can be in only two states.
             'The first is when Head and Tail are both
@@ -354,17 +348,17 @@ Namespace Channels
             'before Head's, something bad happened.
             If cwtc < (_CurrentWrapCount - 1) Then
                 ' A tail more than one cycle behind is reported as a full buffer of 1,000,000.
-                Return kdINNERBUFSIZE
+                Return DEFAULT_DATA_BUFFER_SIZE
 
             End If
             If cwtc < _CurrentWrapCount Then
                 ' A head in the next cycle at or past the tail also counts as a full buffer.
                 If _HeadIndex >= _TailIndex Then
-                    Return kdINNERBUFSIZE
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 Else
                     ' For example, tail 999,000 and head 500 give 1,000,000 - 998,500 = 1,500
                     ' points.
-                    Return kdINNERBUFSIZE - (_TailIndex - _HeadIndex)
+                    Return DEFAULT_DATA_BUFFER_SIZE - (_TailIndex - _HeadIndex)
                 End If
             End If
             Return -1

@@ -18,10 +18,6 @@ Namespace Channels
         Private _DesiredInputRange As Range(Of Double)
         Private _Slope As Double
         Private _Offset As Double
-        ''' <summary>
-        ''' Holds 1,000,000 entries, since 999999 is the upper bound. kdBUFSIZE in GetData and
-        ''' CalculateAvailablePoints must match this length.
-        ''' </summary>
         Friend _ChannelBuffer() As Short
         Friend _ChannelNumber As Integer
         Friend _HeadIndex As Integer = 0
@@ -50,7 +46,7 @@ Namespace Channels
             End With
             _Slope = 1
             _Offset = 0
-            ReDim _ChannelBuffer(999999)
+            ReDim _ChannelBuffer(DEFAULT_DATA_BUFFER_SIZE - 1)
             _HeadIndex = 0
             _TailIndex = 0
             _CurrentWrapCount = 0
@@ -152,7 +148,6 @@ Namespace Channels
         ''' Short cannot widen to.
         ''' </summary>
         Public Function GetData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal size As Integer) As Integer Implements IIn.GetData
-            Const kdBUFSIZE As Integer = 1000000
             Try
                 Dim s As Integer = size
                 Dim n As Integer = 0
@@ -176,8 +171,8 @@ Namespace Channels
                             If avail > s Then n = s Else n = avail
                             ' For example, tail 999,995 and n 10 copy 5 from the end and 5 from
                             ' index 0, leaving the tail at 5.
-                            If (_TailIndex + n) > kdBUFSIZE Then
-                                ntc = kdBUFSIZE - _TailIndex
+                            If (_TailIndex + n) > DEFAULT_DATA_BUFFER_SIZE Then
+                                ntc = DEFAULT_DATA_BUFFER_SIZE - _TailIndex
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, ntc)
                                 bo += ntc
                                 bic = n - ntc
@@ -187,7 +182,7 @@ Namespace Channels
                                 ' The tail has wrapped into the head's cycle, so both wrap counts
                                 ' now match.
                                 Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-                            ElseIf (_TailIndex + n) = kdBUFSIZE Then
+                            ElseIf (_TailIndex + n) = DEFAULT_DATA_BUFFER_SIZE Then
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, n)
                                 bo += n
                                 ' Ending exactly at the last entry also wraps the tail to 0.
@@ -318,7 +313,6 @@ Namespace Channels
         ''' is ahead of the current one, and GetData then polls again.
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
-            Const kdBUFSIZE As Integer = 1000000
             Dim cwtc As Integer
             cwtc = _PreviousWrapCount
             'Data can be in only two states.
@@ -335,16 +329,16 @@ Namespace Channels
             'before Head's, something bad happened.
             If cwtc < (_CurrentWrapCount - 1) Then
                 ' A tail more than one cycle behind is reported as a full buffer of 1,000,000.
-                Return kdBUFSIZE
+                Return DEFAULT_DATA_BUFFER_SIZE
 
             End If
             If cwtc < _CurrentWrapCount Then
                 If _HeadIndex >= _TailIndex Then
-                    Return kdBUFSIZE
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 Else
                     ' For example, tail 999,800 and head 100 give 1,000,000 - 999,700 = 300
                     ' points.
-                    Return kdBUFSIZE - (_TailIndex - _HeadIndex)
+                    Return DEFAULT_DATA_BUFFER_SIZE - (_TailIndex - _HeadIndex)
                 End If
             End If
             Return -1

@@ -43,9 +43,7 @@ Public Class DI718AnalogVoltageIn
         _DesiredInputRange.Minimum = -5
         _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384.0
         _Offset = 0
-        ' This gives 1,000,000 elements, indexes 0 to 999,999. The literal 1000000 in GetData and
-        ' CalculateAvailablePoints assumes this exact size, so all of them must change together.
-        ReDim _ChannelBuffer(999999)
+        ReDim _ChannelBuffer(DEFAULT_DATA_BUFFER_SIZE - 1)
         _HeadIndex = 0
         _TailIndex = 0
         _CurrentWrapCount = 0
@@ -189,11 +187,11 @@ Public Class DI718AnalogVoltageIn
                         End If
                         ' get all the samples in region 1.
                         ' Two steps are required. 
-                        If (_TailIndex + region1 > 1000000) Then
+                        If (_TailIndex + region1 > DEFAULT_DATA_BUFFER_SIZE) Then
                             ' Split copy across the end of the ring. Example: tail 999,900 and
                             ' region1 250 give 100 points from the end, then 150 from index 0, and
                             ' the new tail is 150.
-                            firstPortion = (1000000 - _TailIndex)
+                            firstPortion = (DEFAULT_DATA_BUFFER_SIZE - _TailIndex)
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, localOffset, firstPortion)
                             localOffset = localOffset + firstPortion
                             Dim secondportion As Integer = region1 - firstPortion
@@ -204,7 +202,7 @@ Public Class DI718AnalogVoltageIn
                             ' The reader has crossed the end, so it is now in the same wrap as the
                             ' writer.
                             Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-                        ElseIf (_TailIndex + region1 = 1000000) Then
+                        ElseIf (_TailIndex + region1 = DEFAULT_DATA_BUFFER_SIZE) Then
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, localOffset, region1)
                             localOffset = localOffset + region1
                             ' A read that ends exactly at the last element wraps the tail to 0
@@ -255,12 +253,12 @@ Public Class DI718AnalogVoltageIn
         If (prevWrapCnt = _CurrentWrapCount) Then
             Return (_HeadIndex - _TailIndex)
         ElseIf (prevWrapCnt < _CurrentWrapCount - 1) Then
-            Return (1000000)
+            Return (DEFAULT_DATA_BUFFER_SIZE)
         ElseIf (prevWrapCnt < _CurrentWrapCount) Then
             If (_HeadIndex >= _TailIndex) Then
-                Return (1000000)
+                Return (DEFAULT_DATA_BUFFER_SIZE)
             Else
-                Return (1000000 - (_TailIndex - _HeadIndex))
+                Return (DEFAULT_DATA_BUFFER_SIZE - (_TailIndex - _HeadIndex))
             End If
         Else
             Return -1

@@ -34,9 +34,9 @@ Namespace Channels
             _DesiredInputRange.Minimum = -5
             _Slope = (_InputRange.Maximum - _InputRange.Minimum) / 16384
             _Offset = 0.0
-            ' Keep this at 1,000,000 entries. GetData and CalculateAvailablePoints use the literal
-            ' 1000000 both as the wrap point and as the full-buffer count.
-            _ChannelBuffer = New Int16(999999) {}
+            ' GetData and CalculateAvailablePoints use the same size both as the wrap point and as
+            ' the full-buffer count.
+            _ChannelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
 
             _HeadIndex = 0
             _TailIndex = 0
@@ -268,9 +268,9 @@ Namespace Channels
                             'What do we need to copy, from the tail end of the buffer to the end of the buffer?
                             'or
                             'From the tail to the head.??
-                            If _TailIndex + numberOfPointsRemaining > 1000000 Then
+                            If _TailIndex + numberOfPointsRemaining > DEFAULT_DATA_BUFFER_SIZE Then
                                 ' Copy to end of the buffer
-                                firstCopyCount = 1000000 - _TailIndex
+                                firstCopyCount = DEFAULT_DATA_BUFFER_SIZE - _TailIndex
                                 ' Array.Copy widens Int16 into a wider primitive T such as Integer
                                 ' or Double. A T it cannot widen to throws, and GetData returns
                                 ' -1.
@@ -290,7 +290,7 @@ Namespace Channels
                                 ' writer's lap. Example: tail 999,500 and 1,000 points copy 500
                                 ' from the end and 500 from the start, and the new tail is 500.
                                 Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-                            ElseIf _TailIndex + numberOfPointsRemaining = 1000000 Then
+                            ElseIf _TailIndex + numberOfPointsRemaining = DEFAULT_DATA_BUFFER_SIZE Then
                                 'no wrap, just copy everything at once, tail to head
                                 ' Copy to end of the buffer
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, offSetInBuffer, numberOfPointsRemaining)
@@ -361,12 +361,12 @@ Namespace Channels
                 Return (_HeadIndex - _TailIndex)
                 'if headIndex and tailIndex are equal, this returns a value of 0
             ElseIf _PreviousWrapCount < _CurrentWrapCount - 1 Then
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf _PreviousWrapCount < _CurrentWrapCount Then
                 If (_HeadIndex >= _TailIndex) Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 Else
-                    Return 1000000 - (_TailIndex - _HeadIndex)
+                    Return DEFAULT_DATA_BUFFER_SIZE - (_TailIndex - _HeadIndex)
                 End If
             Else
                 Return -1

@@ -35,9 +35,9 @@ Namespace Channels
             _DataRange.Minimum = 0
             _Slope = 1.0
             _Offset = 0.0
-            ' Keep this at 1,000,000 entries. GetData and CalculateAvailablePoints use the literal
-            ' 1000000 for wrapping and for the full count.
-            _ChannelBuffer = New Int16(999999) {}
+            ' GetData and CalculateAvailablePoints use the same size for wrapping and for the full
+            ' count.
+            _ChannelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
             'reset the IO channel counters. Indexes used for this channel
             _HeadIndex = 0
             _TailIndex = 0
@@ -204,9 +204,9 @@ Namespace Channels
                             'What do we need to copy, from the tail end of the buffer to the end of the buffer?
                             'or
                             'From the tail to the head.??
-                            If _TailIndex + numberOfPointsRemaining > 1000000 Then
+                            If _TailIndex + numberOfPointsRemaining > DEFAULT_DATA_BUFFER_SIZE Then
                                 ' Copy to end of the buffer
-                                firstCopyCount = 1000000 - _TailIndex
+                                firstCopyCount = DEFAULT_DATA_BUFFER_SIZE - _TailIndex
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, offSetInBuffer, firstCopyCount)
                                 'offset moves firstCopyCount points
                                 offSetInBuffer += firstCopyCount
@@ -223,7 +223,7 @@ Namespace Channels
                                 ' copy 100, then 200, and the new tail is 200. The reader joins
                                 ' the writer's lap.
                                 Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-                            ElseIf _TailIndex + numberOfPointsRemaining = 1000000 Then
+                            ElseIf _TailIndex + numberOfPointsRemaining = DEFAULT_DATA_BUFFER_SIZE Then
                                 'no wrap, just copy everything at once, tail to head
                                 ' Copy to end of the buffer
                                 Array.Copy(_ChannelBuffer, _TailIndex, buffer, offSetInBuffer, numberOfPointsRemaining)
@@ -386,12 +386,12 @@ Namespace Channels
                 Return (_HeadIndex - _TailIndex)
                 'if headIndex and tailIndex are equal, this returns a value of 0
             ElseIf _PreviousWrapCount < _CurrentWrapCount - 1 Then
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf _PreviousWrapCount < _CurrentWrapCount Then
                 If (_HeadIndex >= _TailIndex) Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 Else
-                    Return 1000000 - (_TailIndex - _HeadIndex)
+                    Return DEFAULT_DATA_BUFFER_SIZE - (_TailIndex - _HeadIndex)
                 End If
             Else
                 Return -1

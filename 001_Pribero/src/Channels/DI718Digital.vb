@@ -40,8 +40,7 @@ Public Class DI718Digital
         _DataRange.Minimum = 0
         _Slope = 1
         _Offset = 0
-        ' There are 1,000,000 elements, and the literal 1000000 used below depends on this size.
-        ReDim _ChannelBuffer(999999)
+        ReDim _ChannelBuffer(DEFAULT_DATA_BUFFER_SIZE - 1)
         _HeadIndex = 0
         _TailIndex = 0
         _CurrentWrapCount = 0
@@ -157,10 +156,10 @@ Public Class DI718Digital
                         End If
                         ' get all the samples in region 1.
                         ' Two steps are required. 
-                        If (_TailIndex + region1 > 1000000) Then
+                        If (_TailIndex + region1 > DEFAULT_DATA_BUFFER_SIZE) Then
                             ' Example: tail 999,900 and 250 points give 100 from the end and 150
                             ' from index 0, leaving the tail at 150.
-                            firstPortion = (1000000 - _TailIndex)
+                            firstPortion = (DEFAULT_DATA_BUFFER_SIZE - _TailIndex)
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, localOffset, firstPortion)
                             localOffset = localOffset + firstPortion
                             Dim secondportion As Integer = region1 - firstPortion
@@ -170,7 +169,7 @@ Public Class DI718Digital
                             _TailIndex = region1 - firstPortion
                             ' After crossing the end, the reader is in the writer's wrap.
                             Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
-                        ElseIf (_TailIndex + region1 = 1000000) Then
+                        ElseIf (_TailIndex + region1 = DEFAULT_DATA_BUFFER_SIZE) Then
                             Array.Copy(_ChannelBuffer, _TailIndex, buffer, localOffset, region1)
                             localOffset = localOffset + region1
                             ' Ending exactly at the last element moves the tail to 0, never to
@@ -305,12 +304,12 @@ Public Class DI718Digital
         If (prevWrapCnt = _CurrentWrapCount) Then
             Return (_HeadIndex - _TailIndex)
         ElseIf (prevWrapCnt < _CurrentWrapCount - 1) Then
-            Return (1000000)
+            Return (DEFAULT_DATA_BUFFER_SIZE)
         ElseIf (prevWrapCnt < _CurrentWrapCount) Then
             If (_HeadIndex >= _TailIndex) Then
-                Return (1000000)
+                Return (DEFAULT_DATA_BUFFER_SIZE)
             Else
-                Return (1000000 - (_TailIndex - _HeadIndex))
+                Return (DEFAULT_DATA_BUFFER_SIZE - (_TailIndex - _HeadIndex))
             End If
         Else
             Return -1

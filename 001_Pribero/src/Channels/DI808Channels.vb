@@ -50,9 +50,8 @@ Public Class DI808AnalogVoltageIn
     Friend _offset As Double
 
     ''' <summary>
-    ''' Ring buffer of 1,000,000 samples, indices 0 to 999999. The tail is where GetData reads next
-    ''' and the head is the end of the written data. The length is repeated below as the literal
-    ''' 1000000, so all of these must change together.
+    ''' Ring buffer of 1,000,000 samples. The tail is where GetData reads next and the head is the
+    ''' end of the written data.
     ''' </summary>
     Friend _channelBuffer() As Int16
     Friend _channelQueue As Queue
@@ -81,8 +80,7 @@ Public Class DI808AnalogVoltageIn
     Friend _gainIndex As Integer
 
     Public Sub New(ByVal device As Devices.IDevice)
-        ' This length must match the 1000000 used in GetData and CalculateAvailablePoints.
-        Me._channelBuffer = New Int16(999999) {}
+        Me._channelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
         Me._headIndex = 0
         Me._tailIndex = 0
         Me._Available = 0
@@ -277,9 +275,9 @@ Public Class DI808AnalogVoltageIn
                             sizeToCopy = availablePoints
                         End If
                         'check if head"already crossed the tail
-                        If (Me._tailIndex + sizeToCopy) > 1000000 Then
+                        If (Me._tailIndex + sizeToCopy) > DEFAULT_DATA_BUFFER_SIZE Then
                             'We need to copy in two stages
-                            nextSizeToCopy = 1000000 - Me._tailIndex
+                            nextSizeToCopy = DEFAULT_DATA_BUFFER_SIZE - Me._tailIndex
                             Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, nextSizeToCopy)
                             currentOffset = currentOffset + nextSizeToCopy
                             Dim length As Integer = sizeToCopy - nextSizeToCopy
@@ -292,7 +290,7 @@ Public Class DI808AnalogVoltageIn
                             Me._tailIndex = sizeToCopy - nextSizeToCopy
                             'The head is moved once, the tail is moved twice
                             Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
-                        ElseIf (Me._tailIndex + sizeToCopy) = 1000000 Then
+                        ElseIf (Me._tailIndex + sizeToCopy) = DEFAULT_DATA_BUFFER_SIZE Then
                             'Buffer will get filled completly, the tail will wrap to the
                             'beginning and the previous will now be the last
                             Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
@@ -390,12 +388,12 @@ Public Class DI808AnalogVoltageIn
                 End If
                 Return points
             ElseIf Me._previousWrapCount < (Me._currentWrapCount - 1) Then
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf Me._previousWrapCount < Me._currentWrapCount Then
                 If Me._headIndex >= Me._tailIndex Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 End If
-                points = 1000000 - (Me._tailIndex - Me._headIndex)
+                points = DEFAULT_DATA_BUFFER_SIZE - (Me._tailIndex - Me._headIndex)
                 If points < 0 Then
                     points = 0
                 End If
@@ -500,7 +498,7 @@ Public Class DI808DigitalIn
 
     Public Sub New(ByVal device As Devices.IDevice)
         Me._inputRangeList = New List(Of Range(Of Double))
-        Me._channelBuffer = New Int16(999999) {}
+        Me._channelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
         Me._headIndex = 0
         Me._tailIndex = 0
         Me._Device = device
@@ -641,9 +639,9 @@ Public Class DI808DigitalIn
                             sizeToCopy = availablePoints
                         End If
                         'check if head"already crossed the tail
-                        If (Me._tailIndex + sizeToCopy) > 1000000 Then
+                        If (Me._tailIndex + sizeToCopy) > DEFAULT_DATA_BUFFER_SIZE Then
                             'We need to copy in two stages
-                            nextSizeToCopy = 1000000 - Me._tailIndex
+                            nextSizeToCopy = DEFAULT_DATA_BUFFER_SIZE - Me._tailIndex
                             Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, nextSizeToCopy)
                             currentOffset = currentOffset + nextSizeToCopy
                             Dim length As Integer = sizeToCopy - nextSizeToCopy
@@ -654,7 +652,7 @@ Public Class DI808DigitalIn
                             Me._tailIndex = sizeToCopy - nextSizeToCopy
                             'The head is moved once, the tail is moved twice
                             Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
-                        ElseIf (Me._tailIndex + sizeToCopy) = 1000000 Then
+                        ElseIf (Me._tailIndex + sizeToCopy) = DEFAULT_DATA_BUFFER_SIZE Then
                             'Buffer will get filled completly, the tail will wrap to the
                             'beginning and the previous will now be the last
                             Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
@@ -741,12 +739,12 @@ Public Class DI808DigitalIn
                 End If
                 Return points
             ElseIf Me._previousWrapCount < (Me._currentWrapCount - 1) Then
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf Me._previousWrapCount < Me._currentWrapCount Then
                 If Me._headIndex >= Me._tailIndex Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 End If
-                points = 1000000 - (Me._tailIndex - Me._headIndex)
+                points = DEFAULT_DATA_BUFFER_SIZE - (Me._tailIndex - Me._headIndex)
                 If points < 0 Then
                     points = 0
                 End If
@@ -795,7 +793,7 @@ Public Class DI808ThermocoupleIn
     Friend _gainIndex As Integer
 
     Public Sub New(ByVal device As Devices.IDevice)
-        Me._channelBuffer = New Int16(999999) {}
+        Me._channelBuffer = New Int16(DEFAULT_DATA_BUFFER_SIZE - 1) {}
         Me._headIndex = 0
         Me._tailIndex = 0
         Me._Available = 0
@@ -897,9 +895,9 @@ Public Class DI808ThermocoupleIn
                             sizeToCopy = availablePoints
                         End If
                         'check if head"already crossed the tail
-                        If (Me._tailIndex + sizeToCopy) > 1000000 Then
+                        If (Me._tailIndex + sizeToCopy) > DEFAULT_DATA_BUFFER_SIZE Then
                             'We need to copy in two stages
-                            nextSizeToCopy = 1000000 - Me._tailIndex
+                            nextSizeToCopy = DEFAULT_DATA_BUFFER_SIZE - Me._tailIndex
                             Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, nextSizeToCopy)
                             currentOffset = currentOffset + nextSizeToCopy
                             Dim length As Integer = sizeToCopy - nextSizeToCopy
@@ -910,7 +908,7 @@ Public Class DI808ThermocoupleIn
                             Me._tailIndex = sizeToCopy - nextSizeToCopy
                             'The head is moved once, the tail is moved twice
                             Interlocked.Exchange(Me._previousWrapCount, Me._currentWrapCount)
-                        ElseIf (Me._tailIndex + sizeToCopy) = 1000000 Then
+                        ElseIf (Me._tailIndex + sizeToCopy) = DEFAULT_DATA_BUFFER_SIZE Then
                             'Buffer will get filled completly, the tail will wrap to the
                             'beginning and the previous will now be the last
                             Array.Copy(Me._channelBuffer, Me._tailIndex, buffer, currentOffset, sizeToCopy)
@@ -1069,12 +1067,12 @@ Public Class DI808ThermocoupleIn
                 End If
                 Return points
             ElseIf Me._previousWrapCount < (Me._currentWrapCount - 1) Then
-                Return 1000000
+                Return DEFAULT_DATA_BUFFER_SIZE
             ElseIf Me._previousWrapCount < Me._currentWrapCount Then
                 If Me._headIndex >= Me._tailIndex Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 End If
-                points = 1000000 - (Me._tailIndex - Me._headIndex)
+                points = DEFAULT_DATA_BUFFER_SIZE - (Me._tailIndex - Me._headIndex)
                 If points < 0 Then
                     points = 0
                 End If

@@ -7,8 +7,8 @@ Namespace Connections
 
 #Region "DI-808 and DI-808H"
         ''' <summary>
-        ''' Same count as the channel ring buffers, which repeat the literal instead of reading this
-        ''' constant.
+        ''' The number of entries in each channel's ring buffer, and of scans in each device's
+        ''' interleaved buffer.
         ''' </summary>
         Public Const DEFAULT_DATA_BUFFER_SIZE As Integer = 1000000
 

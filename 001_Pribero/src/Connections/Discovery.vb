@@ -284,7 +284,7 @@ Public NotInheritable Class Discovery
                     timer.Restart()
                     ' Waits up to 10 seconds for at least 7 bytes, so each unresponsive device can
                     ' add 10 seconds to discovery.
-                    While t.Available < 7 And timer.ElapsedMilliseconds < 10000
+                    While t.Available < 7 And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                         Thread.Sleep(10)
                     End While
                     timer.Stop()
@@ -301,7 +301,7 @@ Public NotInheritable Class Discovery
                         _sendStr = ControlChars.NullChar & "A1"
                         t.Write(System.Text.Encoding.ASCII.GetBytes(_sendStr), 0, _sendStr.Length)
                         timer.Restart()
-                        While t.Available < 6 And timer.ElapsedMilliseconds < 10000
+                        While t.Available < 6 And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                             Thread.Sleep(10)
                         End While
                         _rxcnt = t.Available

@@ -227,7 +227,7 @@ Namespace Devices
 
             ' Holds 1,000,000 scans; with 3 channels that is 3,000,000 Int16 values, about 6 MB.
             ' It must follow SetUpScanList because the size depends on the channel count.
-            ReDim _DataBuffer((_channelsEnabled * 1000000) - 1) ' New data buffer
+            ReDim _DataBuffer((_channelsEnabled * DEFAULT_DATA_BUFFER_SIZE) - 1) ' New data buffer
             System.Threading.Thread.Sleep(100)
             ' Slopes are set on every start from each channel's input range, after the scan list
             ' is rebuilt.
@@ -283,7 +283,7 @@ Namespace Devices
             ' Waits up to 10 s for the unit to echo "start" plus carriage return exactly. Bytes are
             ' read one at a time, and the partial echo is cleared whenever it stops being a prefix
             ' of the command. Without the echo the start has failed.
-            While Not status And replyTimer.ElapsedMilliseconds < 10000
+            While Not status And replyTimer.ElapsedMilliseconds < COMMAND_TIMEOUT
                 System.Threading.Thread.Sleep(5)
 
                 If _Connection.Available > 0 Then
@@ -620,7 +620,7 @@ Namespace Devices
                                 ' Per-channel rings hold 1,000,000 samples, the same number of
                                 ' scans that _DataBuffer holds after Start sizes it to
                                 ' _channelsEnabled * 1,000,000.
-                                If iHead >= 1000000 Then
+                                If iHead >= DEFAULT_DATA_BUFFER_SIZE Then
                                     iHead = 0
                                 End If
                                 DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._headIndex = iHead
@@ -628,7 +628,7 @@ Namespace Devices
                                 ' Advance the channel tail when it has been reached by the head
                                 If DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex = DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._headIndex Then
                                     DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                    If DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         DirectCast(_Channels(channelNum), Channels.DI145AnalogVoltageIn)._tailIndex = 0
                                     End If
                                 End If
@@ -654,10 +654,10 @@ Namespace Devices
                                 ' give 30 Or 1 = 31.
                                 _DataBuffer(dataIndex) = CType(rxBytes(i + 1) And 30 Or (rxBytes(i) And 128) >> 7, Int16)
                                 DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._channelBuffer(dataIndex \ _channelsEnabled) = _DataBuffer(dataIndex)
-                                DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._headIndex = ((dataIndex \ _channelsEnabled) + 1) Mod 1000000
+                                DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._headIndex = ((dataIndex \ _channelsEnabled) + 1) Mod DEFAULT_DATA_BUFFER_SIZE
                                 If DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex = DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._headIndex Then
                                     DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex += 1
-                                    If DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex >= 1000000 Then
+                                    If DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         DirectCast(_Channels(channelNum), Channels.DI145DigitalIn)._tailIndex = 0
                                     End If
 
@@ -747,15 +747,15 @@ Namespace Devices
                         Return partialScans
 
                     Case Is < _currentWrapCount - 1
-                        available = 1000000
+                        available = DEFAULT_DATA_BUFFER_SIZE
                         If available < 0 Then available = 0
                         Return available
 
                     Case Is < _currentWrapCount
                         If _headIndex >= _interleavedTailIndex Then
-                            Return 1000000
+                            Return DEFAULT_DATA_BUFFER_SIZE
                         Else
-                            partialScans = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
+                            partialScans = DEFAULT_DATA_BUFFER_SIZE - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
                             If partialScans < 0 Then partialScans = 0
                             Return partialScans
                         End If
@@ -810,7 +810,7 @@ Namespace Devices
             replyTimer.Start()
             ' Waits up to 10 s for at least 12 bytes; ReadExisting then takes whatever has arrived
             ' by then.
-            While _Connection._SerialPort.BytesToRead < 12 And replyTimer.ElapsedMilliseconds < 10000
+            While _Connection._SerialPort.BytesToRead < 12 And replyTimer.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             replyTimer.Stop()

@@ -209,7 +209,7 @@ Namespace Devices
                         End If
 
                         ' set up data buffer size for fastest sample rate
-                        Me._DataBuffer = New Int16(Me._channelsEnabled * 1000000 - 1) {}
+                        Me._DataBuffer = New Int16(Me._channelsEnabled * DEFAULT_DATA_BUFFER_SIZE - 1) {}
                         ' The buffer allocated above holds 1,000,000 scans, so 3 channels take
                         ' 3,000,000 Int16 values (6 MB). With no channels it is empty, and
                         ' ProcessBinaryData returns early in that case.
@@ -252,7 +252,7 @@ Namespace Devices
                         ' Start waits up to 10 s for the full echo of "start" plus the carriage
                         ' return, and fails without it. Bytes are read one at a time so no
                         ' streamed reading is consumed with the echo.
-                        While (promptReceived = False) And timer.ElapsedMilliseconds < 10000
+                        While (promptReceived = False) And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                                 Thread.Sleep(5)
                                 If Me._Connection.Available > 0 Then
                                         bytesRead = Me._Connection.Read(readBuffer, 0, 1)
@@ -791,14 +791,14 @@ Namespace Devices
                                                                 ' buffer holds.
                                                                 CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
                                                                 channelHead = bufferIndex \ Me._channelsEnabled + 1
-                                                                If channelHead >= 1000000 Then channelHead = 0
+                                                                If channelHead >= DEFAULT_DATA_BUFFER_SIZE Then channelHead = 0
                                                                 CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._headIndex = channelHead
                                                                 ' When the head reaches the tail the channel buffer
                                                                 ' is full. The tail moves one ahead, so the oldest
                                                                 ' reading is dropped rather than overwritten unseen.
                                                                 If CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex = CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                                                        If CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                                                                 CType(Me._Channels(channelNumber), DI149AnalogVoltageIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -827,10 +827,10 @@ Namespace Devices
                                                                 ' bit 0. Example: high 14, low 128 gives 15.
                                                                 Me._DataBuffer(bufferIndex) = CShort((CInt(rawBytes(byteIndex + 1)) And 14) Or ((CInt(rawBytes(byteIndex)) And 128) >> 7))
                                                                 CType(Me._Channels(channelNumber), DI149DigitalIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
-                                                                CType(Me._Channels(channelNumber), DI149DigitalIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod 1000000
+                                                                CType(Me._Channels(channelNumber), DI149DigitalIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod DEFAULT_DATA_BUFFER_SIZE
                                                                 If CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex = CType(Me._Channels(channelNumber), DI149DigitalIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex >= 1000000 Then
+                                                                        If CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                                                                 CType(Me._Channels(channelNumber), DI149DigitalIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -860,10 +860,10 @@ Namespace Devices
                                                                 ' gives 16383.
                                                                 Me._DataBuffer(bufferIndex) = CShort(((CInt(rawBytes(byteIndex + 1)) And 254) << 6) Or ((rawBytes(byteIndex) >> 1) And 127))
                                                                 CType(Me._Channels(channelNumber), DI149CounterIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
-                                                                CType(Me._Channels(channelNumber), DI149CounterIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod 1000000
+                                                                CType(Me._Channels(channelNumber), DI149CounterIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod DEFAULT_DATA_BUFFER_SIZE
                                                                 If CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex = CType(Me._Channels(channelNumber), DI149CounterIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex >= 1000000 Then
+                                                                        If CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                                                                 CType(Me._Channels(channelNumber), DI149CounterIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -889,10 +889,10 @@ Namespace Devices
                                                                 ' counter readings.
                                                                 Me._DataBuffer(bufferIndex) = CShort(((CInt(rawBytes(byteIndex + 1)) And 254) << 6) Or ((rawBytes(byteIndex) >> 1) And 127))
                                                                 CType(Me._Channels(channelNumber), DI149FrequencyIn)._channelBuffer(bufferIndex \ Me._channelsEnabled) = Me._DataBuffer(bufferIndex)
-                                                                CType(Me._Channels(channelNumber), DI149FrequencyIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod 1000000
+                                                                CType(Me._Channels(channelNumber), DI149FrequencyIn)._headIndex = (bufferIndex \ Me._channelsEnabled + 1) Mod DEFAULT_DATA_BUFFER_SIZE
                                                                 If CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex = CType(Me._Channels(channelNumber), DI149FrequencyIn)._headIndex Then
                                                                         CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex += 1
-                                                                        If CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex >= 1000000 Then
+                                                                        If CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                                                                 CType(Me._Channels(channelNumber), DI149FrequencyIn)._tailIndex = 0
                                                                         End If
                                                                 End If
@@ -980,16 +980,16 @@ Namespace Devices
                                         ' The writer is more than one lap ahead, so the whole
                                         ' buffer of 1,000,000 scans counts as available.
                                         Case Is < Me._currentWrapCount - 1
-                                                wrappedScans = 1000000
+                                                wrappedScans = DEFAULT_DATA_BUFFER_SIZE
                                                 If wrappedScans < 0 Then wrappedScans = 0
                                                 Return wrappedScans
                                         Case Is < Me._currentWrapCount
-                                                If Me._headIndex >= Me._interleavedTailIndex Then Return 1000000
+                                                If Me._headIndex >= Me._interleavedTailIndex Then Return DEFAULT_DATA_BUFFER_SIZE
                                                 ' The writer is one lap ahead. Available scans are
                                                 ' the full buffer minus the gap from head up to
                                                 ' tail. Example: tail 300, head 150, 3 channels
                                                 ' gives 1,000,000 - 50 = 999,950.
-                                                partialScans = 1000000 - (Me._interleavedTailIndex - Me._headIndex) \ Me._channelsEnabled
+                                                partialScans = DEFAULT_DATA_BUFFER_SIZE - (Me._interleavedTailIndex - Me._headIndex) \ Me._channelsEnabled
                                                 If partialScans < 0 Then partialScans = 0
                                                 Return partialScans
                                 End Select
@@ -1019,7 +1019,7 @@ Namespace Devices
                         Dim timer As Stopwatch = New Stopwatch
                         timer.Start()
                         ' This waits up to 10 s for at least 12 bytes.
-                        While Me._Connection._SerialPort.BytesToRead < 12 And timer.ElapsedMilliseconds < 10000
+                        While Me._Connection._SerialPort.BytesToRead < 12 And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                                 Thread.Sleep(10)
                         End While
                         timer.Stop()

@@ -207,7 +207,7 @@ Partial Public Class DI155
         End If
         ' Room for 1,000,000 scans: with 4 inputs that is 4,000,000 Int16 elements, 8 MB. The
         ' per-channel wrap at 1,000,000 and the cap in CalculateAvailableScans assume this size.
-        result = _channelsEnabled * 1000000
+        result = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
         ReDim _DataBuffer(result - 1)
         Thread.Sleep(100)
         ' Needs the scan list built above; slopes are set only for channels in it.
@@ -242,7 +242,7 @@ Partial Public Class DI155
         echo = ""
         timer = New System.Diagnostics.Stopwatch
         timer.Start()
-        While Not started And timer.ElapsedMilliseconds < 10000
+        While Not started And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
             Thread.Sleep(5)
             If _Connection.Available > 0 Then
                 Dim numRead As Integer = _Connection.Read(oneByte, 0, 1)
@@ -572,14 +572,14 @@ Partial Public Class DI155
                             q = ((headIndex \ (_channelsEnabled)) + 1)
                             ' Per-channel rings hold 1,000,000 scans, the same as the interleaved
                             ' buffer.
-                            If q >= 1000000 Then q = 0
+                            If q >= DEFAULT_DATA_BUFFER_SIZE Then q = 0
                             CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._headIndex = q
 
                             ' When the head catches the tail, the tail steps forward and the
                             ' oldest unread sample is overwritten rather than blocking.
                             If CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                If CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     CType(_Channels(chanNum), Channels.DI155AnalogVoltageIn)._tailIndex = 0
                                 End If
                             End If
@@ -612,11 +612,11 @@ Partial Public Class DI155
                             'raising input events will pass the IChannelObject._headindex and tailindex to keep the channel's buffers synced with that of the device
                             CType(_Channels(chanNum), Channels.DI155DigitalIn)._channelBuffer(headIndex \ (_channelsEnabled)) = _DataBuffer(headIndex)
 
-                            CType(_Channels(chanNum), Channels.DI155DigitalIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod 1000000
+                            CType(_Channels(chanNum), Channels.DI155DigitalIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod DEFAULT_DATA_BUFFER_SIZE
 
                             If CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155DigitalIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex >= 1000000 Then
+                                If CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     CType(_Channels(chanNum), Channels.DI155DigitalIn)._tailIndex = 0
                                 End If
                             End If
@@ -643,11 +643,11 @@ Partial Public Class DI155
 
                             CType(_Channels(chanNum), Channels.DI155CounterIn)._channelBuffer(headIndex \ (_channelsEnabled)) = _DataBuffer(headIndex)
 
-                            CType(_Channels(chanNum), Channels.DI155CounterIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod 1000000
+                            CType(_Channels(chanNum), Channels.DI155CounterIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod DEFAULT_DATA_BUFFER_SIZE
 
                             If CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155CounterIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex >= 1000000 Then
+                                If CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     CType(_Channels(chanNum), Channels.DI155CounterIn)._tailIndex = 0
                                 End If
                             End If
@@ -674,11 +674,11 @@ Partial Public Class DI155
 
                             CType(_Channels(chanNum), Channels.DI155FrequencyIn)._channelBuffer(headIndex \ (_channelsEnabled)) = _DataBuffer(headIndex)
 
-                            CType(_Channels(chanNum), Channels.DI155FrequencyIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod 1000000
+                            CType(_Channels(chanNum), Channels.DI155FrequencyIn)._headIndex = ((headIndex \ (_channelsEnabled)) + 1) Mod DEFAULT_DATA_BUFFER_SIZE
 
                             If CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex = CType(_Channels(chanNum), Channels.DI155FrequencyIn)._headIndex Then
                                 CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex += 1
-                                If CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex >= 1000000 Then
+                                If CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     CType(_Channels(chanNum), Channels.DI155FrequencyIn)._tailIndex = 0
                                 End If
                             End If
@@ -748,7 +748,7 @@ Partial Public Class DI155
             ' more than one wrap count has occured since last read
             If lastWrapCount < Me._currentWrapCount - 1 Then
                 ' Two or more wraps: the whole ring, 1,000,000 scans, is reported.
-                Dim availableScans As Integer = 1000000
+                Dim availableScans As Integer = DEFAULT_DATA_BUFFER_SIZE
                 If availableScans < 0 Then availableScans = 0
                 Return availableScans
             End If
@@ -758,9 +758,9 @@ Partial Public Class DI155
                 ' is subtracted. Example: 4 inputs, tail 4000, head 400 gives 1,000,000 - 900 =
                 ' 999,100.
                 If Me._headIndex >= Me._interleavedTailIndex Then
-                    Return 1000000
+                    Return DEFAULT_DATA_BUFFER_SIZE
                 Else
-                    Dim availableScans As Integer = 1000000 - (Me._interleavedTailIndex - Me._headIndex) \ _channelsEnabled
+                    Dim availableScans As Integer = DEFAULT_DATA_BUFFER_SIZE - (Me._interleavedTailIndex - Me._headIndex) \ _channelsEnabled
                     If availableScans < 0 Then availableScans = 0
                     Return availableScans
                 End If
@@ -825,7 +825,7 @@ Partial Public Class DI155
             Dim timer As New System.Diagnostics.Stopwatch
             timer.Start()
             ' Waits up to 10 s for at least 12 bytes.
-            While (Me._Connection._SerialPort.BytesToRead < 12) And timer.ElapsedMilliseconds < 10000
+            While (Me._Connection._SerialPort.BytesToRead < 12) And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                 System.Threading.Thread.Sleep(10)
             End While
             timer.Stop()

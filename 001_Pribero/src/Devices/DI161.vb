@@ -381,7 +381,7 @@ Namespace Devices
                 End If
 
                 ' Allocate data table
-                returnCode = _channelsEnabled * 1000000
+                returnCode = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
                 ReDim _DataBuffer(returnCode - 1)
 
                 Thread.Sleep(100)
@@ -406,7 +406,7 @@ Namespace Devices
                 ' The loop exits when "S1" is matched, or after 10 s without it, when the start has
                 ' failed. Bytes are taken one at a time, and the collected text is cleared whenever
                 ' it stops being a prefix of "S1", so anything arriving before the echo is skipped.
-                While handshakeComplete = False And timer.ElapsedMilliseconds < 10000
+                While handshakeComplete = False And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                     Thread.Sleep(5)
                     If _Connection.Available > 0 Then
 
@@ -586,7 +586,7 @@ Namespace Devices
                 timer.Start()
 
                 ' This waits up to 10 s for 12 bytes to be buffered.
-                Do Until _Connection.Available >= 12 Or timer.ElapsedMilliseconds >= 10000
+                Do Until _Connection.Available >= 12 Or timer.ElapsedMilliseconds >= COMMAND_TIMEOUT
 
                     Thread.Sleep(10)
                 Loop
@@ -713,7 +713,7 @@ Namespace Devices
             Dim timer As New Stopwatch
             timer.Start()
 
-            While _Connection.Available < 5 And timer.ElapsedMilliseconds < 10000
+            While _Connection.Available < 5 And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             timer.Stop()
@@ -730,7 +730,7 @@ Namespace Devices
             _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
 
             timer.Start()
-            While (_Connection.Available < 29) And (timer.ElapsedMilliseconds < 10000)
+            While (_Connection.Available < 29) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             timer.Stop()
@@ -803,7 +803,7 @@ Namespace Devices
             ' wait for response or timeout
             Dim timer As New Stopwatch
             timer.Start()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             timer.Stop()
@@ -816,7 +816,7 @@ Namespace Devices
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(Char.MinValue & "Y0008")
 
             timer.Start()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 29) And (timer.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 29) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             timer.Stop()
@@ -900,7 +900,7 @@ Namespace Devices
                 ' The wait is for two bytes fewer than the list string, for up to 10 s. Example: 3
                 ' channels give 1 + 3 + 12 + 1 = 17 characters, so 15 bytes are awaited.
                 While (_Connection.Available < _
-                      Enumerable.Count(scanListString) - 2) And (timer.ElapsedMilliseconds < 10000)
+                      Enumerable.Count(scanListString) - 2) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -915,7 +915,7 @@ Namespace Devices
                 writeString = Char.MinValue & "C" + _channelsEnabled.ToString("X2")
                 _Connection.Write(Text.Encoding.ASCII.GetBytes(writeString), 0, Len(writeString))
                 timer.Restart()
-                While (_Connection.Available < 3) And (timer.ElapsedMilliseconds < 10000)
+                While (_Connection.Available < 3) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -966,7 +966,7 @@ Namespace Devices
                 timer.Start()
 
                 While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < _
-                      Enumerable.Count(scanListString) - 2) And (timer.ElapsedMilliseconds < 10000)
+                      Enumerable.Count(scanListString) - 2) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -977,7 +977,7 @@ Namespace Devices
                 timer.Restart()
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
                 timer.Start()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 3) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 3) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1007,7 +1007,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
 
                 timer.Start()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1022,7 +1022,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
 
                 timer.Start()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1033,7 +1033,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
 
                 timer.Start()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1045,7 +1045,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
 
                 timer.Restart()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1057,7 +1057,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
 
                 timer.Start()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1092,7 +1092,7 @@ Namespace Devices
                 _Connection.Write(Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
 
                 timer.Start()
-                While (_Connection.Available < 3) And (timer.ElapsedMilliseconds < 10000)
+                While (_Connection.Available < 3) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1107,7 +1107,7 @@ Namespace Devices
                 _Connection.Write(Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
 
                 timer.Start()
-                While (_Connection.Available < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (_Connection.Available < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1144,7 +1144,7 @@ Namespace Devices
                 _Connection.Write(System.Text.Encoding.ASCII.GetBytes(returnString), 0, Len(returnString))
 
                 timer.Start()
-                While (_Connection.Available < 3) And (timer.ElapsedMilliseconds < 10000)
+                While (_Connection.Available < 3) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1163,7 +1163,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(returnString)
 
                 timer.Restart()
-                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < 10000)
+                While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (timer.ElapsedMilliseconds < COMMAND_TIMEOUT)
                     Thread.Sleep(10)
                 End While
                 timer.Stop()
@@ -1259,7 +1259,7 @@ Namespace Devices
                                 Dim writeCh1 As Integer = headIndex \ _channelsEnabled + 1
                                 ' The per-channel head wraps at 1,000,000, the number of scans the
                                 ' interleaved buffer holds.
-                                If writeCh1 >= 1000000 Then
+                                If writeCh1 >= DEFAULT_DATA_BUFFER_SIZE Then
                                     writeCh1 = 0
                                 End If
 
@@ -1268,7 +1268,7 @@ Namespace Devices
                                 ' one, so the oldest value is dropped.
                                 If analog._TailIndex = analog._HeadIndex Then
                                     analog._TailIndex += 1
-                                    If analog._TailIndex >= 1000000 Then
+                                    If analog._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         analog._TailIndex = 0
                                     End If
                                 End If
@@ -1311,7 +1311,7 @@ Namespace Devices
 
                                 digital._ChannelBuffer(headIndex \ _channelsEnabled) = _DataBuffer(headIndex)
                                 Dim writeCh1 As Integer = headIndex \ _channelsEnabled + 1
-                                If writeCh1 >= 1000000 Then
+                                If writeCh1 >= DEFAULT_DATA_BUFFER_SIZE Then
                                     writeCh1 = 0
                                 End If
 
@@ -1319,7 +1319,7 @@ Namespace Devices
                                 digital._HeadIndex = writeCh1
                                 If digital._TailIndex = digital._HeadIndex Then
                                     digital._TailIndex += 1
-                                    If digital._TailIndex >= 1000000 Then
+                                    If digital._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         digital._TailIndex = 0
                                     End If
                                 End If
@@ -1439,7 +1439,7 @@ Namespace Devices
 
                         ' The writer is at least two laps ahead, so the whole buffer of 1,000,000
                         ' scans counts as available.
-                        value1 = 1000000
+                        value1 = DEFAULT_DATA_BUFFER_SIZE
 
                         If value1 < 0 Then
                             value1 = 0
@@ -1451,13 +1451,13 @@ Namespace Devices
 
                         ' producer is even or behind head
                         If _headIndex >= _interleavedTailIndex Then
-                            Return 1000000
+                            Return DEFAULT_DATA_BUFFER_SIZE
                         Else
 
                             ' Otherwise the unread span runs from the tail to the end and from 0
                             ' to the head. Example: 2 channels (length 2,000,000), tail 1,999,000
                             ' and head 1,000 give 1,000,000 - 1,998,000 \ 2 = 1,000 scans.
-                            value2 = 1000000 - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
+                            value2 = DEFAULT_DATA_BUFFER_SIZE - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
 
                             If value2 < 0 Then
                                 value2 = 0

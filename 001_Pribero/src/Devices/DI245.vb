@@ -258,7 +258,7 @@ Public Class DI245
         ' The interleaved buffer holds one million scans. Its length is a whole multiple of the
         ' channel count, so after a wrap index 0 is again the first slot of a scan. Example: three
         ' channels give 3,000,000 samples; with none enabled the array is empty.
-        value2 = _channelsEnabled * 1000000
+        value2 = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
         ReDim _DataBuffer(value2 - 1)
         Thread.Sleep(100)
         ' Must follow SetUpScanList, because only channels in the fresh scan list get a slope and
@@ -286,7 +286,7 @@ Public Class DI245
         watch = Stopwatch.StartNew()
         ' Polls every 5 ms and reads one byte at a time. The loop ends on the expected reply or
         ' after 10 s, and acquisition is marked running in either case.
-        Do While (Not Confirmation) And (watch.ElapsedMilliseconds < 10000)
+        Do While (Not Confirmation) And (watch.ElapsedMilliseconds < COMMAND_TIMEOUT)
             System.Threading.Thread.Sleep(5)
             If _Connection.Available > 0 Then
                 result = _Connection.Read(Response, 0, 1)
@@ -531,19 +531,19 @@ Public Class DI245
                     Return availableScans
                 Case Is < (_currentWrapCount - 1)
                     'if the reader gets more than one wrap behind in srcbuff
-                    availableScans = 1000000
+                    availableScans = DEFAULT_DATA_BUFFER_SIZE
                     If availableScans < 0 Then
                         availableScans = 0
                     End If
                     Return availableScans
                 Case Is < _currentWrapCount
                     If (_headIndex >= _interleavedTailIndex) Then
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     Else
                         ' Unread samples run from the tail to the end of the buffer and on from 0
                         ' to the head. Example with three channels: tail 2,999,700 and head 150
                         ' give 1,000,000 - 999,850 = 150 scans.
-                        availableScans = 1000000 - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
+                        availableScans = DEFAULT_DATA_BUFFER_SIZE - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
                         If availableScans < 0 Then
                             availableScans = 0
                         End If
@@ -733,14 +733,14 @@ Public Class DI245
                             ' Each channel buffer holds one value per scan, so its head is the
                             ' scan number plus one, wrapping at 1,000,000.
                             tempIndex = (currentReadIndex \ ChannelsEnabled) + 1
-                            If tempIndex >= 1000000 Then tempIndex = 0
+                            If tempIndex >= DEFAULT_DATA_BUFFER_SIZE Then tempIndex = 0
                             DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._headIndex = tempIndex
                             If DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex = DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._headIndex Then
                                 'the accumulating buffer has wrapped and is at the stale tailIndex: this data is unrecoverable
                                 'increment tailIndex to take data off the end of the accumulating buffer
                                 'when this happens old data is overwritten by new data w/out having been read first
                                 DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex += 1
-                                If DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex >= 1000000 Then
+                                If DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     DirectCast(_Channels(channelNum), DI245AnalogVoltageIn)._tailIndex = 0
                                 End If
                             End If
@@ -780,14 +780,14 @@ Public Class DI245
                             'assign a value (for when the data has been read)
                             DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._channelBuffer(currentReadIndex \ ChannelsEnabled) = _DataBuffer(currentReadIndex)
                             tempIndex = (currentReadIndex \ ChannelsEnabled) + 1
-                            If tempIndex >= 1000000 Then tempIndex = 0
+                            If tempIndex >= DEFAULT_DATA_BUFFER_SIZE Then tempIndex = 0
                             DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._headIndex = tempIndex
                             If DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex = DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._headIndex Then
                                 'the accumulating buffer has wrapped and is at the stale tailIndex: this data is unrecoverable
                                 'increment tailIndex to take data off the end of the accumulating buffer
                                 'when this happens old data is overwritten by new data w/out having been read first
                                 DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex += 1
-                                If DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex >= 1000000 Then
+                                If DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     DirectCast(_Channels(channelNum), DI245ThermocoupleIn)._tailIndex = 0
                                 End If
                             End If
@@ -825,13 +825,13 @@ Public Class DI245
                             DirectCast(_Channels(channelNum), DI245DigitalIn)._channelBuffer(currentReadIndex \ ChannelsEnabled) = _DataBuffer(currentReadIndex)
                             ' The digital sample above packs two input bits into a value from 0 to
                             ' 3: bit 1 of the second byte and bit 7 of the first.
-                            DirectCast(_Channels(channelNum), DI245DigitalIn)._headIndex = ((currentReadIndex \ ChannelsEnabled) + 1) Mod 1000000
+                            DirectCast(_Channels(channelNum), DI245DigitalIn)._headIndex = ((currentReadIndex \ ChannelsEnabled) + 1) Mod DEFAULT_DATA_BUFFER_SIZE
                             If DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex = DirectCast(_Channels(channelNum), DI245DigitalIn)._headIndex Then
                                 'the accumulating buffer has wrapped and is at the stale tailIndex: this data is unrecoverable
                                 'increment tailIndex to take data off the end of the accumulating buffer
                                 'when this happens old data is overwritten by new data w/out having been read first
                                 DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex += 1
-                                If DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex >= 1000000 Then
+                                If DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                     DirectCast(_Channels(channelNum), DI245DigitalIn)._tailIndex = 0
                                 End If
                             End If

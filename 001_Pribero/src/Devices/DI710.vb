@@ -395,7 +395,7 @@ Public Class DI710
             If resultCode < 0 Then Return StartResultCode.GeneralFailure
             ' _DataBuffer holds 1000000 scans. For 4 channels that is 4,000,000 Int16 values (8
             ' MB). With 0 channels the array is empty.
-            resultCode = _channelsEnabled * 1000000
+            resultCode = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
             ReDim _DataBuffer(0 To resultCode - 1)
             System.Threading.Thread.Sleep(100)
 
@@ -416,7 +416,7 @@ Public Class DI710
             ' buf2 only ever holds a prefix of "S1", and a byte that breaks the prefix clears it.
             ' Example: "x" clears it, "S" is kept, and "1" completes the echo. This loop waits up
             ' to 10 s for the echo; without it the start has failed.
-            While SC1EchoFound = False And Stopwatch.ElapsedMilliseconds < 10000
+            While SC1EchoFound = False And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT
                 System.Threading.Thread.Sleep(5)
                 If DirectCast(_Connection, IConnectionIO).Available > 0 Then
                     resultCode = DirectCast(_Connection, IConnectionIO).Read(buf, 0, 1)
@@ -565,7 +565,7 @@ Public Class DI710
             Dim serialNumberTimer As New Stopwatch
             serialNumberTimer.Start()
             ' This waits up to 10 s for at least 12 bytes.
-            While DirectCast(_Connection, IConnectionIO).Available < 12 And serialNumberTimer.ElapsedMilliseconds < 10000
+            While DirectCast(_Connection, IConnectionIO).Available < 12 And serialNumberTimer.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             serialNumberTimer.Stop()
@@ -653,7 +653,7 @@ Public Class DI710
         Stopwatch.Start()
         ' This waits up to 10 s for at least 5 reply bytes, then reads and drops whatever has
         ' arrived.
-        While ((DirectCast(_Connection, IConnectionIO).Available < 5) And (Stopwatch.ElapsedMilliseconds < 10000))
+        While ((DirectCast(_Connection, IConnectionIO).Available < 5) And (Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT))
             System.Threading.Thread.Sleep(10)
         End While
         Stopwatch.Stop()
@@ -669,7 +669,7 @@ Public Class DI710
         ' Start after Stop resumes the elapsed count, so this wait shares the 10 s budget with the
         ' previous one.
         Stopwatch.Start()
-        While ((DirectCast(_Connection, IConnectionIO).Available < 29) And (Stopwatch.ElapsedMilliseconds < 10000))
+        While ((DirectCast(_Connection, IConnectionIO).Available < 29) And (Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT))
             System.Threading.Thread.Sleep(10)
         End While
         Stopwatch.Stop()
@@ -716,7 +716,7 @@ Public Class DI710
         DirectCast(_Connection, UsbConnection)._SerialPort.Write(vbNullChar & "E06A4")
         Dim Stopwatch As New Stopwatch
         Stopwatch.Start()
-        While ((DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (Stopwatch.ElapsedMilliseconds < 10000))
+        While ((DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And (Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT))
             System.Threading.Thread.Sleep(10)
         End While
         Stopwatch.Stop()
@@ -724,7 +724,7 @@ Public Class DI710
         DirectCast(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
         DirectCast(_Connection, UsbConnection)._SerialPort.Write(vbNullChar & "Y0008")
         Stopwatch.Start()
-        While ((DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 29) And (Stopwatch.ElapsedMilliseconds < 10000))
+        While ((DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 29) And (Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT))
             System.Threading.Thread.Sleep(10)
         End While
         Stopwatch.Stop()
@@ -796,7 +796,7 @@ Public Class DI710
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(alSent), 0, Len(alSent))
             Dim Stopwatch As New Stopwatch
             Stopwatch.Start()
-            While DirectCast(_Connection, IConnectionIO).Available < AL.Count - 2 And Stopwatch.ElapsedMilliseconds < 10000
+            While DirectCast(_Connection, IConnectionIO).Available < AL.Count - 2 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -809,7 +809,7 @@ Public Class DI710
             Dim ALE As String = vbNullChar & "C" & _channelsEnabled.ToString("X2")
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(ALE), 0, Len(ALE))
             Stopwatch.Restart()
-            While DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < 10000
+            While DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -859,7 +859,7 @@ Public Class DI710
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(vbNullChar & AL)
             Dim Stopwatch As New Stopwatch
             Stopwatch.Start()
-            While DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < AL.Count - 2 And Stopwatch.ElapsedMilliseconds < 10000
+            While DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < AL.Count - 2 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -870,7 +870,7 @@ Public Class DI710
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(discard)
             Stopwatch.Start()
 
-            While DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 3 And Stopwatch.ElapsedMilliseconds < 10000
+            While DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 3 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -889,7 +889,7 @@ Public Class DI710
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(vbNullChar & "E05F2")
             Dim Stopwatch As New Stopwatch
             Stopwatch.Start()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -898,7 +898,7 @@ Public Class DI710
             result = vbNullChar & "W" & CInt(_ClockDivider(1)).ToString("X4")
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(result)
             Stopwatch.Start()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -906,7 +906,7 @@ Public Class DI710
             result = vbNullChar & "W" & CInt(_ClockDivider(0)).ToString("X4")
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(result)
             Stopwatch.Start()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -914,7 +914,7 @@ Public Class DI710
             DirectCast(_Connection, UsbConnection)._SerialPort.DiscardInBuffer()
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(vbNullChar & "E0600")
             Stopwatch.Restart()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -923,7 +923,7 @@ Public Class DI710
             result = vbNullChar & "W" & CInt(_ClockDivider(1)).ToString("X4")
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(result)
             Stopwatch.Start()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -949,7 +949,7 @@ Public Class DI710
             Dim result As String = vbNullChar & "X" & CInt(_ClockDivider(0)).ToString("X2")
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(result), 0, Len(result))
             Stopwatch.Start()
-            While (DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -964,7 +964,7 @@ Public Class DI710
             ' The stopwatch resumes rather than restarts, so this wait shares the 10 s budget with
             ' the first one.
             Stopwatch.Start()
-            While (DirectCast(_Connection, IConnectionIO).Available < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, IConnectionIO).Available < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -991,7 +991,7 @@ Public Class DI710
             Dim result As String = vbNullChar & "X" & CInt(_ClockDivider(0)).ToString("X2")
             DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(result), 0, Len(result))
             Stopwatch.Start()
-            While (DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, IConnectionIO).Available < 3 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -1007,7 +1007,7 @@ Public Class DI710
             result = vbNullChar & "M" & CInt(_ClockDivider(1)).ToString("X4")
             DirectCast(_Connection, UsbConnection)._SerialPort.Write(result)
             Stopwatch.Restart()
-            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < 10000)
+            While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And Stopwatch.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 Thread.Sleep(10)
             End While
             Stopwatch.Stop()
@@ -1098,14 +1098,14 @@ Public Class DI710
                                 bufferIndex = insertPoint \ _channelsEnabled + 1
                                 ' The channel head wraps at 1000000, matching the scan capacity of
                                 ' _DataBuffer.
-                                If bufferIndex >= 1000000 Then bufferIndex = 0
+                                If bufferIndex >= DEFAULT_DATA_BUFFER_SIZE Then bufferIndex = 0
                                 adcDataIn._HeadIndex = bufferIndex
                                 ' When the head lands on the tail, the tail is pushed one slot.
                                 ' That keeps head = tail meaning empty, and the oldest sample is
                                 ' dropped.
                                 If adcDataIn._TailIndex = adcDataIn._HeadIndex Then
                                     adcDataIn._TailIndex += 1
-                                    If adcDataIn._TailIndex >= 1000000 Then
+                                    If adcDataIn._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         adcDataIn._TailIndex = 0
                                     End If
                                 End If
@@ -1143,11 +1143,11 @@ Public Class DI710
                                 _DataBuffer(insertPoint) = CShort(rawData(conversionsCount + 1) And &HFE Or (rawData(conversionsCount) And &H80) >> 7)
                                 dioDataIn._ChannelBuffer(insertPoint \ _channelsEnabled) = _DataBuffer(insertPoint)
                                 bufferIndex = insertPoint \ _channelsEnabled + 1
-                                If bufferIndex >= 1000000 Then bufferIndex = 0
+                                If bufferIndex >= DEFAULT_DATA_BUFFER_SIZE Then bufferIndex = 0
                                 dioDataIn._HeadIndex = bufferIndex
                                 If dioDataIn._TailIndex = dioDataIn._HeadIndex Then
                                     dioDataIn._TailIndex += 1
-                                    If dioDataIn._TailIndex >= 1000000 Then
+                                    If dioDataIn._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         dioDataIn._TailIndex = 0
                                     End If
                                 End If
@@ -1245,16 +1245,16 @@ Public Class DI710
                     If returnScans < 0 Then returnScans = 0
                     Return returnScans
                 Case Is < _currentWrapCount - 1
-                    bufferCounts = 1000000
+                    bufferCounts = DEFAULT_DATA_BUFFER_SIZE
                     If bufferCounts < 0 Then
                         bufferCounts = 0
                     End If
                     Return bufferCounts
                 Case Is < _currentWrapCount
                     If _headIndex >= _interleavedTailIndex Then
-                        Return 1000000
+                        Return DEFAULT_DATA_BUFFER_SIZE
                     Else
-                        returnScans = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
+                        returnScans = DEFAULT_DATA_BUFFER_SIZE - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
                         If returnScans < 0 Then
                             returnScans = 0
                         End If

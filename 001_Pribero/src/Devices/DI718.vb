@@ -386,7 +386,7 @@ Namespace Devices
                 End If
 
                 ' Set buffer to 1 million samples per channel
-                dataElements = _channelsEnabled * 1000000
+                dataElements = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
 
                 ReDim _DataBuffer(dataElements - 1)
 
@@ -412,7 +412,7 @@ Namespace Devices
                 sw = New Stopwatch
                 sw.Start()
                 ' The echo is awaited up to 10 s; without it the start has failed.
-                Do Until sFlg1 = True Or sw.ElapsedMilliseconds >= 10000
+                Do Until sFlg1 = True Or sw.ElapsedMilliseconds >= COMMAND_TIMEOUT
                     System.Threading.Thread.Sleep(5)
                     If DirectCast(_Connection, IConnectionIO).Available > 0 Then
                         Dim inBufferCount As Int32 = DirectCast(_Connection, IConnectionIO).Read(inBuffer, 0, 1)
@@ -599,7 +599,7 @@ Namespace Devices
                 sw = New Stopwatch
                 sw.Start()
                 ' Connect and SerialNumber wait here up to 10 s for at least 12 bytes.
-                Do Until DirectCast(_Connection, IConnectionIO).Available >= 12 Or sw.ElapsedMilliseconds >= 10000
+                Do Until DirectCast(_Connection, IConnectionIO).Available >= 12 Or sw.ElapsedMilliseconds >= COMMAND_TIMEOUT
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -723,7 +723,7 @@ Namespace Devices
             sw.Start()
 
             Do While (DirectCast(_Connection, IConnectionIO).Available < 5) And
-                 sw.ElapsedMilliseconds < 10000
+                 sw.ElapsedMilliseconds < COMMAND_TIMEOUT
 
                 ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                 System.Threading.Thread.Sleep(10)
@@ -748,7 +748,7 @@ Namespace Devices
             ' already spent in the first wait.
             sw.Start()
             Do While (DirectCast(_Connection, IConnectionIO).Available < 53) And
-                     sw.ElapsedMilliseconds < 10000
+                     sw.ElapsedMilliseconds < COMMAND_TIMEOUT
                 ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                 System.Threading.Thread.Sleep(10)
             Loop
@@ -870,7 +870,7 @@ Namespace Devices
                 ' The expected reply length is the command length minus 2. Example: 2 channels
                 ' give 1 + 3 + 8 + 1 = 13 characters, so the wait is for 11 bytes.
                 Do While (DirectCast(_Connection, IConnectionIO).Available < cmd.Count() - 2) And
-                       sw.ElapsedMilliseconds < 10000
+                       sw.ElapsedMilliseconds < COMMAND_TIMEOUT
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -891,7 +891,7 @@ Namespace Devices
                 DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(cmd), 0, Len(cmd))
                 sw.Restart()
                 Do While (DirectCast(_Connection, IConnectionIO).Available < 3) And
-                         sw.ElapsedMilliseconds < 10000
+                         sw.ElapsedMilliseconds < COMMAND_TIMEOUT
 
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
@@ -946,7 +946,7 @@ Namespace Devices
                 DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(cmd), 0, Len(cmd))
                 sw.Start()
                 Do While (DirectCast(_Connection, IConnectionIO).Available < 3) And
-                         sw.ElapsedMilliseconds < 10000
+                         sw.ElapsedMilliseconds < COMMAND_TIMEOUT
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -966,7 +966,7 @@ Namespace Devices
                 ' time used by the previous wait.
                 sw.Start()
                 Do While (DirectCast(_Connection, IConnectionIO).Available < 5) And
-                         sw.ElapsedMilliseconds < 10000
+                         sw.ElapsedMilliseconds < COMMAND_TIMEOUT
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -1007,7 +1007,7 @@ Namespace Devices
                 DirectCast(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(cmd), 0, Len(cmd))
                 sw.Start()
                 Do While (DirectCast(_Connection, IConnectionIO).Available < 3) And
-                         sw.ElapsedMilliseconds < 10000
+                         sw.ElapsedMilliseconds < COMMAND_TIMEOUT
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -1028,7 +1028,7 @@ Namespace Devices
                 DirectCast(_Connection, UsbConnection)._SerialPort.Write(cmd)
                 sw.Restart()
                 Do While (DirectCast(_Connection, UsbConnection)._SerialPort.BytesToRead < 5) And
-                         sw.ElapsedMilliseconds < 10000
+                         sw.ElapsedMilliseconds < COMMAND_TIMEOUT
                     ' wait for threshold to be met, the sleep controls polling frewuency (lower value faster polling, but higher CPU consumption)
                     System.Threading.Thread.Sleep(10)
                 Loop
@@ -1131,7 +1131,7 @@ Namespace Devices
                                 numElements = (interleavedHeadIndex \ _channelsEnabled) + 1
                                 ' The per-channel head wraps at 1,000,000 because Start sizes
                                 ' _DataBuffer at 1,000,000 samples per enabled channel.
-                                If (numElements) >= 1000000 Then
+                                If (numElements) >= DEFAULT_DATA_BUFFER_SIZE Then
                                     numElements = 0
                                 End If
                                 chan._HeadIndex = numElements
@@ -1139,7 +1139,7 @@ Namespace Devices
                                 If chan._TailIndex = chan._HeadIndex Then
                                     chan._TailIndex += 1
                                     ' Each channel's tail wraps at 1,000,000, as its head does.
-                                    If chan._TailIndex >= 1000000 Then
+                                    If chan._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         chan._TailIndex = 0
                                     End If
                                 End If
@@ -1169,14 +1169,14 @@ Namespace Devices
                                 (CInt(inbuffer(ptr) And &H80) >> 7))
                                 chan._ChannelBuffer(interleavedHeadIndex \ _channelsEnabled) = _DataBuffer(interleavedHeadIndex)
                                 numElements = (interleavedHeadIndex \ _channelsEnabled) + 1
-                                If (numElements) >= 1000000 Then
+                                If (numElements) >= DEFAULT_DATA_BUFFER_SIZE Then
                                     numElements = 0
                                 End If
                                 chan._HeadIndex = numElements
 
                                 If chan._TailIndex = chan._HeadIndex Then
                                     chan._TailIndex += 1
-                                    If chan._TailIndex >= 1000000 Then
+                                    If chan._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then
                                         chan._TailIndex = 0
                                     End If
                                 End If
@@ -1316,7 +1316,7 @@ Namespace Devices
 
                         'In this case the head has lapped the tail more than once, so the whole buffer is available.
 
-                        storeDiv = 1000000
+                        storeDiv = DEFAULT_DATA_BUFFER_SIZE
 
                         If storeDiv < 0 Then
                             storeDiv = 0
@@ -1331,7 +1331,7 @@ Namespace Devices
 
                         If _headIndex >= _interleavedTailIndex Then
 
-                            Return 1000000
+                            Return DEFAULT_DATA_BUFFER_SIZE
 
                         End If
 
@@ -1339,7 +1339,7 @@ Namespace Devices
                         ' ((tail - head) \ channels). Example with 3 channels: tail 2,999,400 and
                         ' head 300 give 1,000,000 - 999,700 = 300 scans. That equals the 600
                         ' samples from tail to end plus the 300 before head, divided by 3.
-                        storeDiv = 1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
+                        storeDiv = DEFAULT_DATA_BUFFER_SIZE - (_interleavedTailIndex - _headIndex) \ _channelsEnabled
 
                         If storeDiv < 0 Then
                             storeDiv = 0

@@ -173,11 +173,11 @@ Public Class DI718Bx
                         iloops += 1
 
                         'process first chunck
-                        If _interleavedTailIndex + (scansPerChunk * _channelsEnabled) > (1000000 * _channelsEnabled) Then
+                        If _interleavedTailIndex + (scansPerChunk * _channelsEnabled) > (DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) Then
                             ' Example: 4 channels, tail at 3,999,992 and 5 scans wanted. 8 points
                             ' are copied up to the end of the 4,000,000-point buffer, then 12
                             ' points from index 0, and the tail ends at 12.
-                            chunk1Points = (1000000 * _channelsEnabled) - _interleavedTailIndex
+                            chunk1Points = (DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) - _interleavedTailIndex
                             System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, destinationIndex, chunk1Points)
                             destinationIndex += chunk1Points
                             'process second chunk
@@ -185,7 +185,7 @@ Public Class DI718Bx
                             _interleavedTailIndex = (scansPerChunk * _channelsEnabled) - chunk1Points
                             _previousWrapCount = _currentWrapCount
                             destinationIndex += (scansPerChunk * _channelsEnabled) - chunk1Points
-                        ElseIf (_interleavedTailIndex + (scansPerChunk * _channelsEnabled)) = (1000000 * _channelsEnabled) Then
+                        ElseIf (_interleavedTailIndex + (scansPerChunk * _channelsEnabled)) = (DEFAULT_DATA_BUFFER_SIZE * _channelsEnabled) Then
                             System.Array.Copy(_DataBuffer, _interleavedTailIndex, buffer, destinationIndex, scansPerChunk * _channelsEnabled)
                             _interleavedTailIndex = 0
                             _previousWrapCount = _currentWrapCount
@@ -327,7 +327,7 @@ Public Class DI718Bx
             ' One million scans per enabled channel; for example 4 channels need 4,000,000 Shorts.
             ' The size depends on _channelsEnabled, so this must come after SetUpScanList has set
             ' it.
-            Dim arraySize As Integer = _channelsEnabled * 1000000
+            Dim arraySize As Integer = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
             ReDim _DataBuffer(arraySize - 1)
             Thread.Sleep(100)
             _headIndex = 0
@@ -345,7 +345,7 @@ Public Class DI718Bx
             ' Waits up to 10 s for the device to echo S1, and fails without it. A byte that stops
             ' response from being a prefix of "S1" clears what was collected: "x" is dropped, then
             ' "S" and "S1" match.
-            While (Not startConfirmed) And duration.ElapsedMilliseconds < 10000
+            While (Not startConfirmed) And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(5)
                 If (CType(_Connection, IConnectionIO).Available > 0) Then
                     Dim ch1 As Integer = CType(_Connection, IConnectionIO).Read(buffer1, 0, 1)
@@ -472,7 +472,7 @@ Public Class DI718Bx
             Dim watch As Stopwatch = New Stopwatch
             watch.Start()
             ' This waits up to 10 s for at least 12 bytes.
-            While CType(_Connection, IConnectionIO).Available < 12 And watch.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 12 And watch.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             watch.Stop()
@@ -557,7 +557,7 @@ Public Class DI718Bx
         CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
         Dim watch As Stopwatch = New Stopwatch
         watch.Start()
-        While CType(_Connection, IConnectionIO).Available < 5 And watch.ElapsedMilliseconds < 10000
+        While CType(_Connection, IConnectionIO).Available < 5 And watch.ElapsedMilliseconds < COMMAND_TIMEOUT
             Thread.Sleep(10)
         End While
         watch.Stop()
@@ -570,7 +570,7 @@ Public Class DI718Bx
         command = ChrW(0) & "Y0008"
         CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
         watch.Start()
-        While CType(_Connection, IConnectionIO).Available < 29 And watch.ElapsedMilliseconds < 10000
+        While CType(_Connection, IConnectionIO).Available < 29 And watch.ElapsedMilliseconds < COMMAND_TIMEOUT
             Thread.Sleep(10)
         End While
         watch.Stop()
@@ -619,7 +619,7 @@ Public Class DI718Bx
         CType(_Connection, UsbConnection)._SerialPort.Write(ChrW(0) & "E06A4")
         Dim duration As Stopwatch = New Stopwatch
         duration.Start()
-        While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+        While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
             Thread.Sleep(10)
         End While
         duration.Stop()
@@ -629,7 +629,7 @@ Public Class DI718Bx
         CType(_Connection, UsbConnection)._SerialPort.Write(ChrW(0) & "Y0008")
 
         duration.Start()
-        While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 29 And duration.ElapsedMilliseconds < 10000
+        While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 29 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
             Thread.Sleep(10)
         End While
         duration.Stop()
@@ -701,7 +701,7 @@ Public Class DI718Bx
             duration.Start()
             ' Example: 2 enabled channels make cmd 13 characters long, so this waits for 11 reply
             ' bytes or 10 s, then discards whatever arrived.
-            While CType(_Connection, IConnectionIO).Available < (cmd.Count - 2) And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < (cmd.Count - 2) And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -715,7 +715,7 @@ Public Class DI718Bx
             command = ChrW(0) & "C" & _channelsEnabled.ToString("X2")
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             duration.Restart()
-            While CType(_Connection, IConnectionIO).Available < 3 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 3 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -758,7 +758,7 @@ Public Class DI718Bx
             CType(_Connection, UsbConnection)._SerialPort.Write(ChrW(0) & cmd)
             Dim duration As Stopwatch = New Stopwatch
             duration.Start()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < (cmd.Count - 2) And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < (cmd.Count - 2) And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -769,7 +769,7 @@ Public Class DI718Bx
             duration.Restart()
             CType(_Connection, UsbConnection)._SerialPort.Write(returnData)
             duration.Start()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 3 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 3 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -787,7 +787,7 @@ Public Class DI718Bx
             CType(_Connection, UsbConnection)._SerialPort.Write(ChrW(0) & "E05F2")
             Dim duration As Stopwatch = New Stopwatch
             duration.Start()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -798,7 +798,7 @@ Public Class DI718Bx
             returnData = ChrW(0) & "W" & CInt(_ClockDivider(1)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(returnData)
             duration.Start()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -808,7 +808,7 @@ Public Class DI718Bx
             returnData = ChrW(0) & "W" & CInt(_ClockDivider(0)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(returnData)
             duration.Start()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -819,7 +819,7 @@ Public Class DI718Bx
             duration.Restart()
 
             ' Internal rate generators.
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -830,7 +830,7 @@ Public Class DI718Bx
             returnData = ChrW(0) & "W" & CInt(_ClockDivider(1)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(returnData)
             duration.Start()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -853,7 +853,7 @@ Public Class DI718Bx
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             duration.Start()
 
-            While CType(_Connection, IConnectionIO).Available < 3 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 3 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -870,7 +870,7 @@ Public Class DI718Bx
             ' time already spent waiting for the X reply.
             duration.Start()
 
-            While CType(_Connection, IConnectionIO).Available < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -897,7 +897,7 @@ Public Class DI718Bx
             CType(_Connection, IConnectionIO).Write(System.Text.Encoding.ASCII.GetBytes(command), 0, Len(command))
             duration.Start()
 
-            While CType(_Connection, IConnectionIO).Available < 3 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, IConnectionIO).Available < 3 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -914,7 +914,7 @@ Public Class DI718Bx
             command = ChrW(0) & "M" & CInt(_ClockDivider(1)).ToString("X4")
             CType(_Connection, UsbConnection)._SerialPort.Write(command)
             duration.Restart()
-            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < 10000
+            While CType(_Connection, UsbConnection)._SerialPort.BytesToRead < 5 And duration.ElapsedMilliseconds < COMMAND_TIMEOUT
                 Thread.Sleep(10)
             End While
             duration.Stop()
@@ -996,7 +996,7 @@ Public Class DI718Bx
                                 ' Per-channel buffers are indexed by scan number and wrap at
                                 ' 1,000,000 scans, in step with the interleaved buffer.
                                 temp = ((pointIndex \ _channelsEnabled) + 1)
-                                If temp >= 1000000 Then
+                                If temp >= DEFAULT_DATA_BUFFER_SIZE Then
                                     temp = 0
                                 End If
                                 analogChan._HeadIndex = temp
@@ -1004,7 +1004,7 @@ Public Class DI718Bx
                                 ' dropping the oldest sample instead of reporting an empty buffer.
                                 If analogChan._TailIndex = analogChan._HeadIndex Then
                                     analogChan._TailIndex += 1
-                                    If analogChan._TailIndex >= 1000000 Then analogChan._TailIndex = 0
+                                    If analogChan._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then analogChan._TailIndex = 0
                                 End If
                                 pointIndex = Interlocked.Increment(pointIndex)
                                 ' Each pass over the end of the interleaved buffer increments the
@@ -1040,13 +1040,13 @@ Public Class DI718Bx
                                 _DataBuffer(pointIndex) = CInt((bytesBuffer(index + 1) And 254) Or ((bytesBuffer(index) And 128) >> 7))
                                 digitalChan._ChannelBuffer(pointIndex \ _channelsEnabled) = _DataBuffer(pointIndex)
                                 temp = (pointIndex \ _channelsEnabled) + 1
-                                If temp >= 1000000 Then
+                                If temp >= DEFAULT_DATA_BUFFER_SIZE Then
                                     temp = 0
                                 End If
                                 digitalChan._HeadIndex = temp
                                 If digitalChan._TailIndex = digitalChan._HeadIndex Then
                                     digitalChan._TailIndex += 1
-                                    If digitalChan._TailIndex >= 1000000 Then digitalChan._TailIndex = 0
+                                    If digitalChan._TailIndex >= DEFAULT_DATA_BUFFER_SIZE Then digitalChan._TailIndex = 0
                                 End If
                                 pointIndex = Interlocked.Increment(pointIndex)
                                 If pointIndex >= _DataBuffer.Length Then
@@ -1135,17 +1135,17 @@ Public Class DI718Bx
                         If returnValue < 0 Then returnValue = 0
                         Return returnValue
                     Case Is < _currentWrapCount - 1
-                        Dim returnValue = 1000000
+                        Dim returnValue = DEFAULT_DATA_BUFFER_SIZE
                         If returnValue < 0 Then returnValue = 0
                         Return returnValue
                     Case Is < _currentWrapCount
                         If _headIndex >= _interleavedTailIndex Then
-                            Return 1000000
+                            Return DEFAULT_DATA_BUFFER_SIZE
                         Else
                             ' Example: 4 channels, tail at point 3,999,000 and head at point 2,000
                             ' after a wrap gives 1,000,000 - 3,997,000 \ 4 = 750 scans. That is
                             ' 250 scans before the end plus 500 after the wrap.
-                            Dim returnValue = 1000000 - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
+                            Dim returnValue = DEFAULT_DATA_BUFFER_SIZE - ((_interleavedTailIndex - _headIndex) \ _channelsEnabled)
                             If returnValue < 0 Then returnValue = 0
                             Return returnValue
                         End If

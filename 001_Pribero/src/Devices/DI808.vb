@@ -285,7 +285,7 @@ Namespace Devices
 
             ' The interleaved ring holds 1,000,000 scans. Three channels need 3,000,000 Shorts,
             ' about 6 MB.
-            temp = _channelsEnabled * 1000000
+            temp = _channelsEnabled * DEFAULT_DATA_BUFFER_SIZE
             ReDim _DataBuffer(0 To temp - 1)
 
             System.Threading.Thread.Sleep(100) 'goes with below
@@ -309,7 +309,7 @@ Namespace Devices
             sw.Start()
             ' Echo bytes are matched one at a time against the command, and a mismatch restarts
             ' the match. The wait ends after 10 seconds whether or not the echo arrived.
-            While (Not found) And (sw.ElapsedMilliseconds < 10000)
+            While (Not found) And (sw.ElapsedMilliseconds < COMMAND_TIMEOUT)
                 System.Threading.Thread.Sleep(5)
                 If _Connection.Available > 0 Then
                     temp = _Connection.Read(buffer, 0, 1)
@@ -619,18 +619,18 @@ Namespace Devices
                     ' A reader two or more wraps behind is reported as a full buffer of 1,000,000
                     ' scans.
                     Case Is < _currentWrapCount - 1
-                        tempint = 1000000
+                        tempint = DEFAULT_DATA_BUFFER_SIZE
                         If tempint < 0 Then tempint = 0
                         Return (tempint)
                     Case Is < _currentWrapCount
                         ' One wrap behind with the head at or past the tail also means a full
                         ' buffer.
                         If _headIndex >= _interleavedTailIndex Then
-                            Return (1000000)
+                            Return (DEFAULT_DATA_BUFFER_SIZE)
                         Else
                             ' Integer division binds before the subtraction. With 4 channels, tail
                             ' 400 and head 0, this gives 1,000,000 - 100 scans.
-                            tempint = (1000000 - (_interleavedTailIndex - _headIndex) \ _channelsEnabled)
+                            tempint = (DEFAULT_DATA_BUFFER_SIZE - (_interleavedTailIndex - _headIndex) \ _channelsEnabled)
                             If tempint < 0 Then tempint = 0
                             Return (tempint)
                         End If
@@ -828,13 +828,13 @@ Namespace Devices
                                 ' Per-channel heads wrap at 1,000,000 scans. _DataBuffer holds
                                 ' exactly that many scans, so the per-channel and interleaved
                                 ' rings wrap together.
-                                If localHI >= 1000000 Then localHI = 0
+                                If localHI >= DEFAULT_DATA_BUFFER_SIZE Then localHI = 0
                                 CType(_Channels(channel), DI808AnalogVoltageIn)._headIndex = localHI
                                 ' When the head lands on the tail, the tail moves one step and the
                                 ' oldest unread scan of that channel is dropped.
                                 If CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex = CType(_Channels(channel), DI808AnalogVoltageIn)._headIndex Then
                                     CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex += 1
-                                    If CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex >= 1000000 Then CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex = 0  ' circle back if needed
+                                    If CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then CType(_Channels(channel), DI808AnalogVoltageIn)._tailIndex = 0  ' circle back if needed
                                 End If
 
                                 '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
@@ -858,11 +858,11 @@ Namespace Devices
                                 _DataBuffer(headIndex) = CShort((((data(i + 1) And &HFE) << 6) Or ((data(i) >> 1) And &H7F)) - 8192)
                                 CType(_Channels(channel), DI808ThermocoupleIn)._channelBuffer(headIndex \ ScanCount) = _DataBuffer(headIndex)
                                 Dim localHI As Integer = headIndex \ ScanCount + 1
-                                If localHI >= 1000000 Then localHI = 0
+                                If localHI >= DEFAULT_DATA_BUFFER_SIZE Then localHI = 0
                                 CType(_Channels(channel), DI808ThermocoupleIn)._headIndex = localHI
                                 If CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex = CType(_Channels(channel), DI808ThermocoupleIn)._headIndex Then
                                     CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex += 1
-                                    If CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex >= 1000000 Then CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex = 0  ' circle back if needed
+                                    If CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then CType(_Channels(channel), DI808ThermocoupleIn)._tailIndex = 0  ' circle back if needed
                                 End If
 
                                 '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
@@ -887,10 +887,10 @@ Namespace Devices
                                 ' value is 0..3.
                                 _DataBuffer(headIndex) = CShort(((data(i + 1) And &H2) Or ((data(i) And &H80) >> 7)))
                                 CType(_Channels(channel), DI808DigitalIn)._channelBuffer(headIndex \ ScanCount) = _DataBuffer(headIndex)
-                                CType(_Channels(channel), DI808DigitalIn)._headIndex = (headIndex \ ScanCount + 1) Mod 1000000
+                                CType(_Channels(channel), DI808DigitalIn)._headIndex = (headIndex \ ScanCount + 1) Mod DEFAULT_DATA_BUFFER_SIZE
                                 If CType(_Channels(channel), DI808DigitalIn)._tailIndex = CType(_Channels(channel), DI808DigitalIn)._headIndex Then
                                     CType(_Channels(channel), DI808DigitalIn)._tailIndex += 1
-                                    If CType(_Channels(channel), DI808DigitalIn)._tailIndex >= 1000000 Then CType(_Channels(channel), DI808DigitalIn)._tailIndex = 0  ' circle back if needed
+                                    If CType(_Channels(channel), DI808DigitalIn)._tailIndex >= DEFAULT_DATA_BUFFER_SIZE Then CType(_Channels(channel), DI808DigitalIn)._tailIndex = 0  ' circle back if needed
                                 End If
 
                                 '@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@@
