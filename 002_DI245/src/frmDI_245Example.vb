@@ -1,6 +1,4 @@
-Imports System.Data.Common
-Imports System.Threading
-Imports pribero.simple
+Imports Pribero.Simple
 
 
 Public Class frmDI_245Example
@@ -13,7 +11,7 @@ Public Class frmDI_245Example
     Private Delegate Sub UpdateListDelegate(ByVal ResponseString As String)
 
     Private Sub frmDI_245Example_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
-        PriberoDeviceArray = pribero.simple.Discovery.DiscoverAllDevices()
+        PriberoDeviceArray = Pribero.Simple.Discovery.DiscoverAllDevices()
 
         If PriberoDeviceArray.Length = 0 Then
             MessageBox.Show("No compatible PRIBERO Instruments devices found.", "Missing PRIBERO Instruments hardware", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -46,8 +44,8 @@ Public Class frmDI_245Example
 
     Private Sub GetDI245Data()
         'The DI_245.ChannelsEnabled variable is incremented as Channels get enabled
-        'Orce the necessary scans have been collected from the DI-245
-        'This loop cycles once for each chanel that is enabled
+        'Once the necessary scans have been collected from the DI-245
+        'This loop cycles once for each channel that is enabled
         Dim NumAvailableScans As Integer = DI_245.NumberOfScansAvailable
         Dim num_channels As Int16 = DI_245.NumberOfChannelsEnabled
         ' The buffer holds every scan for every enabled channel, interleaved one scan after
