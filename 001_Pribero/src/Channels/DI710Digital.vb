@@ -152,10 +152,9 @@ Namespace Channels
                 Dim s As Integer = size
                 Dim n As Integer = 0
                 Dim avail As Integer = 0
-                Dim ntc As Integer = 0
-                Dim bic As Integer = 0
-                Dim bo As Integer = offset
-                Dim ic As Integer
+                Dim firstPart As Integer = 0
+                Dim secondPart As Integer = 0
+                Dim bufferOffset As Integer = offset
 
                 While (s > 0)
                     SyncLock _Device
@@ -172,25 +171,25 @@ Namespace Channels
                             ' For example, tail 999,995 and n 10 copy 5 from the end and 5 from
                             ' index 0, leaving the tail at 5.
                             If (_TailIndex + n) > DEFAULT_DATA_BUFFER_SIZE Then
-                                ntc = DEFAULT_DATA_BUFFER_SIZE - _TailIndex
-                                Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, ntc)
-                                bo += ntc
-                                bic = n - ntc
-                                Array.Copy(_ChannelBuffer, 0, buffer, bo, bic)
-                                bo += bic
-                                _TailIndex = n - ntc
+                                firstPart = DEFAULT_DATA_BUFFER_SIZE - _TailIndex
+                                Array.Copy(_ChannelBuffer, _TailIndex, buffer, bufferOffset, firstPart)
+                                bufferOffset += firstPart
+                                secondPart = n - firstPart
+                                Array.Copy(_ChannelBuffer, 0, buffer, bufferOffset, secondPart)
+                                bufferOffset += secondPart
+                                _TailIndex = n - firstPart
                                 ' The tail has wrapped into the head's cycle, so both wrap counts
                                 ' now match.
                                 Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                             ElseIf (_TailIndex + n) = DEFAULT_DATA_BUFFER_SIZE Then
-                                Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, n)
-                                bo += n
+                                Array.Copy(_ChannelBuffer, _TailIndex, buffer, bufferOffset, n)
+                                bufferOffset += n
                                 ' Ending exactly at the last entry also wraps the tail to 0.
                                 _TailIndex = 0
                                 Threading.Interlocked.Exchange(_PreviousWrapCount, _CurrentWrapCount)
                             Else
-                                Array.Copy(_ChannelBuffer, _TailIndex, buffer, bo, n)
-                                bo += n
+                                Array.Copy(_ChannelBuffer, _TailIndex, buffer, bufferOffset, n)
+                                bufferOffset += n
                                 _TailIndex += n
                                 ' The tail takes the head's cycle when the head is past it, and
                                 ' the cycle before otherwise.
@@ -211,8 +210,7 @@ Namespace Channels
                 ' Publishes the tail in interleaved units. For example, tail 1,200 with 2 enabled
                 ' channels gives 2,400.
                 _Device._interleavedTailIndex = _TailIndex * _Device._channelsEnabled
-                ic = size
-                Return ic
+                Return size
             Catch ex As Exception
                 Return -1  'this error means that a temp buffer must be created large enough to
                 '           read all requested data, should not happen though!!!
@@ -313,26 +311,26 @@ Namespace Channels
         ''' is ahead of the current one, and GetData then polls again.
         ''' </summary>
         Private Function CalculateAvailablePoints() As Integer
-            Dim cwtc As Integer
-            cwtc = _PreviousWrapCount
+            Dim tailWrapCount As Integer
+            tailWrapCount = _PreviousWrapCount
             'Data can be in only two states.
             'The first is when Head and Tail are both
             'in the same cycle of the MCL, so we
             'will just subtract Tail from Head to
             'see how much we have gotten so far.
-            If cwtc = _CurrentWrapCount Then
+            If tailWrapCount = _CurrentWrapCount Then
                 Return _HeadIndex - _TailIndex
             End If
             'The second possibility is that Head and 
             'Tail are not in the same wrap cycle.
             'If Tail is in a previous wrap cycle than the one
             'before Head's, something bad happened.
-            If cwtc < (_CurrentWrapCount - 1) Then
+            If tailWrapCount < (_CurrentWrapCount - 1) Then
                 ' A tail more than one cycle behind is reported as a full buffer of 1,000,000.
                 Return DEFAULT_DATA_BUFFER_SIZE
 
             End If
-            If cwtc < _CurrentWrapCount Then
+            If tailWrapCount < _CurrentWrapCount Then
                 If _HeadIndex >= _TailIndex Then
                     Return DEFAULT_DATA_BUFFER_SIZE
                 Else
