@@ -95,7 +95,7 @@ Public NotInheritable Class Discovery
                     ' Each value is an instance path relative to the Enum key; the same path is
                     ' opened below to read its port name.
                     keyString = CStr(regKeyConnected.GetValue(i.ToString))
-                    If keyString.ToUpper.Contains("VID_0683") AndAlso keyString.Length >= 21 Then 'keyString is at least USB\VID_0683&PID_0000
+                    If keyString.ToUpper.Contains(UsbConnection.VID_PRIBERO_S) AndAlso keyString.Length >= 21 Then 'keyString is at least USB\VID_0683&PID_0000
 
 
                         If keyString.ToUpper.Contains("PID_") Then
@@ -112,7 +112,7 @@ Public NotInheritable Class Discovery
                             End Try
 
                             Select Case pidIndex
-                                Case 5200
+                                Case &H1450
                                     connectionItem = New UsbConnection(GetType(Pribero.Devices.DI145))
                                 Case &H1490
                                     connectionItem = New UsbConnection(GetType(Pribero.Devices.DI149))
