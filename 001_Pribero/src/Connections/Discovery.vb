@@ -182,9 +182,7 @@ Public NotInheritable Class Discovery
         Dim TimeOut As Integer = 10000
         Try
             Dim tmpList As New List(Of IConnection)
-            Dim SendBuf() As Byte = sendData
             'Send output.
-            Dim cli As New TcpClient
             Dim ucli As New UdpClient
             Dim receivePoint As New IPEndPoint(IPAddress.Any, 0)
             ucli.EnableBroadcast = True
@@ -193,7 +191,7 @@ Public NotInheritable Class Discovery
             receivePoint.Port = CType(ucli.Client.LocalEndPoint, IPEndPoint).Port
             receivePoint.Address = IPAddress.Any
             'Broadcast the message.
-            ucli.Send(SendBuf, SendBuf.Length)
+            ucli.Send(sendData, sendData.Length)
 
             'Seek responses waiting for time out to expire
             Dim timer As New Stopwatch
@@ -206,7 +204,6 @@ Public NotInheritable Class Discovery
             End While
             Return Nothing
         Catch ex As Exception
-            Dim y As String = ex.Message
             Return Nothing
         End Try
 
@@ -216,8 +213,6 @@ Public NotInheritable Class Discovery
         Dim sendData() As Byte = {0, 0, 0, &HF6} '&HF6 = 246
         Try
             Dim tmpList As New List(Of IConnection)
-            Dim SendBuf() As Byte = sendData
-            Dim cli As New TcpClient
             Dim ucli As New UdpClient
             Dim receivePoint As New IPEndPoint(IPAddress.Any, 0)
             Dim port As Integer = 30718
@@ -256,7 +251,7 @@ Public NotInheritable Class Discovery
             ' Gives the listener time to bind before the broadcast goes out, so early replies are
             ' not missed.
             Thread.Sleep(1000)
-            ucli.Send(SendBuf, SendBuf.Length)
+            ucli.Send(sendData, sendData.Length)
 
             'Seek responses waiting for time out to expire
             Dim timer As New Stopwatch
@@ -288,11 +283,10 @@ Public NotInheritable Class Discovery
                         Thread.Sleep(10)
                     End While
                     timer.Stop()
-                    Dim _rxcnt As Integer = t.Available
                     ' A VB array bound is the upper index, so this buffer is one byte longer than
                     ' what was available; that byte stays zero.
                     Dim _rxbuf(t.Available) As Byte
-                    Dim _TotalRead As Integer = t.Read(_rxbuf, 0, t.Available)
+                    t.Read(_rxbuf, 0, t.Available)
 
                     'Grab only the data after command bytes can be recognized inside incoming stream
                     Dim isolatedData As Byte() = GetBytesAfterSignature(_rxbuf, System.Text.Encoding.ASCII.GetBytes("A0"), 0, 7)
@@ -304,9 +298,8 @@ Public NotInheritable Class Discovery
                         While t.Available < 6 And timer.ElapsedMilliseconds < COMMAND_TIMEOUT
                             Thread.Sleep(10)
                         End While
-                        _rxcnt = t.Available
                         ReDim _rxbuf(t.Available)
-                        _TotalRead = t.Read(_rxbuf, 0, t.Available)
+                        t.Read(_rxbuf, 0, t.Available)
 
                         'Grab only the data after command bytes can be recognized inside incoming stream
                         isolatedData = GetBytesAfterSignature(_rxbuf, System.Text.Encoding.ASCII.GetBytes("A1"), 0, 4)
@@ -348,7 +341,6 @@ Public NotInheritable Class Discovery
             Return tmpList
 
         Catch ex As Exception
-            Dim y As String = ex.Message
             Return Nothing
         End Try
 
