@@ -61,7 +61,7 @@ Namespace Connections
             _availableData = 0
 
             _ModelType = model
-            _Manufacturer = "PRIBERO Instruments, Inc"
+            _Manufacturer = Constants.Manufacturer
             ' Without this, CancelAsync in Disconnect could not end the polling loop.
             _backgroundWorker.WorkerSupportsCancellation = True
 
@@ -197,12 +197,12 @@ Namespace Connections
         ''' appended in the current working directory.
         ''' </summary>
         Public Sub Connect() Implements IConnection.Connect
-            Dim resulte As Boolean = False
+            Dim connected As Boolean = False
             Dim ctr As Integer = 0
 
             Dim sw As New Stopwatch
             sw.Restart()
-            While Not resulte And ctr < 5
+            While Not connected And ctr < 5
                 Try
                     ctr = ctr + 1
                     Using outfile As StreamWriter = New StreamWriter("ConnectTimes.txt", True)
@@ -247,7 +247,7 @@ Namespace Connections
 
                     _IsConnected = _TCPSocket.Connected
                     If _IsConnected Then
-                        resulte = True
+                        connected = True
                     Else
                         Dim x As Long = sw.ElapsedMilliseconds
                         Using outfile As StreamWriter = New StreamWriter("Connect.txt", True)

@@ -36,7 +36,7 @@ Namespace Connections
         Public Sub New(ByVal model As Type)
             _ModelType = model
 
-            _Manufacturer = "PRIBERO Instruments, Inc"
+            _Manufacturer = Constants.Manufacturer
             _SerialPort = New SerialPort
 
             Select Case _ModelType
