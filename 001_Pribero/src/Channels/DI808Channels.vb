@@ -401,7 +401,6 @@ Public Class DI808AnalogVoltageIn
             End If
             Return -1
         Catch ex As Exception
-            Dim message As String = ex.Message
             Return -1
         End Try
     End Function
@@ -752,7 +751,6 @@ Public Class DI808DigitalIn
             End If
             Return -1
         Catch ex As Exception
-            Dim message As String = ex.Message
             Return -1
         End Try
     End Function
@@ -1080,7 +1078,6 @@ Public Class DI808ThermocoupleIn
             End If
             Return -1
         Catch ex As Exception
-            Dim message As String = ex.Message
             Return -1
         End Try
     End Function

@@ -451,7 +451,6 @@ Namespace Devices
 
                 ' Also empties the scan list; SetUpScanList rebuilds it on start.
                 _scanList.Clear()
-                Dim ichan As Integer = 0
                 For Each channel In _Channels
                     If TypeOf channel Is Channels.DI145AnalogVoltageIn Then
                         DirectCast(channel, Channels.DI145AnalogVoltageIn)._headIndex = 0

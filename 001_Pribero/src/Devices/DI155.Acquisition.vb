@@ -366,7 +366,6 @@ Partial Public Class DI155
         ' channel is left untouched. Returns 0, or -1 on any exception.
         Try
             _scanList.Clear()
-            Dim count As Integer = 0
             For Each ch As Channels.IChannel In _Channels
                 'initialize channels 
                 If TypeOf ch Is Channels.DI155AnalogVoltageIn Then

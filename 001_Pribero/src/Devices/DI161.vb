@@ -194,13 +194,11 @@ Namespace Devices
         Public Function GetInterleavedData(Of T)(ByVal buffer() As T, ByVal offset As Integer, ByVal scans As Integer) As Integer Implements IDevice.GetInterleavedData
             Try
 
-                Dim headIndex As Integer = 0
                 Dim numberOfScansToUnload As Integer
                 Dim channel As IIn
                 Dim index As Integer
 
                 numberOfScansToUnload = scans
-                Dim channelIndex As Integer = 0
                 Dim availableSamples As Integer = 0
                 Dim currentPosition As Integer = offset
                 Dim iloop As Integer = 0
@@ -492,7 +490,6 @@ Namespace Devices
                 ' Clears the per-channel ring state of analog and digital channels. Channels of
                 ' other types keep theirs.
                 _scanList.Clear()
-                Dim channelIndex As Integer = 0
 
                 For Each channel As IChannel In _Channels
 
@@ -864,8 +861,6 @@ Namespace Devices
             ' ProcessBinaryData expects samples within each frame. Returns the number of enabled
             ' channels, or -1 on failure.
             Try
-                Dim listSignature As Boolean = False
-                Dim numberOfChannels As Integer = 0
                 Dim scanListElement As String = ""
 
                 _scanList.Clear()
@@ -935,8 +930,6 @@ Namespace Devices
         End Function
         Private Function SetUpScanListOld() As Integer
             Try
-                Dim listSignature As Boolean = False
-                Dim numberOfChannels As Integer = 0
                 Dim scanListElement As String = ""
 
                 _scanList.Clear()

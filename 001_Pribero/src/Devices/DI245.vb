@@ -326,7 +326,6 @@ Public Class DI245
     End Sub
     Public Function GetInterleavedData(Of T)(buffer() As T, ByVal offset As Integer, ByVal scans As Integer) As Integer Implements IDevice.GetInterleavedData
         Try
-            Dim BytesRead As Integer = 0
             Dim scansAvailable As Integer = 0
             Dim currentChannel As Integer = offset
             Dim channelIndex As Integer = 0
@@ -668,7 +667,6 @@ Public Class DI245
         Dim DIEnabled As Boolean
         Dim ChannelsEnabled As Integer
         Dim currentReadIndex As Integer
-        Dim Value As Short = 0
         DIEnabled = _Channels(4).Enabled
         If DIEnabled Then
             ChannelsEnabled = _channelsEnabled

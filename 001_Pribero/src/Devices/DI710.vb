@@ -493,7 +493,6 @@ Public Class DI710
     Private Function ResetChannels() As Integer
         Try
             _scanList.Clear()
-            Dim i As Integer = 0
             For Each chan As IChannel In _Channels
                 If TypeOf chan Is DI710AnalogVoltageIn Then
                     DirectCast(chan, DI710AnalogVoltageIn)._HeadIndex = 0
@@ -756,8 +755,6 @@ Public Class DI710
         'This function assembles the scanlist and sends it to the device
         'Each channel that is enabled has a scanlist member conforming to the DI-710 protocol
         Try
-            Dim scanListByte As Integer = 0
-            Dim chanIndex As Integer = 0
             Dim scanItem As String = ""
             _scanList.Clear() 'so it can be populated with the current enabled channels.
             ' The message is NUL, "L00", four hex digits per enabled channel, then NUL, and it is
@@ -829,8 +826,6 @@ Public Class DI710
         'This function assembles the scanlist and sends it to the device
         'Each channel that is enabled has a scanlist member conforming to the DI-710 protocol
         Try
-            Dim scanListByte As Integer = 0
-            Dim chanIndex As Integer = 0
             Dim scanItem As String = ""
             _scanList.Clear() 'so it can be populated with the current enabled channels.
             Dim AL As String = vbNullChar & "L00"

@@ -210,8 +210,6 @@ Namespace Devices
                 Dim i As Integer
                 Dim j As Integer = 0
                 Dim cnt As Integer = offset
-                Dim a As Integer = 0
-                Dim b As Integer = 0
 
                 Dim qList As New List(Of Queue(Of Int16))
                 ' Each channel is cast to IIn, and a channel that is not IIn throws, which returns
@@ -817,7 +815,6 @@ Namespace Devices
 
             Try
                 Dim dataElements As Int32 = 0
-                Dim cnt As Int32 = 0
                 Dim scanListElement As String = ""
                 _scanList.Clear()
 
@@ -1273,8 +1270,6 @@ Namespace Devices
             Dim isAvail, scanHt As Int32
             Dim storeDiv As Int32 = 0
             Dim tailHeadDelta As Int32 = 0
-            Dim Result As Int32 = 0
-            Dim chan As Int32 = 0
             Dim temp As String
 
             Try

@@ -662,8 +662,6 @@ Public Class DI718Bx
 
     Private Function SetUpScanList() As Integer
         Try
-            Dim EnabledChannelCount As Integer = 0
-            Dim bytesRead As Integer = 0
             Dim query As String = ""
             _scanList.Clear()
 
@@ -732,8 +730,6 @@ Public Class DI718Bx
     End Function
     Private Function SetUpScanListOld() As Integer
         Try
-            Dim EnabledChannelCount As Integer = 0
-            Dim bytesRead As Integer = 0
             Dim query As String = ""
             _scanList.Clear()
             Dim cmd = ChrW(0) & "L00"

@@ -355,34 +355,31 @@ Namespace Devices
         ''' <returns>Number of scans processed.</returns>
         Public Function GetInterleavedData(Of T)(buffer() As T, offset As Integer, scans As Integer) As Integer Implements IDevice.GetInterleavedData
             Try
-                Dim SD() As Short
-                Dim SDQ As Queue(Of Short)
+                Dim channelData() As Short
+                Dim channelQueue As Queue(Of Short)
                 Dim i As Integer
                 Dim j As Integer
-                Dim count As Integer = 0
-                Dim temp As Integer = 0
-                Dim c As Integer = 0
                 Dim index As Integer = offset
-                Dim a As Integer = 0
+                Dim availableScans As Integer = 0
 
                 'if there is not enough data wait until there is
                 Dim list As New List(Of Queue(Of Short))
 
                 ' This blocks with no timeout until each enabled channel has at least the
                 ' requested number of scans.
-                Dim c2 As IIn
-                For Each c2 In Channels
-                    If c2.Enabled Then
-                        While a < scans
-                            a = c2.Available()
+                Dim inputChannel As IIn
+                For Each inputChannel In Channels
+                    If inputChannel.Enabled Then
+                        While availableScans < scans
+                            availableScans = inputChannel.Available()
                         End While
                         ' The array holds scans + 1 entries, but only the first scans are dequeued
                         ' below.
-                        ReDim SD(0 To scans)
-                        c2.GetData(SD, 0, scans)
+                        ReDim channelData(0 To scans)
+                        inputChannel.GetData(channelData, 0, scans)
 
-                        SDQ = New Queue(Of Short)(SD)
-                        list.Add(SDQ)
+                        channelQueue = New Queue(Of Short)(channelData)
+                        list.Add(channelQueue)
                     End If
                 Next
 
@@ -688,7 +685,6 @@ Namespace Devices
         Private Function ResetChannels() As Integer
             Try
                 _scanList.Clear()
-                Dim temp As Integer = 0
 
                 ' All per-channel ring positions and counts go back to zero so a new run starts
                 ' with nothing available.
@@ -781,7 +777,6 @@ Namespace Devices
 
             Dim spaceleft As Integer = _DataBuffer.Count - _headIndex '' the rest of the array from here onward is available
             Dim i As Integer = 0
-            Dim j As Integer = 0
             Dim headIndex = _headIndex
             Dim channel As Integer = 0
 
