@@ -163,7 +163,6 @@ Namespace Devices
                 ''' <remarks></remarks>
                 Private Function CalculateCalConstants(ByVal scanList As List(Of IChannel)) As Integer
 
-
                         ' Only channels that SetUpScanList already put in the scan list get a
                         ' slope, so this must run after it. Digital and counter channels get no
                         ' constants.
