@@ -617,14 +617,14 @@ Namespace Devices
                 Dim index As Integer = 0
 
                 Dim sigTemp As Byte = signature(0)
-                Dim flg As Boolean = False
+                Dim signatureMatching As Boolean = False
                 Dim outBytes(length - 1) As Byte
 
                 ' find the signature
                 For i As Integer = 0 To inBuffer.Count - 1
 
                     If sigTemp = inBuffer(i) Then
-                        flg = True
+                        signatureMatching = True
                         index = index + 1
 
                         If index = signature.Length Then
@@ -637,8 +637,8 @@ Namespace Devices
 
                     Else
 
-                        If flg = True Then
-                            flg = False
+                        If signatureMatching = True Then
+                            signatureMatching = False
                             sigTemp = signature(0)
 
                         End If

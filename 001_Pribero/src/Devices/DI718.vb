@@ -328,7 +328,7 @@ Namespace Devices
         Public Function Start() As StartResultCode Implements IDevice.Start
             Try
 
-                Dim sFlg1 As Boolean = False
+                Dim echoFound As Boolean = False
                 Dim _outstring As String
                 Dim _instring As String
                 Dim sw As Stopwatch
@@ -410,13 +410,13 @@ Namespace Devices
                 sw = New Stopwatch
                 sw.Start()
                 ' The echo is awaited up to 10 s; without it the start has failed.
-                Do Until sFlg1 = True Or sw.ElapsedMilliseconds >= COMMAND_TIMEOUT
+                Do Until echoFound = True Or sw.ElapsedMilliseconds >= COMMAND_TIMEOUT
                     System.Threading.Thread.Sleep(5)
                     If DirectCast(_Connection, IConnectionIO).Available > 0 Then
                         Dim inBufferCount As Int32 = DirectCast(_Connection, IConnectionIO).Read(inBuffer, 0, 1)
                         _instring += System.Text.Encoding.ASCII.GetString(inBuffer)
                         If _instring = _outstring Then
-                            sFlg1 = True
+                            echoFound = True
                         End If
                         For i As Int32 = 0 To Len(_instring) - 1
                             If _instring.Substring(0) <> _outstring.Substring(0, Len(_instring)) Then
@@ -425,7 +425,7 @@ Namespace Devices
                         Next
                     End If
                 Loop
-                If Not sFlg1 Then Return StartResultCode.GeneralFailure
+                If Not echoFound Then Return StartResultCode.GeneralFailure
 
                 ' _acquiring is set only after the echo. Until then OnNewData ignores incoming
                 ' bytes, so the configuration replies are consumed by the polling reads above and
